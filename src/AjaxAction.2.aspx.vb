@@ -68,12 +68,12 @@ Partial Public Class AjaxAction
                 Dim strWidth As String = values("w")(i)
                 Dim strHeight As String = values("h")(i)
 
-                If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator <> "." Then
+                If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator <> "." Then
                     'for non US round robin if JS returns UK formats
-                    strLeft = strLeft.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
-                    strTop = strTop.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
-                    strWidth = strWidth.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
-                    strHeight = strHeight.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
+                    strLeft = strLeft.Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
+                    strTop = strTop.Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
+                    strWidth = strWidth.Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
+                    strHeight = strHeight.Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
                 End If
 
                 strLeft = Replace(strLeft, "px", "", 1, -1, CompareMethod.Text)

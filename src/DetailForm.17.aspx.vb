@@ -90,7 +90,7 @@ Partial Public Class DetailForm
     ' A user holding "Manage_Employees" can edit anyone; otherwise a user can
     ' edit their own profile only when their username maps to the employee
     ' being viewed.
-    Public Function CanEditProfile(sProjectName As String, sRecID As String, cn) As Boolean
+    Public Function CanEditProfile(sProjectName As String, sRecID As String, cn As Object) As Boolean
         Dim sessionPermission As Permissions = TryCast(Session(sProjectName & "_Permissions"), Permissions)
         If sessionPermission IsNot Nothing AndAlso sessionPermission.Manage_Employees Then
             Return True
@@ -111,7 +111,7 @@ Partial Public Class DetailForm
     ' _FieldProperties are visible only to users holding "Edit_Locked_Fields".
     ' Fields permanently hidden from this page (e.g. security group) are always
     ' excluded.
-    Public Function GetEditProfileFieldNames(sProjectName As String, cn) As HashSet(Of String)
+    Public Function GetEditProfileFieldNames(sProjectName As String, cn As Object) As HashSet(Of String)
         Dim permitted As New HashSet(Of String)
 
         Dim sessionPermission As Permissions = TryCast(Session(sProjectName & "_Permissions"), Permissions)
@@ -159,7 +159,7 @@ Partial Public Class DetailForm
     End Function
 
     ' The id of the currently signed-in user's employee record.
-    Public Function SignedInEmpID(sProjectName As String, cn) As String
+    Public Function SignedInEmpID(sProjectName As String, cn As Object) As String
         Dim sCurrentUsername As String = Trim("" & Session(sProjectName & "_username"))
         If sCurrentUsername = "" Then Return ""
         ' Appending "" turns a Nothing lookup result into "" before Trim.
@@ -167,7 +167,7 @@ Partial Public Class DetailForm
     End Function
 
     ' Lightweight server-side change booking check (no tab/book details needed).
-    Public Function CanChangeBooking(sProjectName As String, sBookingID As String, cn) As Boolean
+    Public Function CanChangeBooking(sProjectName As String, sBookingID As String, cn As Object) As Boolean
         Dim sessionPermission As Permissions = TryCast(Session(sProjectName & "_Permissions"), Permissions)
         If sessionPermission Is Nothing OrElse Not sessionPermission.Can_Book Then Return False
         ' Booking for others skips the ownership check, but only when Can_Book is also held.
@@ -206,7 +206,7 @@ Partial Public Class DetailForm
     ' A user can manage a move request if they hold the "Manage_Moves" permission,
     ' OR if they hold "Approve_Team_Moves" (or have it turned on globally) and are
     ' the supervisor of the employee who made the request.
-    Public Function CanManageMove(sProjectName As String, sEmpID As String, cn) As Boolean
+    Public Function CanManageMove(sProjectName As String, sEmpID As String, cn As Object) As Boolean
         Dim sessionPermission As Permissions = TryCast(Session(sProjectName & "_Permissions"), Permissions)
         If sessionPermission Is Nothing Then Return False
         If sessionPermission.Manage_Moves Then Return True
@@ -218,7 +218,7 @@ Partial Public Class DetailForm
 
     ' The approver of a move: the employee's own supervisor, when that supervisor
     ' is able to approve it; otherwise empty.
-    Public Function GetMoveApproverID(cn, sEmpID As String) As String
+    Public Function GetMoveApproverID(cn As Object, sEmpID As String) As String
         Dim sSupervisorID As String = _Employee.GetSupervisorID(sEmpID, cn)
         ' An employee recorded as their own supervisor has no approver, so the request goes to the
         ' fallback approvers.
@@ -232,7 +232,7 @@ Partial Public Class DetailForm
     ' (where no supervisor can approve it) the move fallback approvers. The
     ' signed-in user is never notified, nor is the requester among the fallback
     ' approvers.
-    Public Sub NotifyApproversOfMoveRequest(sProjectName As String, cn, sMoveID As String)
+    Public Sub NotifyApproversOfMoveRequest(sProjectName As String, cn As Object, sMoveID As String)
         ' Any failure here is swallowed, so a notification error never breaks the move request
         ' itself.
         Try
@@ -290,7 +290,7 @@ Partial Public Class DetailForm
     ' Text recording WHO approved or denied a move request, woven into the
     ' notification message. Empty when the decider can't be resolved to an
     ' employee, so the message still reads cleanly.
-    Public Function MoveDeciderSuffix(sProjectName As String, cn) As String
+    Public Function MoveDeciderSuffix(sProjectName As String, cn As Object) As String
         Try
             Dim sUsername As String = "" & Session(sProjectName & "_username")
             ' A "public" or empty login has no decider name to report.
@@ -305,7 +305,7 @@ Partial Public Class DetailForm
 
     ' True when the employee's linked login account is a "public" account, meaning
     ' they cannot sign in and perform their own actions.
-    Public Function IsPublicAccount(sEmpID As String, cn) As Boolean
+    Public Function IsPublicAccount(sEmpID As String, cn As Object) As Boolean
         Try
             Dim cmd = cn.CreateCommand
             cmd.CommandText = "SELECT [username] FROM [_Employees] WHERE [id] = @id"
@@ -328,7 +328,7 @@ Partial Public Class DetailForm
     End Function
 
     ' True when the signed-in user is the designated supervisor of the given employee.
-    Public Function IsSupervisorOf(sProjectName As String, sEmpID As String, cn) As Boolean
+    Public Function IsSupervisorOf(sProjectName As String, sEmpID As String, cn As Object) As Boolean
         If Trim(sEmpID) = "" Then Return False
         Dim sCurrentUsername As String = "" & Session(sProjectName & "_username")
         If Trim(sCurrentUsername) = "" OrElse LCase(sCurrentUsername) = "public" Then Return False
@@ -341,7 +341,7 @@ Partial Public Class DetailForm
 
     ' Gets a move's owner (employee) and status. Returns False if the move
     ' doesn't exist.
-    Public Function GetMoveInfo(cn, sMoveID As String, ByRef sEmpID As String, ByRef sStatus As String) As Boolean
+    Public Function GetMoveInfo(cn As Object, sMoveID As String, ByRef sEmpID As String, ByRef sStatus As String) As Boolean
         ' The out values are reset first, so a not-found result never leaves stale values behind.
         sEmpID = ""
         sStatus = ""

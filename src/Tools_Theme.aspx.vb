@@ -123,7 +123,7 @@ Public Class Tools_Theme
 
     End Sub
 
-    Public Function GetThemePanelFields(sPanelType As String, sFields As String, cn) As String
+    Public Function GetThemePanelFields(sPanelType As String, sFields As String, cn As Object) As String
 
         'dim variables
         '---------------------------------------------------------------------------------------------------

@@ -5,7 +5,7 @@ Imports Newtonsoft.Json
 
 Partial Module _Asset
 
-    Public Function GetLabelFromRequestID(sRequestID As String, cn) As String
+    Public Function GetLabelFromRequestID(sRequestID As String, cn As Object) As String
         Dim cmd, rs
         Dim sSQL As String
         Dim sretval = ""
@@ -47,7 +47,7 @@ Partial Module _Asset
     End Function
 
 
-    Public Function GetBookingTitleFromID(cn, sBookingID As String, request As HttpRequest) As String
+    Public Function GetBookingTitleFromID(cn As Object, sBookingID As String, request As HttpRequest) As String
         Dim cmd, rs
         Dim sSQL As String
         Dim sretval = ""
@@ -77,7 +77,7 @@ Partial Module _Asset
     End Function
 
 
-    Public Function GetDeskNameFromID(cn, sDeskID As String) As String
+    Public Function GetDeskNameFromID(cn As Object, sDeskID As String) As String
         Dim sSQL As String
         Dim cmd, rs
         Dim sretval As String = ""
@@ -98,7 +98,7 @@ Partial Module _Asset
         Return sretval
     End Function
 
-    Public Function GetFloorAndDeskFromID(cn, sDeskID As String) As String
+    Public Function GetFloorAndDeskFromID(cn As Object, sDeskID As String) As String
         Dim sSQL As String
         Dim cmd, rs
         Dim sretval As String = ""
@@ -122,7 +122,7 @@ Partial Module _Asset
     End Function
 
 
-    Public Function GetFloorIDFromDeskID(cn, sDeskID As String) As String
+    Public Function GetFloorIDFromDeskID(cn As Object, sDeskID As String) As String
         Dim sSQL As String
         Dim cmd, rs
         Dim sretval As String = ""
@@ -143,7 +143,7 @@ Partial Module _Asset
         Return sretval
     End Function
 
-    Public Function GetNameFromRequestFor(RequestFor As String, cn) As String
+    Public Function GetNameFromRequestFor(RequestFor As String, cn As Object) As String
         Dim sSQL As String = ""
         Dim cmd, rs
         Dim sRetVal As String = ""
@@ -182,7 +182,7 @@ Partial Module _Asset
         End If
     End Function
 
-    Public Function GetBookingFilterFlag(sRootPath As String, sProjectName As String, cn) As Boolean
+    Public Function GetBookingFilterFlag(sRootPath As String, sProjectName As String, cn As Object) As Boolean
         Dim result As Boolean = False
         Dim sSQL As String = "Select * from [_Bookings]"
         Dim cmd = cn.CreateCommand

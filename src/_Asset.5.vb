@@ -12,7 +12,7 @@ Partial Module _Asset
     ''' Returns "" when the booking may be saved, otherwise one error message. The overlap and
     ''' recurrence checks run even after a limit error and replace its message.
     ''' </summary>
-    Function CheckForBookingConflict(cn, ByVal sBookingID As String, jsonObj) As String
+    Function CheckForBookingConflict(cn As Object, ByVal sBookingID As String, jsonObj As Object) As String
         Dim sError As String = ""
         Dim cm
         Dim rs

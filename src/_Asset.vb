@@ -4,7 +4,7 @@ Partial Module _Asset
     ''' Deletes a desk (bDeleteFromDB) or only takes it off its floor. Deleting also unassigns its
     ''' staff and removes its bookings.
     ''' </summary>
-    Public Sub DeleteDesk(ByVal sRootPath As String, ByVal sProjectName As String, ByVal sDeskID As String, ByVal cn, ByVal page As Page, ByVal bDeleteFromDB As Boolean)
+    Public Sub DeleteDesk(ByVal sRootPath As String, ByVal sProjectName As String, ByVal sDeskID As String, ByVal cn As Object, ByVal page As Page, ByVal bDeleteFromDB As Boolean)
         Dim sSQL As String
         Dim cmd
 
@@ -52,7 +52,7 @@ Partial Module _Asset
     ''' <summary>
     ''' Compares names case-insensitively. A reader with no columns returns False.
     ''' </summary>
-    Public Function FieldExists_byReader(ByVal MyReader, ByVal sFieldName As String) As Boolean
+    Public Function FieldExists_byReader(ByVal MyReader As Object, ByVal sFieldName As String) As Boolean
         Dim bResult As Boolean
         bResult = False
         For i As Integer = 0 To MyReader.FieldCount - 1
@@ -204,7 +204,7 @@ Partial Module _Asset
     ''' <summary>
     ''' Same delete versus take-off-floor split as DeleteDesk. It returns "" on both paths.
     ''' </summary>
-    Function DeleteAsset(ByVal sRootPath As String, ByVal sProjectName As String, ByVal sAssetID As String, ByVal cn, ByVal page As Page, ByVal bDeleteFromDB As Boolean) As String
+    Function DeleteAsset(ByVal sRootPath As String, ByVal sProjectName As String, ByVal sAssetID As String, ByVal cn As Object, ByVal page As Page, ByVal bDeleteFromDB As Boolean) As String
         Dim sError As String = ""
 
         If bDeleteFromDB Then
@@ -230,7 +230,7 @@ Partial Module _Asset
         Return sError
     End Function
 
-    Function GetAssetNameFromID(ByVal sAssetID As String, ByVal cn) As String
+    Function GetAssetNameFromID(ByVal sAssetID As String, ByVal cn As Object) As String
         Dim sName As String = ""
         ' A blank or whitespace ID returns Nothing without a query. An ID with no matching row
         ' returns "".

@@ -8,7 +8,7 @@ Module _Contents
     '============================================================
     ' JSON TREE STRUCTURE
     '============================================================
-    Public Function GetContentsJSON_AddAttributes(sJson As String, cn) As String
+    Public Function GetContentsJSON_AddAttributes(sJson As String, cn As Object) As String
         ' This function adds additional attributes to the tree structure:
         ' 1. Updates _type to match the type in contents
         ' 2. Updates the Node name to the name in the contents
@@ -78,7 +78,7 @@ Module _Contents
     ''' report id; other titles are kept. Nodes with children get folder=True and leaves lose the
     ''' flag.
     ''' </summary>
-    Public Sub GetContentsJSON_AddAttributes_Children(ByRef NodeChildren, aID() As String, aName() As String)
+    Public Sub GetContentsJSON_AddAttributes_Children(ByRef NodeChildren As Object, aID() As String, aName() As String)
         Dim sKey As String
         Dim Pos As Integer
         For cx = 0 To NodeChildren.count - 1
@@ -145,7 +145,7 @@ Module _Contents
     ''' A group with no row falls back to the 'public' row. A found group with empty Hidden Pages
     ''' does not fall back and hides nothing.
     ''' </summary>
-    Public Function GetContentsJSON_NoHidden(sJson As String, sGroupid As String, cn) As String
+    Public Function GetContentsJSON_NoHidden(sJson As String, sGroupid As String, cn As Object) As String
         ' This function removes the pages that are hidden
         ' for the security group from the tree.
         Dim d As Dictionary(Of String, Object)
@@ -205,7 +205,7 @@ Module _Contents
         Return Serializer.Serialize(d)
     End Function
 
-    Public Sub GetContentsJSON_NoHidden_Children(ByRef NodeChildren, sPageIDArray() As String)
+    Public Sub GetContentsJSON_NoHidden_Children(ByRef NodeChildren As Object, sPageIDArray() As String)
         Dim found As Boolean
 
         ' Walks backwards so that removing an item does not shift the items not yet visited.
@@ -230,7 +230,7 @@ Module _Contents
     End Sub
 
 
-    Public Function GetContentsJSON_SelectHidden(sJson As String, sGroupid As String, sHiddenpages As String, cn) As String
+    Public Function GetContentsJSON_SelectHidden(sJson As String, sGroupid As String, sHiddenpages As String, cn As Object) As String
         ' This function marks the hidden pages as selected in the tree.
         Dim d As Dictionary(Of String, Object)
         Dim HiddenArray() As String
@@ -250,7 +250,7 @@ Module _Contents
         Return Serializer.Serialize(d)
     End Function
 
-    Public Sub GetContentsJSON_SelectHidden_Children(ByRef NodeChildren, sPageIDArray() As String)
+    Public Sub GetContentsJSON_SelectHidden_Children(ByRef NodeChildren As Object, sPageIDArray() As String)
         For cx = NodeChildren.count - 1 To 0 Step -1
             '// First, check this item
             If Array.IndexOf(sPageIDArray, NodeChildren(cx)("key")) <> -1 Then
@@ -304,7 +304,7 @@ Module _Contents
         Return sJson
     End Function
 
-    Public Function GetStartFloorID(cn, sHashPageID As String, sGroupID As String) As String
+    Public Function GetStartFloorID(cn As Object, sHashPageID As String, sGroupID As String) As String
         ' This function returns the first available floor id which the user can see
         ' They can see the hashpageid if it is given and available, otherwise
         ' the first page that is not hidden
@@ -355,7 +355,7 @@ Module _Contents
     ''' current level, so the empty-string checks keep the parent levels from overwriting the first
     ''' key found.
     ''' </summary>
-    Public Sub GetStartFloorID_children(ByRef NodeChildren, ByRef sStartFloorID As String)
+    Public Sub GetStartFloorID_children(ByRef NodeChildren As Object, ByRef sStartFloorID As String)
         For cx = 0 To NodeChildren.count - 1
             ' Check the node
             If LCase(Left(NodeChildren(cx)("key"), 6)) = "floor_" And sStartFloorID = "" Then

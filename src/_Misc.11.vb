@@ -104,7 +104,7 @@ Partial Module _Misc
             If stringToEncrypt <> "" Then
                 Key = "QWEGJHGJHGUYTUJHGJHG786876876"
                 DES.Key = LegacyMD5Hash(Key)
-                DES.Mode = Security.Cryptography.CipherMode.ECB
+                DES.Mode = System.Security.Cryptography.CipherMode.ECB
                 Dim Buffer As [Byte]() = System.Text.ASCIIEncoding.ASCII.GetBytes(stringToEncrypt)
                 Results = Convert.ToBase64String(DES.CreateEncryptor().TransformFinalBlock(Buffer, 0, Buffer.Length))
             End If
@@ -120,7 +120,7 @@ Partial Module _Misc
 
                     Key = "QWEGJHGJHGUYTUJHGJHG786876876"
                     DES.Key = LegacyMD5Hash(Key)
-                    DES.Mode = Security.Cryptography.CipherMode.ECB
+                    DES.Mode = System.Security.Cryptography.CipherMode.ECB
                     Dim Buffer As Byte() = Convert.FromBase64String(encryptedString)
                     Results = System.Text.ASCIIEncoding.ASCII.GetString(DES.CreateDecryptor().TransformFinalBlock(Buffer, 0, Buffer.Length))
                 Catch ex As Exception
@@ -147,7 +147,7 @@ Partial Module _Misc
                 Try
                     Dim Key As String = "QWEGJHGJHGUYTUJHGJHG786876876726"
                     AES.Key = SHA256.ComputeHash(System.Text.ASCIIEncoding.ASCII.GetBytes(Key))
-                    AES.Mode = Security.Cryptography.CipherMode.ECB
+                    AES.Mode = System.Security.Cryptography.CipherMode.ECB
                     Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
                     Dim Buffer As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(stringToEncrypt)
                     Results = Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
@@ -172,7 +172,7 @@ Partial Module _Misc
                 Try
                     Dim Key As String = "QWEGJHGJHGUYTUJHGJHG786876876726"
                     AES.Key = SHA256.ComputeHash(System.Text.ASCIIEncoding.ASCII.GetBytes(Key))
-                    AES.Mode = Security.Cryptography.CipherMode.ECB
+                    AES.Mode = System.Security.Cryptography.CipherMode.ECB
                     Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateDecryptor
                     Dim Buffer As Byte() = Convert.FromBase64String(encryptedString)
                     Results = System.Text.ASCIIEncoding.ASCII.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))

@@ -57,7 +57,7 @@ Partial Module _Misc
                     Dim dRecur As Date
                     ' An empty or unparseable recurrence_start falls back to today. For example,
                     ' "2024-03-15" gives "2024-03-15 00:00:00" to "2024-03-15 23:59:00".
-                    If Date.TryParseExact(NormalizeDateOnlyString(sRecurStart), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dRecur) = False Then
+                    If Date.TryParseExact(NormalizeDateOnlyString(sRecurStart), "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dRecur) = False Then
                         dRecur = Today
                     End If
                     sStart = dRecur.ToString("yyyy-MM-dd") & " 00:00:00"
@@ -89,7 +89,7 @@ Partial Module _Misc
         'could already be correctly formatted
         Dim d As Date
         ' Strings already in yyyy-MM-dd form are returned unchanged.
-        If Date.TryParseExact(sDate, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) = True Then Return sDate
+        If Date.TryParseExact(sDate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, d) = True Then Return sDate
 
         'try to parse from other date format
         If Date.TryParse(sDate, d) = True Then Return d.ToString("yyyy-MM-dd")

@@ -146,7 +146,7 @@ Partial Module _Misc
     ''' Appends each page key to the comma-separated Hidden Pages list of every group except admin,
     ''' matched case-insensitively.
     ''' </summary>
-    Private Sub HidePagesForNonAdminGroups(ByVal cn, ByVal pageKeys As List(Of String))
+    Private Sub HidePagesForNonAdminGroups(ByVal cn As Object, ByVal pageKeys As List(Of String))
         ' Any error is discarded, and updates already executed remain.
         Try
             Dim cmGroups = cn.CreateCommand
@@ -245,7 +245,7 @@ Partial Module _Misc
         Return sDate
     End Function
 
-    Public Function IssueAuthToken(ByVal sProjectName As String, ByVal sUsername As String, ByVal cn) As String
+    Public Function IssueAuthToken(ByVal sProjectName As String, ByVal sUsername As String, ByVal cn As Object) As String
         ' 32 random bytes become a 64-character lowercase hex token.
         Dim oBytes(31) As Byte
         Dim oRNG As New System.Security.Cryptography.RNGCryptoServiceProvider

@@ -97,7 +97,7 @@ Partial Module _Misc
                 Dim imageSize As Integer = 200
                 ' Render takes DPI here, not pixels. Page 0 at 200 DPI makes an 8.5 inch wide page
                 ' 1700 px wide.
-                Using img As Image = document.Render(0, imageSize, imageSize, True)
+                Using img As System.Drawing.Image = document.Render(0, imageSize, imageSize, True)
                     img.Save(sPngPath, System.Drawing.Imaging.ImageFormat.Png)
                 End Using
 

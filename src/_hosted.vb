@@ -28,7 +28,7 @@ Module _Hosted
         Return totalSize
     End Function
 
-    Public Function IssueHostedToken(sAccountID As String, cn_Application) As String
+    Public Function IssueHostedToken(sAccountID As String, cn_Application As Object) As String
         'Generate arbitrary token for hosted app, PER DEVICE
         'The only way to create a new token is to log in with an account name and password
         'The token is saved as a cookie, and will work until the cookie is deleted or the _account row is deleted
@@ -49,7 +49,7 @@ Module _Hosted
         Return sToken
     End Function
 
-    Public Function ValidateHostedToken(sEmail As String, sToken As String, cn_Application) As String
+    Public Function ValidateHostedToken(sEmail As String, sToken As String, cn_Application As Object) As String
         'Checks the hosted token, and deviceinfo
         'If OK, returns account id
         'OK if valid, doesn'T need to bind to device
@@ -70,7 +70,7 @@ Module _Hosted
         Return sAccountID
     End Function
 
-    Public Function ValidateHostedAccountName(sEmail As String, sPassword As String, cn_Application) As String
+    Public Function ValidateHostedAccountName(sEmail As String, sPassword As String, cn_Application As Object) As String
         'returns id if account/password combination is valid, otherwise ""
         Dim sAccountID As String = ""
         Dim sql As String, cm As Object, reader As Object
@@ -118,7 +118,7 @@ Module _Hosted
 
         Return sAccountID
     End Function
-    Public Function ValidateHostedAccountInfo(sAccountID As String, sAccountName As String, bNewRecord As Boolean, cn_Application) As String
+    Public Function ValidateHostedAccountInfo(sAccountID As String, sAccountName As String, bNewRecord As Boolean, cn_Application As Object) As String
         'returns an error message if the account name is blank or already used, otherwise ""
         If Trim(sAccountName) = "" Then Return "Error: Account name cannot be blank."
         Dim sql As String, cm As Object, reader As Object

@@ -211,7 +211,7 @@ Partial Public Class DetailForm
         Dim dtStart As Date
         ' Only the first 10 characters are parsed, so a value carrying a time part after the date
         ' is still accepted.
-        If Not Date.TryParseExact(sDate.Substring(0, Math.Min(10, sDate.Length)), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtStart) Then
+        If Not Date.TryParseExact(sDate.Substring(0, Math.Min(10, sDate.Length)), "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dtStart) Then
             Response.Clear()
             Response.Write("Error: Invalid date format")
             Response.End()
@@ -219,7 +219,7 @@ Partial Public Class DetailForm
         End If
         Dim dtEnd As Date = dtStart
         If Trim(sEndDate) <> "" AndAlso sEndDate <> sDate Then
-            If Not Date.TryParseExact(sEndDate.Substring(0, Math.Min(10, sEndDate.Length)), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtEnd) Then
+            If Not Date.TryParseExact(sEndDate.Substring(0, Math.Min(10, sEndDate.Length)), "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dtEnd) Then
                 Response.Clear()
                 Response.Write("Error: Invalid end-date format")
                 Response.End()

@@ -1,0 +1,1 @@
+<%@ Application Inherits="ObbeLia.Global_asax" %>
