@@ -135,7 +135,7 @@ Public Class PageProperties
         'blank
         s = s & "<option></option>"
 
-        di = New IO.DirectoryInfo(sRootPath & "_engine\Themes\")
+        di = New IO.DirectoryInfo(sRootPath & "_engine\themes\")
         For Each fi In di.GetFiles("*.css")
 
             fname = LCase(Path.GetFileNameWithoutExtension(fi.Name))

@@ -24,7 +24,7 @@ Public Class Tools_Reports
             For Each Filer As System.IO.FileInfo In ReportFiles
                 If Filer.Extension = ".aspx" Or Filer.Extension = ".rpt" Then
                     sReportName = Filer.Name.Substring(0, Filer.Name.LastIndexOf("."))
-                    sDirectoryName = Filer.Directory.FullName.Substring(Filer.Directory.FullName.IndexOf("_engine\" & sAction) + Len(sAction) + 8)
+                    sDirectoryName = Filer.Directory.FullName.Replace("/", "\").Substring(Filer.Directory.FullName.Replace("/", "\").IndexOf("_engine\" & sAction) + Len(sAction) + 8)
                     If Left(sDirectoryName, 1) = "\" Then sDirectoryName = Right(sDirectoryName, Len(sDirectoryName) - 1)
                     If sDirectoryName <> sOldDirectory Then
                         sOldDirectory = sDirectoryName
@@ -32,7 +32,7 @@ Public Class Tools_Reports
                         sHTML &= "<div class=""SystemReportCategory"" style='padding-left:" & 15 * iIndent & "px;'>" & Filer.Directory.Name & "</div>"
                     End If
 
-                    sFullName = Filer.FullName.Substring(Filer.FullName.IndexOf("_engine\") + 8)
+                    sFullName = Filer.FullName.Replace("/", "\").Substring(Filer.FullName.Replace("/", "\").IndexOf("_engine\") + 8)
                     sFullName = sFullName.Replace("\", "~")
                     sHTML &= "<div class=""SystemReportLink"" style='padding-left:" & 15 * iIndent & "px;' onclick=""sethash('report_" & sFullName & "')"">" & sReportName & "</div>"
                 End If

@@ -160,7 +160,7 @@ Public Class Tools_SQLServerSettings
         Dim sqlpassword As String = Request.Form("password")
         sqlpassword = Crypto.EncryptSQL(sqlpassword)
         If File.Exists(sRootPath & sProjectName & "\data\sqlserver.txt") Then File.Delete(sRootPath & sProjectName & "\data\sqlserver.txt")
-        Dim objWriter As New StreamWriter(sRootPath & sProjectName & "\data\SQLServer.txt")
+        Dim objWriter As New StreamWriter(sRootPath & sProjectName & "\data\sqlserver.txt")
         objWriter.WriteLine(sqlserver)
         objWriter.WriteLine(sqldatabase)
         objWriter.WriteLine(windowsauth)
@@ -214,7 +214,7 @@ Public Class Tools_SQLServerSettings
             End If
             sqlpassword = Crypto.EncryptSQL(sqlpassword)
 
-            Dim objWriter As New StreamWriter(sRootPath & sProjectName & "\data\SQLServer.txt")
+            Dim objWriter As New StreamWriter(sRootPath & sProjectName & "\data\sqlserver.txt")
             objWriter.WriteLine(sqlserver)
             objWriter.WriteLine(sqldatabase)
             objWriter.WriteLine(windowsauth)

@@ -355,7 +355,7 @@ Public Class Tools_Theme
         Next
 
         'get system \theme\ themes
-        Dim di2 As New IO.DirectoryInfo(sroot & "_engine\Themes\")
+        Dim di2 As New IO.DirectoryInfo(sroot & "_engine\themes\")
         Dim z2 As IO.FileInfo() = di2.GetFiles("*.css")
         For i = 0 To z2.Length - 1
             sTheme = IO.Path.GetFileNameWithoutExtension(z2(i).Name)

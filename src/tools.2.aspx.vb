@@ -684,7 +684,7 @@ Partial Public Class Tools_Settings
         If _Misc.GetLockMsg(sRoot, sProjectname) <> "" Then Return
 
         _Misc.opendb(cn, sRoot, sProjectname)
-        DeleteLogProperty("ActivityLogEvents", cn)
+        DeleteLogProperty("activitylogevents", cn)
         SaveLogProperty("activitylogevents", sEvents, cn)
         _Misc.GetProjectSettings(sProjectname, cn, Session)
         cn.Close()
