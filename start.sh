@@ -16,6 +16,10 @@ if [ "${1:-}" = stop ]; then stop; exit 0; fi
 stop
 mkdir -p "$RUN"
 dotnet build src/ObbeLia.vbproj -nologo -v q
+if [ ! -f src/machineKey.config ]; then
+  printf '<machineKey validationKey="%s" decryptionKey="%s" validation="HMACSHA256" decryption="AES" />\n' \
+    "$(head -c 64 /dev/urandom | od -An -tx1 | tr -d ' \n')" "$(head -c 32 /dev/urandom | od -An -tx1 | tr -d ' \n')" > src/machineKey.config
+fi
 cat > "$RUN/nginx.conf" <<CONF
 daemon on; pid $RUN/nginx.pid; error_log $RUN/nginx.log;
 events {}
@@ -29,6 +33,7 @@ MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$ROOT/" /socket=tcp:1
 echo $! > "$RUN/fcgi.pid"
 nginx -c "$RUN/nginx.conf"
 for i in $(seq 1 60); do
-  curl -s -o /dev/null -m 120 "http://127.0.0.1:$PORT/_engine/default.aspx" && break; sleep 1
+  code=$(curl -s -o /dev/null -w '%{http_code}' -m 120 "http://127.0.0.1:$PORT/_engine/Tools_About.aspx" || true)
+  [ "$code" != 502 ] && [ "$code" != 000 ] && break; sleep 1
 done
 echo "ObbeLia is served on http://127.0.0.1:$PORT/_engine/default.aspx"

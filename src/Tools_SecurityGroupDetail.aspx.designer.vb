@@ -70,7 +70,7 @@ Partial Public Class Tools_SecurityGroupDetail
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents txtBookingMaxAdvanceDays As Global.System.Web.UI.HtmlControls.HtmlInputGenericControl
+    Protected WithEvents txtBookingMaxAdvanceDays As Global.System.Web.UI.HtmlControls.HtmlInputText
 
     '''<summary>
     '''txtBookingMaxActive control.
@@ -79,7 +79,7 @@ Partial Public Class Tools_SecurityGroupDetail
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents txtBookingMaxActive As Global.System.Web.UI.HtmlControls.HtmlInputGenericControl
+    Protected WithEvents txtBookingMaxActive As Global.System.Web.UI.HtmlControls.HtmlInputText
 
     '''<summary>
     '''divSyncProtection control.

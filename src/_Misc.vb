@@ -303,10 +303,10 @@ Partial Module _Misc
 	''' </summary>
 	Public Function GetRoot_FromEngine(request As HttpRequest) As String
 		'Get the root folder
-		Dim sRoot As String = request.PhysicalPath.Substring(0, request.PhysicalPath.LastIndexOf("\") + 1)
+		Dim sRoot As String = request.PhysicalPath.Substring(0, request.PhysicalPath.LastIndexOfAny("\/".ToCharArray) + 1)
 
 		'If this is coming from Admin_Reports, shorten it by 14 characters.
-		If UCase(Right(sRoot, 14)) = "ADMIN REPORTS\" Then sRoot = Left(sRoot, Len(sRoot) - 14)
+		If UCase(Right(sRoot, 14)) = "ADMIN REPORTS\" Or UCase(Right(sRoot, 14)) = "ADMIN REPORTS/" Then sRoot = Left(sRoot, Len(sRoot) - 14)
 
 		'Get rid of the _engine\
 		Return Left(sRoot, Len(sRoot) - Len("_engine\"))
@@ -318,9 +318,9 @@ Partial Module _Misc
 	Public Function GetRoot_FromProject(request As HttpRequest) As String
 		'Get the root folder
 		Dim sRoot As String = request.PhysicalPath
-		If InStr(sRoot, "\api\", CompareMethod.Text) > 0 Then sRoot = sRoot.Substring(0, sRoot.LastIndexOf("\api") + 1)
-		Dim sPath As String = sRoot.Substring(0, sRoot.LastIndexOf("\"))
-		Return sPath.Substring(0, sPath.LastIndexOf("\") + 1)
+		If InStr(sRoot.Replace("/", "\"), "\api\", CompareMethod.Text) > 0 Then sRoot = sRoot.Substring(0, sRoot.Replace("/", "\").LastIndexOf("\api") + 1)
+		Dim sPath As String = sRoot.Substring(0, sRoot.LastIndexOfAny("\/".ToCharArray))
+		Return sPath.Substring(0, sPath.LastIndexOfAny("\/".ToCharArray) + 1)
 	End Function
 
 	''' <summary>
@@ -328,8 +328,8 @@ Partial Module _Misc
 	''' </summary>
 	Public Function GetProjectName(request As HttpRequest) As String
 		'Get the root folder
-		Dim sPath As String = request.PhysicalPath.Substring(0, request.PhysicalPath.LastIndexOf("\"))
-		Return sPath.Substring(sPath.LastIndexOf("\") + 1)
+		Dim sPath As String = request.PhysicalPath.Substring(0, request.PhysicalPath.LastIndexOfAny("\/".ToCharArray))
+		Return sPath.Substring(sPath.LastIndexOfAny("\/".ToCharArray) + 1)
 	End Function
 
 	''' <summary>

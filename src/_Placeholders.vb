@@ -120,38 +120,3 @@ Public Class SyncScheduler
         Throw New NotImplementedException()
     End Sub
 End Class
-Partial Module _Misc
-    Public Const MERGED_MYBOOKINGS_SQL As String = ""
-    Public Const MERGED_ALLBOOKINGS_SQL As String = ""
-    Public Const MERGED_PASTBOOKINGS_SQL As String = ""
-    Public Sub opendb(ByRef cn As Object, sRootPath As String, sProjectName As String)
-        Throw New NotImplementedException()
-    End Sub
-    Public Sub GetSQLSettings(sRootPath As String, sProjectName As String, ByRef sServer As String, ByRef sDatabase As String, ByRef sUsername As String, ByRef sPassword As String, ByRef sTrusted As String)
-        Throw New NotImplementedException()
-    End Sub
-    Public Function OpenAppDb(sRootPath As String) As System.Data.SQLite.SQLiteConnection
-        Throw New NotImplementedException()
-    End Function
-    Public Function SessionOK(sRootPath As String, sProjectName As String, page As Page) As Boolean
-        Throw New NotImplementedException()
-    End Function
-    Public Sub ReloadSession(sRootPath As String, sProjectName As String, page As Page)
-        Throw New NotImplementedException()
-    End Sub
-    Public Function GetProductVersionCached() As String
-        Throw New NotImplementedException()
-    End Function
-    Public Sub CreateNotification(sProjectName As String, cn As Object, session As HttpSessionState, sEmpID As String, sEventType As String, sTitle As String, sMessage As String, sLinkEntity As String, sLinkID As String)
-        Throw New NotImplementedException()
-    End Sub
-    Public Sub EnsureNotificationsTable(cn As Object)
-        Throw New NotImplementedException()
-    End Sub
-End Module
-Public Class aa(Of T)
-    Public value As T
-    Public Sub New(v As T)
-        value = v
-    End Sub
-End Class

@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" Inherits="ObbeLia.default_project_redirect" %>
