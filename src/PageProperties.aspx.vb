@@ -470,6 +470,7 @@ Public Class PageProperties
                 sFloorURLOld = "" & r1.Item("floorurl")
 
             End If
+            r1.Close()
 
             'if the old floor url dimensions are different from the current
             'clear them
@@ -512,7 +513,6 @@ Public Class PageProperties
         Dim cmd As Object
         Dim sPageName As String = Request.Form("pagename")
 
-        sPageName = Replace(sPageName, "'", "''")
         Dim sMapType As String = Request.Form("maptype")
         Dim sMapZoom As String = Request.Form("mapzoom")
         Dim sMapLatLng As String = Request.Form("maplatlng")

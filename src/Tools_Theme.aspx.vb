@@ -212,6 +212,7 @@ Public Class Tools_Theme
             Next
 
         End If
+        rs.Close()
 
         Return html
 

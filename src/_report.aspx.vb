@@ -72,6 +72,7 @@ Public Class Report
                 sReportStyles = "" & oDR.Item("styles")
                 sReportName = "" & oDR.Item("name")
             End If
+            oDR.Close()
 
         End If
 
