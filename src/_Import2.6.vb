@@ -13,7 +13,7 @@ Partial Module _Import2
     ''' Returns a result list or an error array. When GetLockMsg reports a lock, nothing is done and
     ''' the function returns Nothing.
     ''' </summary>
-    Public Function API_Sync(sProjectName As String, sTable As String, sIDField As String, sLabel As String, request As System.Web.HttpRequest, Optional bPreview As Boolean = False)
+    Public Function API_Sync(sProjectName As String, sTable As String, sIDField As String, sLabel As String, request As System.Web.HttpRequest, Optional bPreview As Boolean = False, Optional sRootPath As String = "")
         Dim sRoot As String
         Dim sPostData As String
         Dim dBResult As Object
@@ -48,7 +48,8 @@ Partial Module _Import2
         Dim lockAcquiredForThisSync As Boolean = False
         Dim b_import_TOMAP As Boolean
 
-        sRoot = GetRoot_FromProject(request)
+        ' SyncScheduler.RunSync passes the root: its request has no physical path.
+        sRoot = If(sRootPath <> "", sRootPath, GetRoot_FromProject(request))
 
         'Exit sync if project is locked
         If GetLockMsg(sRoot, sProjectName) = "" Then
