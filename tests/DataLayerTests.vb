@@ -1,0 +1,55 @@
+' Issue 2: the data layer every page stands on (opendb, OpenAppDb, SessionOK, ReloadSession).
+Imports System.IO
+
+Public Class DataLayerTests
+
+    ' A project folder copied from the template, as addproject makes it.
+    Private Shared Function CopyTemplate() As String
+        Dim sName = Site.UniqueName("dl")
+        Dim sTo = Path.Combine(Site.Root, sName)
+        For Each f In Directory.GetFiles(Path.Combine(Site.Root, "template_project"), "*", SearchOption.AllDirectories)
+            Dim sTarget = sTo & f.Substring(Path.Combine(Site.Root, "template_project").Length)
+            Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
+            File.Copy(f, sTarget)
+        Next
+        Return sName
+    End Function
+
+    <Fact>
+    Public Sub AboutAnswersThroughARebuiltSession()
+        Dim sProject = CopyTemplate()
+        Dim s = New Site().Post("_engine/Tools_About.aspx", "projectname", sProject)
+        Assert.Contains(">ObbeLia<", s)
+        Assert.Matches("spanAbout_Version"">\d+\.\d+\.\d+", s)
+        ' No such project: the page writes nothing.
+        Assert.DoesNotContain(">ObbeLia<", New Site().Post("_engine/Tools_About.aspx", "projectname", "nosuchproject"))
+    End Sub
+
+    <Fact>
+    Public Sub RestrictedProjectIsNotOpenToThePublic()
+        Dim sProject = CopyTemplate()
+        Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Site.Root, sProject, "data", "project.db"))
+            cn.Open()
+            Dim cmd = cn.CreateCommand()
+            cmd.CommandText = "UPDATE [_Properties] SET [value] = 'true' WHERE [property] = 'restricted'"
+            cmd.ExecuteNonQuery()
+        End Using
+        Assert.DoesNotContain(">ObbeLia<", New Site().Post("_engine/Tools_About.aspx", "projectname", sProject))
+    End Sub
+
+    <Fact>
+    Public Sub OpendbPicksTheDatabaseByTheMarkerFile()
+        Dim sProject = CopyTemplate()
+        Dim sRoot = Site.Root & Path.DirectorySeparatorChar
+        Dim cn As Object = Nothing
+        ObbeLia._Misc.opendb(cn, sRoot, sProject)
+        Assert.IsType(Of System.Data.SQLite.SQLiteConnection)(cn)
+        Assert.True(ObbeLia._Misc.TableExists("_Employees", cn))
+        cn.Close()
+        ' With data\sqlserver.txt the project is on SQL Server; none listens here, so opening fails.
+        File.WriteAllLines(Path.Combine(Site.Root, sProject, "data", "sqlserver.txt"), {"127.0.0.1,1", "obbelia", "false", "sa", ""})
+        Assert.Throws(Of System.Data.SqlClient.SqlException)(Sub() ObbeLia._Misc.opendb(cn, sRoot, sProject))
+        Assert.IsType(Of System.Data.SqlClient.SqlConnection)(cn)
+    End Sub
+
+End Class
