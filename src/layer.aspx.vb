@@ -11,7 +11,7 @@ Public Class Layer
     Protected WithEvents chkApplied As Global.System.Web.UI.HtmlControls.HtmlInputCheckBox
     Protected WithEvents btnDeleteLayer As Global.System.Web.UI.HtmlControls.HtmlButton
     Protected WithEvents divLayerOpacity As Global.System.Web.UI.HtmlControls.HtmlGenericControl
-    Protected WithEvents rngOpacity As Global.System.Web.UI.HtmlControls.HtmlInputGenericControl
+    Protected WithEvents rngOpacity As Global.System.Web.UI.HtmlControls.HtmlInputText
     Protected WithEvents lblOpacityValue As Global.System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents divLayerScope As Global.System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents radScopeGlobal As Global.System.Web.UI.HtmlControls.HtmlInputRadioButton
@@ -47,6 +47,7 @@ Public Class Layer
         Dim layername As String, checkwhere As String
         Dim cn As Object
         Dim rstLayer As Object, cmdLayer As Object
+        rngOpacity.Attributes("type") = "range" ' Mono's parser takes only type="text" for this server input
 
         If mode = "new" Then
 
