@@ -109,7 +109,7 @@ Public Class Annotation
         Using ms As New System.IO.MemoryStream(bytes)
             Dim i As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
             Dim filePath = root & projectname & "\images\layer_" & flayerid & "_" & floorid & ".png"
-            i.Save(filePath, System.Drawing.Imaging.ImageFormat.Png)
+            i.Save(filePath.Replace("\"c, System.IO.Path.DirectorySeparatorChar), System.Drawing.Imaging.ImageFormat.Png) ' libgdiplus opens the path itself, without MONO_IOMAP
             ms.Close()
         End Using
 
