@@ -35,8 +35,8 @@ Public Class RecordTests
     Private Function Save(oSite As Site, sType As String, sMode As String, sID As String, ParamArray nv() As String) As String
         Dim n As New List(Of String), v As New List(Of String), t As New List(Of String)
         For i = 0 To nv.Length - 2 Step 2
-            n.Add("""" & HttpUtility.JavaScriptStringEncode(nv(i)) & """")
-            v.Add("""" & HttpUtility.JavaScriptStringEncode(nv(i + 1)) & """")
+            n.Add("""" & System.Web.HttpUtility.JavaScriptStringEncode(nv(i)) & """")
+            v.Add("""" & System.Web.HttpUtility.JavaScriptStringEncode(nv(i + 1)) & """")
             t.Add(If(nv(i).EndsWith("time"), """date""", """text"""))
         Next
         Dim sJson = "{""fieldname"":[" & String.Join(",", n) & "],""fieldvalue"":[" & String.Join(",", v) & "],""fieldtype"":[" & String.Join(",", t) & "]}"
