@@ -64,7 +64,7 @@ Partial Module _Misc
     ''' when they are missing.
     ''' </summary>
     Public Function OpenAppDb(sRootPath As String) As SQLiteConnection
-        Dim cn As New SQLiteConnection("Data Source=" & NativePath(sRootPath & "_engine\application.db") & ";Version=3;")
+        Dim cn As New SQLiteConnection("Data Source=" & NativePath(sRootPath & "_engine\application.db") & ";Version=3;Pooling=True;")
         cn.Open()
         Dim cmd = cn.CreateCommand
         cmd.CommandText = "CREATE TABLE IF NOT EXISTS [_ApplicationProperties] ([name] TEXT, [value] TEXT);" &
