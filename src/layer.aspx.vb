@@ -47,6 +47,7 @@ Public Class Layer
         Dim layername As String, checkwhere As String
         Dim cn As Object
         Dim rstLayer As Object, cmdLayer As Object
+        rngOpacity.Attributes("type") = "range" ' Mono's parser takes only type="text" for this server input
 
         If mode = "new" Then
 
