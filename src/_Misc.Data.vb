@@ -99,7 +99,8 @@ Partial Module _Misc
     ''' <summary>
     ''' Fills the session for a project: application variables and edition, project settings,
     ''' the user (public when nobody has signed in), permissions, booking rules and CSRF token.
-    ''' The schema migrations run here too, on every project start.
+    ''' The schema migrations run here too, on every project start, and Teams presence tracking
+    ''' starts when the project turns it on.
     ''' </summary>
     Public Sub ReloadSession(sRootPath As String, sProjectName As String, page As Page)
         Dim session = page.Session
@@ -115,6 +116,7 @@ Partial Module _Misc
         Try
             RunProjectMigrations(cn)
             GetProjectSettings(sProjectName, cn, session)
+            If LCase("" & session(sProjectName & "_Settings").teamspresence) = "true" Then _Presence.InitializePresence(sProjectName, sRootPath)
             If "" & session(sProjectName & "_username") = "" Then
                 _Startup.ValidLogin(sProjectName, "", "", "", "", page, cn)
             End If

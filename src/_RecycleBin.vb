@@ -68,7 +68,7 @@ Module _RecycleBin
                     Dim rec = SnapshotRecord(cn, "_Assets", "asset_id", sEntityId)
                     If rec Is Nothing Then Exit Sub
                     snapshot("record") = rec
-                    sEntityName = GetDictValue(rec, "assetname") & ""
+                    sEntityName = GetDictValue(rec, "name") & ""
                     If sEntityName = "" Then sEntityName = GetDictValue(rec, "asset_id") & ""
                     ' Mark asset image
                     RenameFileToRecycled(sRootPath & sProjectName & "\images\asset" & sEntityId & ".png", imageFiles)
