@@ -72,7 +72,7 @@ Partial Public Class _default
         Dim sProject As String = Request.Form("projectname")
 
         If Trim(sProject) <> "" Then
-            If IsProjectFolderName(sProject) AndAlso IO.Directory.Exists(sRootPath & sProject) AndAlso (IO.File.Exists(sRootPath & sProject & "\data\project.sdf") Or IO.File.Exists(sRootPath & sProject & "\data\project.db") Or IO.File.Exists(sRootPath & sProject & "\data\SQLServer.txt")) Then
+            If IsProjectFolderName(sProject) AndAlso IO.Directory.Exists(sRootPath & sProject) AndAlso (IO.File.Exists(sRootPath & sProject & "\data\project.sdf") Or IO.File.Exists(sRootPath & sProject & "\data\project.db") Or IO.File.Exists(sRootPath & sProject & "\data\sqlserver.txt")) Then
                 ' the folder exists and it's a project folder
                 Try
                     SQLiteConnection.ClearAllPools()

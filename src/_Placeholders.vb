@@ -32,38 +32,6 @@ Partial Public Class AjaxAction
         Throw New NotImplementedException()
     End Sub
 End Class
-Partial Public Class _default
-    Sub ShowSignInForm(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub ShowHostedAccounts(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub RecordHostedEdition(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub SaveHostedAccountDetails(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub DeleteHostedAccount(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub HostedForgotPassword(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub ResetHostedAccountPassword(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub SaveForgotPassword(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub ApplyHostedFilters(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-    Sub LoadSmtpConfig(ParamArray a() As Object)
-        Throw New NotImplementedException()
-    End Sub
-End Class
 Public Module _API
     Function ValidateAPI(ParamArray a() As Object) As Object
         Throw New NotImplementedException()

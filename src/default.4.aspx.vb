@@ -217,7 +217,7 @@ Partial Public Class _default
             Dim file As System.IO.StreamWriter
             ' sRootPath must end with a path separator, because the folder names are joined
             ' straight onto it. False overwrites any existing marker file.
-            file = New System.IO.StreamWriter(sRootPath & sProjectName & "\data\obbelia5.txt", False, System.Text.Encoding.UTF8)
+            file = New System.IO.StreamWriter(sRootPath & sProjectName & "\data\Obbelia5.txt", False, System.Text.Encoding.UTF8)
             file.WriteLine("Create a Obbelia project.")
             file.Close()
 

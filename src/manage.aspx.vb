@@ -434,7 +434,7 @@ Partial Public Class _default
         Dim sProjectName As String = Request.Form("projectname")
 
         Dim ndb As Object = Nothing
-        Dim TemplateName As String = "template_Project"
+        Dim TemplateName As String = "template_project"
         Try
             opendb(ndb, sRoot, sProjectName)
             Message = Message & UpgradeLayersTable(ndb)
