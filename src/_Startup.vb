@@ -703,6 +703,7 @@ Skip_This:
             gread.Close()
             cmd.Dispose()
         Else
+            gread.Close()
             Return "active (no account)"
         End If
 

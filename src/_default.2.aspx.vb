@@ -140,7 +140,7 @@ Partial Public Class _default
             Exit Sub
         End If
 
-        If DateTime.Now >= lockoutUntil Then
+        If lockoutUntil <> DateTime.MinValue AndAlso DateTime.Now >= lockoutUntil Then
             failedAttempts = 0
             Session("HostedLoginFailCount") = 0
             Session("HostedLoginLockout") = Nothing

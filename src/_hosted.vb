@@ -133,6 +133,7 @@ Module _Hosted
         cm.Parameters.AddWithValue("@accountname", sAccountName)
         reader = cm.ExecuteReader()
         If reader.Read = True Then
+            reader.Close()
             Return "Error: Account name '" & sAccountName & "' already exists."
         End If
         reader.Close()

@@ -23,7 +23,7 @@ Partial Public Class _default
             Response.End()
             Exit Sub
         End If
-        If DateTime.Now >= lockoutUntil Then
+        If lockoutUntil <> DateTime.MinValue AndAlso DateTime.Now >= lockoutUntil Then
             failCount = 0
             Session("ManagePasswordFailCount") = 0
             Session("ManagePasswordLockout") = Nothing
@@ -200,7 +200,7 @@ Partial Public Class _default
             Response.End()
             Exit Sub
         End If
-        If DateTime.Now >= lockoutUntil Then
+        If lockoutUntil <> DateTime.MinValue AndAlso DateTime.Now >= lockoutUntil Then
             failCount = 0
             Session("ManagePasswordFailCount") = 0
             Session("ManagePasswordLockout") = Nothing

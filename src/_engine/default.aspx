@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" Inherits="ObbeLia._default" %>
+<%@ Page AutoEventWireup="false" EnableViewState="false" Inherits="ObbeLia._default" %>
 <!DOCTYPE html>
 <html>
 <head>
