@@ -29,7 +29,7 @@ Partial Public Class _default
         'fine. we got here. save the key
         Cn_Application = _Misc.OpenAppDb(sRootPath)
 
-        SQL = "DELETE from [_ApplicationProperties] where [name] = 'key'"
+        SQL = "DELETE from [_ApplicationProperties] where [name] = 'Key'"
         Dim cmdDelete = Cn_Application.CreateCommand
         cmdDelete.CommandText = SQL
         cmdDelete.ExecuteNonQuery()

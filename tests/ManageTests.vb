@@ -257,6 +257,16 @@ Public Class HostedTests
     End Sub
 
     <Fact>
+    Public Sub SignUpMailGoesThroughTheHostedSmtpSettings()
+        AppDb.Scalar("INSERT INTO [_ApplicationProperties] ([name],[value]) VALUES ('HostedSMTPServer','127.0.0.1'), ('HostedSMTPPort','1')")
+        Try
+            Assert.Contains("Confirm that the server name, username, password and port are correct.", New Site().Post(Manage, "action", "createhostedaccount", "fullname", "Bo", "company", "Acme", "email", Site.UniqueName("u") & "@example.com", "password", "pw-1234"))
+        Finally
+            AppDb.Scalar("DELETE FROM [_ApplicationProperties] WHERE [name] IN ('HostedSMTPServer','HostedSMTPPort')")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SignInAndOut()
         Dim sEmail = SignUp(New Site())
         Dim s As New Site()
