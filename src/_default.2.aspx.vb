@@ -29,7 +29,7 @@ Partial Public Class _default
         'fine. we got here. save the key
         Cn_Application = _Misc.OpenAppDb(sRootPath)
 
-        SQL = "DELETE from [_ApplicationProperties] where [name] = 'key'"
+        SQL = "DELETE from [_ApplicationProperties] where [name] = 'Key'"
         Dim cmdDelete = Cn_Application.CreateCommand
         cmdDelete.CommandText = SQL
         cmdDelete.ExecuteNonQuery()
@@ -140,7 +140,7 @@ Partial Public Class _default
             Exit Sub
         End If
 
-        If DateTime.Now >= lockoutUntil Then
+        If lockoutUntil <> DateTime.MinValue AndAlso DateTime.Now >= lockoutUntil Then
             failedAttempts = 0
             Session("HostedLoginFailCount") = 0
             Session("HostedLoginLockout") = Nothing
