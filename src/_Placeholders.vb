@@ -32,6 +32,3 @@ Partial Public Class AjaxAction
         Throw New NotImplementedException()
     End Sub
 End Class
-        Throw New NotImplementedException()
-    End Sub
-End Class
