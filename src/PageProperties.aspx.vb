@@ -470,7 +470,6 @@ Public Class PageProperties
                 sFloorURLOld = "" & r1.Item("floorurl")
 
             End If
-            r1.Close()
 
             'if the old floor url dimensions are different from the current
             'clear them

@@ -212,7 +212,6 @@ Public Class Tools_Theme
             Next
 
         End If
-        rs.Close()
 
         Return html
 

@@ -72,7 +72,6 @@ Public Class Report
                 sReportStyles = "" & oDR.Item("styles")
                 sReportName = "" & oDR.Item("name")
             End If
-            oDR.Close()
 
         End If
 

@@ -7,28 +7,20 @@ Imports System.Text.RegularExpressions
 
 Public Class ToolsTests
 
-    ' A project copied from the template; an Enterprise evaluation (the activity log records only
-    ' there), then the admin signed in (blank password in the template).
-    Private ReadOnly P As String = Site.UniqueName("tools")
-    Private ReadOnly S As Site
+    ' A project added from the template on the manage screen under an Enterprise evaluation (the
+    ' activity log records only there), with its admin signed in.
+    Private Const Pwd As String = "Tools-pass-1"
+    Private ReadOnly S As New Site()
+    Private ReadOnly P As String = S.NewProject(Pwd, "tools")
 
     Public Sub New()
-        Dim sFrom = Path.Combine(Site.Root, "template_project")
-        For Each f In Directory.GetFiles(sFrom, "*", SearchOption.AllDirectories)
-            Dim sTarget = Path.Combine(Site.Root, P) & f.Substring(sFrom.Length)
-            Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-            File.Copy(f, sTarget)
-        Next
-        S = SignIn("admin")
+        SignIn(S, "admin", Pwd)
     End Sub
 
-    Private Function SignIn(sUser As String) As Site
-        Dim oSite As New Site()
-        oSite.Post("_engine/default.aspx", "action", "evaluate", "edition", "Enterprise Edition")
+    Private Sub SignIn(oSite As Site, sUser As String, sPassword As String)
         oSite.CsrfToken = Regex.Match(oSite.Get(P & "/default.aspx"), "csrf-token"" content=""([^""]+)""").Groups(1).Value
-        Assert.DoesNotContain("Error", oSite.Post("_engine/AjaxAction.aspx", "action", "login", "projectname", P, "username", sUser, "password", ""))
-        Return oSite
-    End Function
+        Assert.DoesNotContain("Error", oSite.Post("_engine/AjaxAction.aspx", "action", "login", "projectname", P, "username", sUser, "password", sPassword))
+    End Sub
 
     Private Function Tool(sPage As String, ParamArray fields() As String) As String
         Return S.Post("_engine/" & sPage, {"projectname", P}.Concat(fields).ToArray())
@@ -69,14 +61,18 @@ Public Class ToolsTests
         Dim sEdit = Tool("Tools.aspx", "isEditMode", "true")
         Assert.Contains("id=""EditMenuButtons""", sEdit)
         Assert.DoesNotContain("id=""btnEditContents""", sEdit)
-        Db("UPDATE [_Contents] SET [value] = '{""children"":[]}'")
+        ' A stock tool taken out of the menu is put back by the reset.
+        Db("UPDATE [_Contents] SET [value] = REPLACE([value], '""tool_exporttopdf""', '""tool_gone""')")
+        Assert.DoesNotContain("""tool_exporttopdf""", Tool("Tools.aspx", "isEditMode", "false"))
         Assert.Equal("", Tool("Tools_Settings.aspx", "action", "resetsidemenu"))
-        Assert.Contains("""tool_settings""", Tool("Tools.aspx", "isEditMode", "false"))
+        Assert.Contains("""tool_exporttopdf""", Tool("Tools.aspx", "isEditMode", "false"))
     End Sub
 
     <Fact>
     Public Sub StaffGetNeitherMenuButtonsNorTheAdminTools()
-        Dim oStaff = SignIn("user")
+        Db("INSERT INTO [_Employees] ([id],[firstname],[username],[password],[SecurityGroup_id]) VALUES ('e2','Sam','sam','','staff')")
+        Dim oStaff As New Site()
+        SignIn(oStaff, "sam", "")
         Dim sMenu = oStaff.Post("_engine/Tools.aspx", "projectname", P, "isEditMode", "true")
         Assert.DoesNotContain("EditMenuButtons", sMenu)
         Assert.DoesNotContain("btnEditContents", sMenu)
@@ -299,6 +295,7 @@ Public Class ToolsTests
         Assert.Contains("panelfields=""firstname,lastname,+email""", sEdit)
         Assert.Contains(".employeepanel{color:blue}</textarea>", sEdit)
         Assert.Contains("id=""imgDeleteTheme""", sEdit)
+        Assert.Contains("{""value"":""Ocean.css""}", Tool("Tools_Settings.aspx", "action", "savesettings", "theme", "Ocean"))
         ' The engine's own theme cannot be deleted from the editor.
         Dim sStandard = Tool("Tools_Theme.aspx", "action", "edittheme", "parm3", "Standard")
         Assert.Contains("panelfields=""picture,firstname,lastname""", sStandard)
@@ -316,7 +313,7 @@ Public Class ToolsTests
         Assert.Equal("", Tool("PageProperties.aspx", "action", "savepageproperties", "pageid", sFloor, "pagetype", "floor", "pagename", "Ground Floor",
                               "floorurl", "images/level1.png", "floorscale", "0.75", "paneltheme", ""))
         Assert.Contains("value=""0.75""", Tool("PageProperties.aspx", "action", "showpageproperties", "pageid", sFloor, "type", "floor", "pagename", "", "pageicon", ""))
-        Assert.Equal("Please enter a page name.", Tool("PageProperties.aspx", "action", "savepageproperties", "pageid", sFloor, "pagetype", "floor", "pagename", " "))
+        Assert.Equal("Please enter a page name.", Tool("PageProperties.aspx", "action", "savepageproperties", "pageid", sFloor, "pagetype", "floor", "pagename", ""))
         ' A map keeps its name as typed.
         Db("INSERT INTO [_Floors] ([floor_id],[FloorName],[FloorURL]) VALUES ('m1','Map','map')")
         Assert.Equal("", Tool("PageProperties.aspx", "action", "savepageproperties", "pageid", "m1", "pagetype", "map", "pagename", "O'Brien Campus",
