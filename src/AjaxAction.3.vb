@@ -264,6 +264,7 @@ Partial Public Class AjaxAction
 
     Sub ResizeAndSaveImage(ByVal [file] As HttpPostedFile, ByVal sImagePath As String, ByVal w As Integer, ByVal h As Integer)
         Dim sourceImage As System.Drawing.Image = System.Drawing.Image.FromStream([file].InputStream)
+        sImagePath = sImagePath.Replace("\"c, IO.Path.DirectorySeparatorChar) ' libgdiplus saves to the path itself, without MONO_IOMAP
 
         'Resize image if width greater than w:
         Dim newImage As System.Drawing.Image
@@ -336,8 +337,8 @@ Partial Public Class AjaxAction
             End If
 
             'Hack to prevent SQLServer projects being zipped as SQLite:
-            If System.IO.File.Exists(root & "zip_" & sProjectName & "\data\SQLServer.txt") Then
-                System.IO.File.Delete(root & "zip_" & sProjectName & "\data\SQLServer.txt")
+            If System.IO.File.Exists(root & "zip_" & sProjectName & "\data\sqlserver.txt") Then
+                System.IO.File.Delete(root & "zip_" & sProjectName & "\data\sqlserver.txt")
             End If
 
             'Create zip:

@@ -128,7 +128,7 @@ Partial Public Class AjaxAction
         Try
             Using ms As New MemoryStream(Convert.FromBase64String(sImageData))
                 Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
-                Dim sImagesFolder As String = sRoot & sProjectName & "\images\"
+                Dim sImagesFolder As String = (sRoot & sProjectName & "\images\").Replace("\"c, Path.DirectorySeparatorChar) ' libgdiplus saves to the path itself
                 Dim sNewFilePath As String = sImagesFolder & "ObbeLia_Large_" & sFloorName & ".jpg"
                 If Not IsPathInside(sImagesFolder, sRoot) OrElse Not IsPathInside(sNewFilePath, sImagesFolder) Then
                     Throw New ArgumentException("Invalid project or floor name.")

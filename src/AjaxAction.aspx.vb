@@ -90,6 +90,8 @@ Partial Public Class AjaxAction
         sRoot = _Misc.GetRoot_FromEngine(Request)
 
         sProjectName = Request.Form("projectname")
+        ' uploadtoserver and downloadbackup name the project in the query string.
+        If sProjectName = "" Then sProjectName = Request.QueryString("projectname")
         ' Session state is rebuilt only when the application name is unset and the request names a
         ' project. In VB an unset Application value compares equal to "".
         If (Application("AppName") = "") And (sProjectName <> "") Then

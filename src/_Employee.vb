@@ -1360,6 +1360,8 @@ Err:
         Dim rData As Object = cmd.ExecuteReader
         If rData.Read = True Then
             GetStartupFloorURL = "" & rData.Item("floorurl")
+            rData.Close() ' a reader left open keeps its read lock after the connection closes
+            cmd.Dispose()
         Else
             rData.Close()
             cmd.Dispose()

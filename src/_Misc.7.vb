@@ -93,6 +93,8 @@ Partial Module _Misc
 
     Public Function ConvertPdfToPng(sPdfPath As String, sPngPath As String) As Boolean
         Try
+            ' The renderer and libgdiplus open the files themselves, without MONO_IOMAP.
+            sPdfPath = sPdfPath.Replace("\"c, IO.Path.DirectorySeparatorChar) : sPngPath = sPngPath.Replace("\"c, IO.Path.DirectorySeparatorChar)
             Using document = PdfiumViewer.PdfDocument.Load(sPdfPath)
                 Dim imageSize As Integer = 200
                 ' Render takes DPI here, not pixels. Page 0 at 200 DPI makes an 8.5 inch wide page
@@ -120,7 +122,7 @@ Partial Module _Misc
         ' Image cannot read SVG, so an existing local .svg falls through to the URL branch.
         If IO.File.Exists(sFloorPath) = True And Strings.LCase(Strings.Right(sFloorFile, 4)) <> ".svg" Then
             Try
-                img = System.Drawing.Image.FromFile(sFloorPath)
+                img = System.Drawing.Image.FromFile(sFloorPath.Replace("\"c, IO.Path.DirectorySeparatorChar)) ' libgdiplus opens the path itself
                 w = img.Width
                 h = img.Height
             Catch ex As Exception

@@ -22,7 +22,9 @@ Partial Module _Misc
 
     ''' <summary>
     ''' Opens the project database: SQL Server when data\sqlserver.txt exists, else the
-    ''' project's SQLite file data\project.db. cn comes back open.
+    ''' project's SQLite file data\project.db. cn comes back open. Pooled SQLite connections
+    ''' reset the statements of readers left open when they close (without pooling, System.Data.SQLite
+    ''' 2.0 keeps their read lock and later writes fail with "database is locked").
     ''' </summary>
     Public Sub opendb(ByRef cn As Object, sRootPath As String, sProjectName As String)
         If File.Exists(sRootPath & sProjectName & "\data\sqlserver.txt") Then
@@ -36,7 +38,7 @@ Partial Module _Misc
             End If
             cn = New SqlConnection(sConnection)
         Else
-            cn = New SQLiteConnection("Data Source=" & NativePath(sRootPath & sProjectName & "\data\project.db") & ";Version=3;")
+            cn = New SQLiteConnection("Data Source=" & NativePath(sRootPath & sProjectName & "\data\project.db") & ";Version=3;Pooling=True;")
         End If
         cn.Open()
     End Sub

@@ -60,7 +60,7 @@ Module _SSO
         Dim oStateCookie As New HttpCookie(sProjectName & "_obbelia_ssostate", sNonce)
         oStateCookie.HttpOnly = True
         oStateCookie.Secure = True
-        oStateCookie.SameSite = SameSiteMode.None
+        oStateCookie.Path = "/; SameSite=None" ' Mono's HttpCookie has no SameSite property; the attribute rides on the path
         page.Response.Cookies.Add(oStateCookie)
         Dim sState As String = "sso|" & sProjectName & "|" & sNonce
         Dim sAuthURL As String = AzureBuildAuthURL(sClientSecret, sTenantId, sRedirectURI, "openid profile email User.Read", sState, "", sAzureCloud)
@@ -89,7 +89,7 @@ Module _SSO
         Dim oExpired As New HttpCookie(sProjectName & "_obbelia_ssostate", "")
         oExpired.HttpOnly = True
         oExpired.Secure = True
-        oExpired.SameSite = SameSiteMode.None
+        oExpired.Path = "/; SameSite=None" ' Mono's HttpCookie has no SameSite property; the attribute rides on the path
         oExpired.Expires = DateTime.Now.AddDays(-1)
         page.Response.Cookies.Add(oExpired)
         If sExpectedNonce = "" OrElse Not String.Equals("" & page.Request.Form("state"), "sso|" & sProjectName & "|" & sExpectedNonce, StringComparison.Ordinal) Then

@@ -121,7 +121,7 @@ Public Class default_project
         If System.IO.File.Exists(sRootPath & sProjectName & "\" & regulartheme & ".css") Then
             strHTML = "href=""" & regulartheme & ".css"""
         Else
-            strHTML = "href=""../_engine/Themes/" & regulartheme & ".css"""
+            strHTML = "href=""../_engine/themes/" & regulartheme & ".css"""
         End If
 
         ' The id and the currenttheme attribute let page scripts find the active theme link.
