@@ -64,7 +64,7 @@ Partial Module _Misc
     ''' when they are missing.
     ''' </summary>
     Public Function OpenAppDb(sRootPath As String) As SQLiteConnection
-        Dim cn As New SQLiteConnection("Data Source=" & NativePath(sRootPath & "_engine\application.db") & ";Version=3;")
+        Dim cn As New SQLiteConnection("Data Source=" & NativePath(sRootPath & "_engine\application.db") & ";Version=3;Pooling=True;")
         cn.Open()
         Dim cmd = cn.CreateCommand
         cmd.CommandText = "CREATE TABLE IF NOT EXISTS [_ApplicationProperties] ([name] TEXT, [value] TEXT);" &
@@ -99,7 +99,8 @@ Partial Module _Misc
     ''' <summary>
     ''' Fills the session for a project: application variables and edition, project settings,
     ''' the user (public when nobody has signed in), permissions, booking rules and CSRF token.
-    ''' The schema migrations run here too, on every project start.
+    ''' The schema migrations run here too, on every project start, and Teams presence tracking
+    ''' starts when the project turns it on.
     ''' </summary>
     Public Sub ReloadSession(sRootPath As String, sProjectName As String, page As Page)
         Dim session = page.Session
@@ -115,6 +116,7 @@ Partial Module _Misc
         Try
             RunProjectMigrations(cn)
             GetProjectSettings(sProjectName, cn, session)
+            If LCase("" & session(sProjectName & "_Settings").teamspresence) = "true" Then _Presence.InitializePresence(sProjectName, sRootPath)
             If "" & session(sProjectName & "_username") = "" Then
                 _Startup.ValidLogin(sProjectName, "", "", "", "", page, cn)
             End If
