@@ -8,18 +8,7 @@ Public Class ProjectTests
     Private Const Ajax As String = "_engine/AjaxAction.aspx"
     Private Const PngBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAACgAAAAeCAIAAADRv8uKAAAAKklEQVR4nO3NsQ0AAAgDoJ7u5/qCWxcSdrKTis4qFovFYrFYLBaLxeKXAx/uA7qKDGN/AAAAAElFTkSuQmCC"
 
-    ' A project copied from the template; its data\project.db is at Db(name).
-    Private Shared Function NewProject() As String
-        Dim sName = Site.UniqueName("pj")
-        Dim sFrom = Path.Combine(Site.Root, "template_project")
-        For Each f In Directory.GetFiles(sFrom, "*", SearchOption.AllDirectories)
-            Dim sTarget = Path.Combine(Site.Root, sName) & f.Substring(sFrom.Length)
-            Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-            File.Copy(f, sTarget)
-        Next
-        Directory.CreateDirectory(Path.Combine(Site.Root, sName, "images"))
-        Return sName
-    End Function
+    Private Const Password As String = "Admin-pass-1"
 
     Private Shared Function Sql(sProject As String, sCommand As String) As Object
         Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Site.Root, sProject, "data", "project.db"))
@@ -30,12 +19,13 @@ Public Class ProjectTests
         End Using
     End Function
 
-    ' Opens the project page (which gives the CSRF token) and signs in as admin, whose password
-    ' the template leaves empty.
-    Private Shared Function SignedIn(sProject As String) As Site
+    ' A project added on the manage screen (Site.NewProject), opened (which gives the CSRF token)
+    ' and signed in to as admin.
+    Private Shared Function SignedIn(ByRef sProject As String) As Site
         Dim s As New Site()
+        sProject = s.NewProject(Password)
         s.CsrfToken = Text.RegularExpressions.Regex.Match(s.Get(sProject & "/"), "csrf-token"" content=""([^""]+)").Groups(1).Value
-        Assert.Contains("Logout()", Act(s, sProject, "login", "username", "admin", "password", ""))
+        Assert.Contains("Logout()", Act(s, sProject, "login", "username", "admin", "password", Password))
         Return s
     End Function
 
@@ -58,7 +48,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub ProjectPageStartsByTheProjectsState()
-        Dim sProject = NewProject()
+        Dim sProject = New Site().NewProject()
         Dim sPage = New Site().Get(sProject & "/")
         Assert.Contains("ProjectStartup();", sPage)
         Assert.Contains("Please Enter Your Activation Key", sPage)   ' no edition yet
@@ -71,7 +61,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub ProjectSsoStartGoesToEntraOnlyWhenConfigured()
-        Dim sProject = NewProject()
+        Dim sProject = New Site().NewProject()
         Assert.Contains("SSO is not fully configured", New Site().Get(sProject & "/?sso=init"))
         Sql(sProject, "INSERT INTO [_Properties] VALUES ('AzureClientID', 'client-1'), ('AzureTenant', 'contoso'), ('AzureClientSecret', '" & ObbeLia._Misc.Crypto.Encrypt("s3cret") & "')")
         Dim r = New Site().Client.GetAsync(sProject & "/?sso=init").Result
@@ -81,9 +71,11 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub SignInAndOut()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
-        Assert.Equal("Admin", Act(s, sProject, "getadminpasswordstatus"))          ' no password yet
+        Assert.Equal("", Act(s, sProject, "getadminpasswordstatus"))
+        Sql(sProject, "UPDATE [_Employees] SET [password] = '' WHERE [username] = 'admin'")
+        Assert.Equal("Admin", Act(s, sProject, "getadminpasswordstatus"))          ' no admin password
         Assert.Equal("Error: Password must be at least 8 characters.", Act(s, sProject, "changeadminpassword", "newpassword", "short"))
         Assert.Equal("", Act(s, sProject, "changeadminpassword", "newpassword", "Secret123"))
         Assert.Equal("", Act(s, sProject, "getadminpasswordstatus"))
@@ -97,7 +89,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub BackupCodesSignInOnceEach()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Dim codes = Act(s, sProject, "generatebackupcodes").Substring("codes:".Length).Split(","c)
         Assert.Equal(8, codes.Length)
@@ -112,7 +104,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub ActionsWithoutTheCsrfTokenOrPermissionAreRefused()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Dim sToken = s.CsrfToken
         s.CsrfToken = ""
@@ -126,7 +118,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub ProjectStartupGivesTheStartFloorAndChecksTheUrlHash()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Sql(sProject, "INSERT INTO [_Floors] ([floor_id],[floorname],[floorurl]) VALUES ('f1','Ground','images/g.png'), ('f2','First','images/f.png');" &
             "INSERT INTO [_Desks] ([desk_id],[deskname],[floor_id]) VALUES ('d1','Desk 1','f1'), ('d2','Desk 2','f2')")
@@ -148,7 +140,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub ProjectMenuValuesAreSavedAndRead()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Assert.Equal("", Act(s, sProject, "saveprojectproperties", "customheader", Uri.EscapeDataString("<b>Acme</b>"), "browsertitle", "Acme Floors"))
         Dim values = Json(Act(s, sProject, "getprojectmenuvalues"))
@@ -159,7 +151,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub FloorsAreUploadedAddedAndDeleted()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Dim png = Convert.FromBase64String(PngBase64)
         Assert.StartsWith("Error: Invalid file type", Upload(s, sProject, "floor", "plan.exe", png))
@@ -183,7 +175,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub PanelsAreSavedMovedAssignedAndDeleted()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Sql(sProject, "INSERT INTO [_Floors] ([floor_id],[floorname],[floorurl]) VALUES ('f1','Ground','images/g.png')")
         Dim panel = Function(sHtml As String) """" & Uri.EscapeDataString(sHtml) & """"
@@ -224,7 +216,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub MapsMarkersAndBranches()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Dim sMap = Act(s, sProject, "addmap", "mapname", "Region")
         Assert.Equal("roadmap,4,48.459845,-123.353611,Region", Act(s, sProject, "getmapsettings", "mapid", sMap))
@@ -248,7 +240,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub ReportsAreAddedAndDeleted()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Assert.Contains("id=""deskname""", Act(s, sProject, "getreporttablefields", "table", "_Desks"))
         Dim sReport = Act(s, sProject, "addreport", "reportname", "Desks", "sql", "SELECT * FROM _Desks")
@@ -259,7 +251,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub SearchCalendarNotificationsBackupAndImageCleanup()
-        Dim sProject = NewProject()
+        Dim sProject As String = Nothing
         Dim s = SignedIn(sProject)
         Sql(sProject, "INSERT INTO [_Employees] ([id],[firstname],[lastname],[floor_id],[Enable My iCal]) VALUES ('e1','Ann','Lee','-1','true'), ('e2','Bob','Ray','-1','');" &
             "INSERT INTO [_Desks] ([desk_id],[deskname],[floor_id]) VALUES ('d1','Desk 1','-1');" &
