@@ -8,6 +8,7 @@
     </select></div></div>
     <div class="settings_fieldrow"><div class="fldlabel">Schedule</div><div class="fldvalue"><select id="selSyncSchedule" onchange="OnSyncScheduleChange()">
         <option value="off">Off</option>
+        <option value="hourly">Hourly</option>
         <option value="daily">Daily</option>
         <option value="twicedaily">Twice a day</option>
         <option value="weekly">Weekly</option>
