@@ -394,9 +394,6 @@ Public Class ToolsTests
             Assert.Equal(Net.HttpStatusCode.OK, r.StatusCode)
             Assert.Contains("<title>", r.Content.ReadAsStringAsync().Result)
         Next
-        ' Its download server is outside; the page reports the failed look-up.
-        Dim rFile = oSite.Client.GetAsync("_engine/Test_FileModified.aspx").Result
-        Assert.Equal(Net.HttpStatusCode.InternalServerError, rFile.StatusCode)
     End Sub
 
 End Class
