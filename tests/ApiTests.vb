@@ -7,28 +7,17 @@ Imports Newtonsoft.Json.Linq
 Public Class ApiTests
 
     Private Const KEY As String = "test-api-key"
-    Private ReadOnly Project As String = Site.UniqueName("api")
+    Private ReadOnly Project As String = Site.CopyTemplate("api")
     Private ReadOnly Client As New HttpClient With {.BaseAddress = New Uri(Site.BaseUrl), .Timeout = TimeSpan.FromSeconds(180)}
 
     ' A project copied from the template with the key stored as createapikey stores it.
     Public Sub New()
-        Dim sFrom = Path.Combine(Site.Root, "template_project")
-        For Each f In Directory.GetFiles(sFrom, "*", SearchOption.AllDirectories)
-            Dim sTarget = Path.Combine(Site.Root, Project) & f.Substring(sFrom.Length)
-            Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-            File.Copy(f, sTarget)
-        Next
         Sql("INSERT INTO [_properties] ([property],[value]) SELECT 'apikey', '" & KEY & "'")
         Client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", KEY)
     End Sub
 
     Private Function Sql(sSQL As String) As Object
-        Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Site.Root, Project, "data", "project.db"))
-            cn.Open()
-            Dim cmd = cn.CreateCommand()
-            cmd.CommandText = sSQL
-            Return cmd.ExecuteScalar()
-        End Using
+        Return Site.Sql(Project, sSQL)
     End Function
 
     ' Sends a form (fields as name, value pairs) and returns the status and the parsed JSON.

@@ -3,16 +3,8 @@ Imports System.IO
 
 Public Class DataLayerTests
 
-    ' A project folder copied from the template, as addproject makes it.
     Private Shared Function CopyTemplate() As String
-        Dim sName = Site.UniqueName("dl")
-        Dim sTo = Path.Combine(Site.Root, sName)
-        For Each f In Directory.GetFiles(Path.Combine(Site.Root, "template_project"), "*", SearchOption.AllDirectories)
-            Dim sTarget = sTo & f.Substring(Path.Combine(Site.Root, "template_project").Length)
-            Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-            File.Copy(f, sTarget)
-        Next
-        Return sName
+        Return Site.CopyTemplate("dl")
     End Function
 
     <Fact>
@@ -28,12 +20,7 @@ Public Class DataLayerTests
     <Fact>
     Public Sub RestrictedProjectIsNotOpenToThePublic()
         Dim sProject = CopyTemplate()
-        Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Site.Root, sProject, "data", "project.db"))
-            cn.Open()
-            Dim cmd = cn.CreateCommand()
-            cmd.CommandText = "UPDATE [_Properties] SET [value] = 'true' WHERE [property] = 'restricted'"
-            cmd.ExecuteNonQuery()
-        End Using
+        Site.Sql(sProject, "UPDATE [_Properties] SET [value] = 'true' WHERE [property] = 'restricted'")
         Assert.DoesNotContain(">ObbeLia<", New Site().Post("_engine/Tools_About.aspx", "projectname", sProject))
     End Sub
 

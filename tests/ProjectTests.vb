@@ -11,12 +11,7 @@ Public Class ProjectTests
     Private Const Password As String = "Admin-pass-1"
 
     Private Shared Function Sql(sProject As String, sCommand As String) As Object
-        Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Site.Root, sProject, "data", "project.db"))
-            cn.Open()
-            Dim cmd = cn.CreateCommand()
-            cmd.CommandText = sCommand
-            Return cmd.ExecuteScalar()
-        End Using
+        Return Site.Sql(sProject, sCommand)
     End Function
 
     ' A project added on the manage screen (Site.NewProject), opened (which gives the CSRF token)
@@ -24,8 +19,7 @@ Public Class ProjectTests
     Private Shared Function SignedIn(ByRef sProject As String) As Site
         Dim s As New Site()
         sProject = s.NewProject(Password)
-        s.CsrfToken = Text.RegularExpressions.Regex.Match(s.Get(sProject & "/"), "csrf-token"" content=""([^""]+)").Groups(1).Value
-        Assert.Contains("Logout()", Act(s, sProject, "login", "username", "admin", "password", Password))
+        Assert.Contains("Logout()", s.SignIn(sProject, "admin", Password))
         Return s
     End Function
 

@@ -6,24 +6,17 @@ Imports System.Text.RegularExpressions
 Public Class RecordTests
 
     ' A project copied from the template, signed in as admin (blank password in the template).
-    Private ReadOnly P As String = Site.UniqueName("rec")
+    Private ReadOnly P As String = Site.CopyTemplate("rec")
     Private ReadOnly S As Site
     Private Const Png As String = "data:image/png;base64,iVBORw0KGgoAAAANSUhEUgAAAAIAAAACCAYAAABytg0kAAAAEUlEQVR4nGP4z8DwH4QZYAwAR8oH+WdZbrcAAAAASUVORK5CYII="
 
     Public Sub New()
-        Dim sFrom = Path.Combine(Site.Root, "template_project")
-        For Each f In Directory.GetFiles(sFrom, "*", SearchOption.AllDirectories)
-            Dim sTarget = Path.Combine(Site.Root, P) & f.Substring(sFrom.Length)
-            Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-            File.Copy(f, sTarget)
-        Next
         S = SignIn("admin", "")
     End Sub
 
     Private Function SignIn(sUser As String, sPassword As String) As Site
         Dim oSite As New Site()
-        oSite.CsrfToken = Regex.Match(oSite.Get(P & "/default.aspx"), "csrf-token"" content=""([^""]+)""").Groups(1).Value
-        Assert.DoesNotContain("Error", oSite.Post("_engine/AjaxAction.aspx", "action", "login", "projectname", P, "username", sUser, "password", sPassword))
+        Assert.DoesNotContain("Error", oSite.SignIn(P, sUser, sPassword))
         Return oSite
     End Function
 
@@ -48,12 +41,7 @@ Public Class RecordTests
     End Function
 
     Private Function Db(sSql As String) As String
-        Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Site.Root, P, "data", "project.db"))
-            cn.Open()
-            Dim cmd = cn.CreateCommand()
-            cmd.CommandText = sSql
-            Return "" & cmd.ExecuteScalar()
-        End Using
+        Return "" & Site.Sql(P, sSql)
     End Function
 
     Private Function AddFloor() As String

@@ -37,4 +37,32 @@ Public Class Site
     Public Shared Function UniqueName(sPrefix As String) As String
         Return sPrefix & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
+
+    ' A project folder copied from template_project on disk, as addproject copies it (no manage session).
+    Public Shared Function CopyTemplate(sPrefix As String) As String
+        Dim sName = UniqueName(sPrefix)
+        Dim sFrom = IO.Path.Combine(Root, "template_project")
+        For Each f In IO.Directory.GetFiles(sFrom, "*", IO.SearchOption.AllDirectories)
+            Dim sTarget = IO.Path.Combine(Root, sName) & f.Substring(sFrom.Length)
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sTarget))
+            IO.File.Copy(f, sTarget)
+        Next
+        Return sName
+    End Function
+
+    ' Runs one statement on a project's SQLite database and returns the first value.
+    Public Shared Function Sql(sProject As String, sCommand As String) As Object
+        Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & IO.Path.Combine(Root, sProject, "data", "project.db"))
+            cn.Open()
+            Dim cmd = cn.CreateCommand()
+            cmd.CommandText = sCommand
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ' Opens the project page, which gives the CSRF token, and signs in; returns the login reply.
+    Public Function SignIn(sProject As String, sUser As String, sPassword As String) As String
+        CsrfToken = Text.RegularExpressions.Regex.Match([Get](sProject & "/"), "csrf-token"" content=""([^""]+)""").Groups(1).Value
+        Return Post("_engine/AjaxAction.aspx", "action", "login", "projectname", sProject, "username", sUser, "password", sPassword)
+    End Function
 End Class

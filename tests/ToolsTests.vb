@@ -18,8 +18,7 @@ Public Class ToolsTests
     End Sub
 
     Private Sub SignIn(oSite As Site, sUser As String, sPassword As String)
-        oSite.CsrfToken = Regex.Match(oSite.Get(P & "/default.aspx"), "csrf-token"" content=""([^""]+)""").Groups(1).Value
-        Assert.DoesNotContain("Error", oSite.Post("_engine/AjaxAction.aspx", "action", "login", "projectname", P, "username", sUser, "password", sPassword))
+        Assert.DoesNotContain("Error", oSite.SignIn(P, sUser, sPassword))
     End Sub
 
     Private Function Tool(sPage As String, ParamArray fields() As String) As String
@@ -27,12 +26,7 @@ Public Class ToolsTests
     End Function
 
     Private Function Db(sSql As String) As String
-        Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Site.Root, P, "data", "project.db"))
-            cn.Open()
-            Dim cmd = cn.CreateCommand()
-            cmd.CommandText = sSql
-            Return "" & cmd.ExecuteScalar()
-        End Using
+        Return "" & Site.Sql(P, sSql)
     End Function
 
     ' A floor (AjaxAction addfloor) placed in the side menu.
