@@ -47,7 +47,14 @@ Partial Public Class _default
         sb.Append("<div id=""divHostedSignInMessage""></div>")
         sb.Append("</div>")
 
-        divProjectList_Container.InnerHtml = sb.ToString
+        ShowHostedForm(sb.ToString)
+
+    End Sub
+
+    ' A hosted form takes the place of the project list, with none of the manage links.
+    Private Sub ShowHostedForm(sHTML As String)
+
+        divProjectList_Container.InnerHtml = sHTML
         divHostedButtons.Visible = False
 
         lnkPasswordProtect.Visible = False
@@ -312,14 +319,7 @@ Partial Public Class _default
         End If
         sb.Append("</div>")
 
-        divProjectList_Container.InnerHtml = sb.ToString
-        divHostedButtons.Visible = False
-
-        lnkPasswordProtect.Visible = False
-        lnkRemovePassword.Visible = False
-        lnkGenerateBackupCodes.Visible = False
-        lnkManageLogout.Visible = False
-        lnkConfigureSSO.Visible = False
+        ShowHostedForm(sb.ToString)
 
     End Sub
 
