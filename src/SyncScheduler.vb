@@ -53,8 +53,8 @@ Public Class SyncScheduler
         Dim dNextRun As Nullable(Of DateTime)
         opendb(cn, SchedulerRoot, sProjectName)
         Try
-            If GetProperty(cn, "SyncType") = "" Then Return
-            sNextRun = GetProperty(cn, "SyncNextRun")
+            If _Azure.GetAzureSetting(cn, "SyncType") = "" Then Return
+            sNextRun = _Azure.GetAzureSetting(cn, "SyncNextRun")
             dNextRun = GetNextRunUtc(cn, DateTime.UtcNow)
         Finally
             cn.Close()
@@ -102,7 +102,7 @@ Public Class SyncScheduler
         Dim sJson As String
         opendb(cn, rootPath, sProjectName)
         Try
-            Dim sSyncType As String = LCase(GetProperty(cn, "SyncType"))
+            Dim sSyncType As String = LCase(_Azure.GetAzureSetting(cn, "SyncType"))
             Select Case sSyncType
                 Case "syncad"
                     sJson = _Import2.GetImportJson_FromAD(cn, sSyncType, Nothing, rootPath, sProjectName)
@@ -144,14 +144,14 @@ Public Class SyncScheduler
 
     ''' <summary>The next scheduled time after dFromUtc, or Nothing when no schedule is set.</summary>
     Private Shared Function GetNextRunUtc(cn As Object, dFromUtc As DateTime) As Nullable(Of DateTime)
-        Dim sSchedule As String = LCase(GetProperty(cn, "SyncSchedule"))
+        Dim sSchedule As String = LCase(_Azure.GetAzureSetting(cn, "SyncSchedule"))
         If sSchedule = "hourly" Then Return dFromUtc.Date.AddHours(dFromUtc.Hour + 1)
 
-        Dim times As New List(Of String) From {GetProperty(cn, "SyncTime1")}
-        If sSchedule = "twicedaily" Then times.Add(GetProperty(cn, "SyncTime2"))
+        Dim times As New List(Of String) From {_Azure.GetAzureSetting(cn, "SyncTime1")}
+        If sSchedule = "twicedaily" Then times.Add(_Azure.GetAzureSetting(cn, "SyncTime2"))
         If sSchedule <> "daily" AndAlso sSchedule <> "twicedaily" AndAlso sSchedule <> "weekly" Then Return Nothing
 
-        Dim sDay As String = Trim(GetProperty(cn, "SyncDay"))
+        Dim sDay As String = Trim(_Azure.GetAzureSetting(cn, "SyncDay"))
         Dim tz As TimeZoneInfo = GetSyncTimeZone(cn)
         Dim dLocalToday As DateTime = TimeZoneInfo.ConvertTimeFromUtc(dFromUtc, tz).Date
         Dim dNext As Nullable(Of DateTime) = Nothing
@@ -193,16 +193,6 @@ Public Class SyncScheduler
         Return sDay.Length >= 2 AndAlso dayOfWeek.ToString().StartsWith(sDay, StringComparison.OrdinalIgnoreCase)
     End Function
 
-    Private Shared Function GetProperty(cn As Object, sProperty As String) As String
-        Dim cmd As Object = cn.CreateCommand
-        cmd.CommandText = "SELECT [value] FROM [_Properties] WHERE [property] = @prop"
-        cmd.Parameters.AddWithValue("@prop", sProperty)
-        Dim result As Object = cmd.ExecuteScalar
-        cmd.Dispose()
-        If result Is Nothing OrElse TypeOf result Is DBNull Then Return ""
-        Return "" & result
-    End Function
-
     ''' <summary>Replaces the _Properties row sKey (delete, then insert).</summary>
     Public Shared Sub SaveProperty(rootPath As String, sProjectName As String, sKey As String, sValue As String)
         Dim cn As Object = Nothing
@@ -228,7 +218,7 @@ Public Class SyncScheduler
     ''' <summary>The project's "timezone" setting, else the server's zone.</summary>
     Public Shared Function GetSyncTimeZone(cn As Object) As TimeZoneInfo
         Try
-            Dim sTimeZone As String = Trim(GetProperty(cn, "timezone"))
+            Dim sTimeZone As String = Trim(_Azure.GetAzureSetting(cn, "timezone"))
             If sTimeZone <> "" Then Return TimeZoneInfo.FindSystemTimeZoneById(sTimeZone)
         Catch
         End Try

@@ -100,12 +100,8 @@ Public Module _API
         Dim cn As Object = Nothing
         opendb(cn, GetRoot_FromProject(request), project)
         Try
+            If Trim(id & "") <> "" Then Return ReadApiRecord(cn, sTable, sIDField, id)
             Dim cmd = cn.CreateCommand
-            If Trim(id & "") <> "" Then
-                cmd.CommandText = "SELECT * FROM [" & sTable & "] WHERE [" & sIDField & "] = @id"
-                cmd.Parameters.AddWithValue("@id", id)
-                Return ReadApiRecords(cmd)
-            End If
 
             Dim iLimit As Integer = DEFAULT_LIMIT
             Dim iOffset As Integer = 0
