@@ -126,7 +126,7 @@ Public Class ApiTests
     <Fact>
     Public Sub TheSchedulerRunsADueSync()
         Sql("INSERT INTO _Properties VALUES ('SyncType','syncad'),('adserver','127.0.0.1:1'),('SyncSchedule','daily'),('SyncTime1','6'),('SyncNextRun','2020-01-01 00:00:00')")
-        Assert.StartsWith("Error: AD server", WaitForProperty("SyncLastResult", 90))
+        Assert.StartsWith("Error: AD server", WaitForProperty("SyncLastResult", 130))
         Assert.True(CDate(Sql("SELECT value FROM _Properties WHERE property = 'SyncNextRun'")) > DateTime.UtcNow)
         Assert.Equal("Scheduled Sync", Sql("SELECT action FROM _ActivityLog WHERE action = 'Scheduled Sync'"))
     End Sub

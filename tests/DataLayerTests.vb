@@ -34,9 +34,15 @@ Public Class DataLayerTests
         Assert.True(ObbeLia._Misc.TableExists("_Employees", cn))
         cn.Close()
         ' With data\sqlserver.txt the project is on SQL Server; none listens here, so opening fails.
-        File.WriteAllLines(Path.Combine(Site.Root, sProject, "data", "sqlserver.txt"), {"127.0.0.1,1", "obbelia", "false", "sa", ""})
-        Assert.Throws(Of System.Data.SqlClient.SqlException)(Sub() ObbeLia._Misc.opendb(cn, sRoot, sProject))
-        Assert.IsType(Of System.Data.SqlClient.SqlConnection)(cn)
+        ' It is taken away again: the scheduler's tick would wait on it for every other project.
+        Dim sMarker = Path.Combine(Site.Root, sProject, "data", "sqlserver.txt")
+        File.WriteAllLines(sMarker, {"127.0.0.1,1", "obbelia", "false", "sa", ""})
+        Try
+            Assert.Throws(Of System.Data.SqlClient.SqlException)(Sub() ObbeLia._Misc.opendb(cn, sRoot, sProject))
+            Assert.IsType(Of System.Data.SqlClient.SqlConnection)(cn)
+        Finally
+            File.Delete(sMarker)
+        End Try
     End Sub
 
 End Class

@@ -372,12 +372,16 @@ Public Class ToolsTests
         Assert.True(File.Exists(Path.Combine(sData, "project.db")))
         ' A project already on SQL Server: its settings are shown and saved under the one name.
         File.WriteAllLines(Path.Combine(sData, "sqlserver.txt"), {"127.0.0.1,1", "obbelia", "False", "sa", ""})
-        Assert.Contains("value=""127.0.0.1,1""", Tool("Tools_SQLServerSettings.aspx", "action", "loadform"))
-        Assert.Equal("", Tool("Tools_SQLServerSettings.aspx", "action", "savesqlserversettings", "sqlserver", "127.0.0.1,2", "sqldatabase", "obbelia", "windowsauth", "false", "username", "sa", "password", "pw"))
-        Assert.Equal({"sqlserver.txt"}, Directory.GetFiles(sData, "*.txt").Select(Function(f) Path.GetFileName(f).ToLower()).Where(Function(f) f.StartsWith("sql")).ToArray())
-        Dim sForm = Tool("Tools_SQLServerSettings.aspx", "action", "loadform")
-        Assert.Contains("value=""127.0.0.1,2""", sForm)
-        Assert.Contains("id=""txtSQLUsername"" type=""text"" autocomplete=""off"" value=""sa""", sForm)
+        Try
+            Assert.Contains("value=""127.0.0.1,1""", Tool("Tools_SQLServerSettings.aspx", "action", "loadform"))
+            Assert.Equal("", Tool("Tools_SQLServerSettings.aspx", "action", "savesqlserversettings", "sqlserver", "127.0.0.1,2", "sqldatabase", "obbelia", "windowsauth", "false", "username", "sa", "password", "pw"))
+            Assert.Equal({"sqlserver.txt"}, Directory.GetFiles(sData, "*.txt").Select(Function(f) Path.GetFileName(f).ToLower()).Where(Function(f) f.StartsWith("sql")).ToArray())
+            Dim sForm = Tool("Tools_SQLServerSettings.aspx", "action", "loadform")
+            Assert.Contains("value=""127.0.0.1,2""", sForm)
+            Assert.Contains("id=""txtSQLUsername"" type=""text"" autocomplete=""off"" value=""sa""", sForm)
+        Finally
+            File.Delete(Path.Combine(sData, "sqlserver.txt")) ' the scheduler's tick would wait on it for every other project
+        End Try
     End Sub
 
     <Fact>
