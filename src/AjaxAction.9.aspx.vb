@@ -138,6 +138,8 @@ Partial Public Class AjaxAction
             Response.Flush()
 
 
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             If openCon IsNot Nothing Then
                 Try : openCon.Close() : Catch : End Try
