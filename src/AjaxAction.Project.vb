@@ -94,17 +94,7 @@ Partial Public Class AjaxAction
 
         _Misc.opendb(cn, sRoot, sProjectName)
         For Each kv In values
-            Dim cmd = cn.CreateCommand
-            cmd.CommandText = "DELETE FROM [_Properties] WHERE [property] = @property"
-            cmd.Parameters.AddWithValue("@property", kv.Key)
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
-            cmd = cn.CreateCommand
-            cmd.CommandText = "INSERT INTO [_Properties] ([property],[value]) VALUES (@property, @value)"
-            cmd.Parameters.AddWithValue("@property", kv.Key)
-            cmd.Parameters.AddWithValue("@value", Trim(kv.Value))
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            SyncScheduler.SaveProperty(cn, kv.Key, Trim(kv.Value))
         Next
         _Misc.RecordAction(sProjectName, cn, "Edit Project Settings", "Edited Project Properties", Request, Session)
         cn.Close()

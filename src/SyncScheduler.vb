@@ -198,21 +198,25 @@ Public Class SyncScheduler
         Dim cn As Object = Nothing
         opendb(cn, rootPath, sProjectName)
         Try
-            Dim cmd As Object = cn.CreateCommand
-            cmd.CommandText = "DELETE FROM [_Properties] WHERE [property] = @prop"
-            cmd.Parameters.AddWithValue("@prop", sKey)
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
-
-            cmd = cn.CreateCommand
-            cmd.CommandText = "INSERT INTO [_Properties] ([property],[value]) VALUES (@prop, @val)"
-            cmd.Parameters.AddWithValue("@prop", sKey)
-            cmd.Parameters.AddWithValue("@val", sValue)
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            SaveProperty(cn, sKey, sValue)
         Finally
             cn.Close()
         End Try
+    End Sub
+
+    Public Shared Sub SaveProperty(cn As Object, sKey As String, sValue As String)
+        Dim cmd As Object = cn.CreateCommand
+        cmd.CommandText = "DELETE FROM [_Properties] WHERE [property] = @prop"
+        cmd.Parameters.AddWithValue("@prop", sKey)
+        cmd.ExecuteNonQuery()
+        cmd.Dispose()
+
+        cmd = cn.CreateCommand
+        cmd.CommandText = "INSERT INTO [_Properties] ([property],[value]) VALUES (@prop, @val)"
+        cmd.Parameters.AddWithValue("@prop", sKey)
+        cmd.Parameters.AddWithValue("@val", sValue)
+        cmd.ExecuteNonQuery()
+        cmd.Dispose()
     End Sub
 
     ''' <summary>The project's "timezone" setting, else the server's zone.</summary>
