@@ -63,6 +63,7 @@ Partial Public Class AjaxAction
             For i = 0 To values("panelhtml").count - 1
 
                 strPicAlign = ""
+                strNewPanel = ""
                 Dim strLeft As String = values("x")(i)
                 Dim strTop As String = values("y")(i)
                 Dim strWidth As String = values("w")(i)

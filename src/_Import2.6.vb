@@ -353,8 +353,8 @@ Partial Module _Import2
                                             newdict("details") = ("" & table_current_map.Rows(iCurRow_curtable)("firstname") & " " & table_current_map.Rows(iCurRow_curtable)("lastname")).Trim()
                                         ElseIf table_current_map.Columns.Contains("deskname") Then
                                             newdict("details") = "" & table_current_map.Rows(iCurRow_curtable)("deskname")
-                                        ElseIf table_current_map.Columns.Contains("assetname") Then
-                                            newdict("details") = "" & table_current_map.Rows(iCurRow_curtable)("assetname")
+                                        ElseIf table_current_map.Columns.Contains("name") Then
+                                            newdict("details") = "" & table_current_map.Rows(iCurRow_curtable)("name")
                                         End If
                                     Catch
                                     End Try
@@ -416,8 +416,8 @@ Partial Module _Import2
                                         newdict("details") = (row(idxFirst) & " " & row(idxLast)).Trim()
                                     ElseIf field_names.IndexOf("deskname") > -1 Then
                                         newdict("details") = row(field_names.IndexOf("deskname"))
-                                    ElseIf field_names.IndexOf("assetname") > -1 Then
-                                        newdict("details") = row(field_names.IndexOf("assetname"))
+                                    ElseIf field_names.IndexOf("name") > -1 Then
+                                        newdict("details") = row(field_names.IndexOf("name"))
                                     End If
                                 Catch
                                 End Try

@@ -313,7 +313,7 @@ Partial Module _Import2
 
         ' This URI is cut at "default.aspx" rather than rebuilt as in TestAzure_Step1. OAuth
         ' requires both strings to match exactly, or the token exchange is rejected.
-        sRedirectURI = HttpContext.Current.Request.Url.AbsoluteUri.Substring(0, HttpContext.Current.Request.Url.AbsoluteUri.ToLower.IndexOf("default.aspx"))
+        sRedirectURI = Regex.Replace(_SSO.SSO_GetRedirectURI(HttpContext.Current.Request), "default\.aspx$", "", RegexOptions.IgnoreCase)
 
         ' using Microsoft's token, call the graph api for test users based on the configured filters
         ' back to caller if error

@@ -162,7 +162,7 @@ Partial Module _Import2
         ' the network call.
         conn.Close()
 
-        sLoginHint = HttpContext.Current.Request.Url.AbsoluteUri.Substring(0, HttpContext.Current.Request.Url.AbsoluteUri.ToLower.IndexOf("default.aspx"))
+        sLoginHint = Regex.Replace(_SSO.SSO_GetRedirectURI(HttpContext.Current.Request), "default\.aspx$", "", RegexOptions.IgnoreCase)
 
         Try
             ' Only the user.read.all scope is requested.

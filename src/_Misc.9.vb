@@ -205,7 +205,7 @@ Partial Module _Misc
         Dim rs As Object
         Dim sResult As String = ""
         If Trim(sGroupName) <> "" Then
-            sSQL = "select SecurityGroup_id from [_SecurityGroups] where [Security Group] = @groupname"
+            sSQL = "select SecurityGroup_id from [_SecurityGroups] where [Security Group] = @groupname" & _Misc.CollateNoCase(cn)
             cmdRun = cn.CreateCommand
             cmdRun.CommandText = sSQL
             cmdRun.Parameters.AddWithValue("@groupname", sGroupName)

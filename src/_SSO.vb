@@ -334,7 +334,7 @@ Module _SSO
     End Function
 
     Friend Function SSO_GetRedirectURI(ByVal request As System.Web.HttpRequest) As String
-        Dim s As String = request.Url.AbsoluteUri
+        Dim s As String = request.Url.GetLeftPart(UriPartial.Authority) & request.RawUrl
         Dim i As Integer = s.IndexOf("?")
         If i > 0 Then s = s.Substring(0, i)
         Return s

@@ -34,9 +34,8 @@ Public Class default_project
 
             ' If(..., "") turns a missing state into an empty string before StartsWith is called.
             If If(Request.Form("state"), "").StartsWith("sso|") Then
-                ' Substring(4) drops the four-character "sso|" prefix and keeps the rest as the
-                ' request data.
-                Dim requests As String = Request.Form("state").Substring(4)
+                ' The state is "sso|<project>|<nonce>": its second field is the project name.
+                Dim requests As String = Request.Form("state").Split("|"c)(1)
                 _SSO.SSO_HandleCallback(Me.Page, requests, sRootPath)
                 Exit Sub
             End If
@@ -175,7 +174,7 @@ Public Class default_project
         End If
 
         strScript = strScript & "ProjectDateFormat=""" & Session(sProjectName & "_Settings").dateformat & """;"
-        strScript = strScript & "edition=""" & LCase(Page.Session("appedition")) & """;"
+        strScript = strScript & "edition=""" & LCase("" & Page.Session("appedition")) & """;"
 
         strScript = strScript & "EmpLimitMsg=""" & _Employee.EmpLimitExceeded(cn, Page) & """;"
 

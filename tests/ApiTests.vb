@@ -116,6 +116,13 @@ Public Class ApiTests
         Assert.StartsWith("Sync Complete. 0 added. 1 updated. 1 deleted.", r.Item2(0)("result").ToString())
         Assert.Equal("desk", Sql("SELECT entity_type FROM _RecycleBin WHERE entity_id = 's2'"))
         Assert.Contains("username field", Api("POST", "Sync/employees", "jsonrecords", "[{""firstname"":""X""}]").Item2(0)("error").ToString())
+        ' Employees the sync made are deleted once the source drops them; asset changes name the asset.
+        Api("POST", "Sync/employees", "jsonrecords", "[{""firstname"":""Ann"",""username"":""ann"",""id"":""y1""},{""firstname"":""Bob"",""username"":""bob"",""id"":""y2""}]")
+        Api("POST", "Sync/employees", "jsonrecords", "[{""firstname"":""Ann"",""username"":""ann"",""id"":""y1""}]")
+        Assert.Equal("employee", Sql("SELECT entity_type FROM _RecycleBin WHERE entity_id = 'y2'"))
+        Dim sAssets = "[{""name"":""Printer"",""key"":""p1"",""asset_id"":""x1""},{""name"":""Scanner"",""key"":""p2"",""asset_id"":""x2""}]"
+        Assert.Equal("Printer", Api("POST", "Sync/assets", "jsonrecords", sAssets).Item2(3)("changes")(0)("details").ToString())
+        Assert.Equal("Scanner", Api("POST", "Sync/assets", "jsonrecords", "[{""name"":""Printer"",""key"":""p1"",""asset_id"":""x1""}]").Item2(3)("changes")(0)("details").ToString())
 
         ' The configured AD server does not answer: the sync's own error is recorded.
         Sql("INSERT INTO _Properties VALUES ('SyncType','syncad'),('adserver','127.0.0.1:1')")

@@ -46,6 +46,7 @@ Public Class ProjectTests
         Dim sPage = New Site().Get(sProject & "/")
         Assert.Contains("ProjectStartup();", sPage)
         Assert.Contains("Please Enter Your Activation Key", sPage)   ' no edition yet
+        Assert.Contains("edition="""";", sPage)
         Assert.Matches("csrf-token"" content=""[^""]{40,}", sPage)
         Sql(sProject, "UPDATE [_Properties] SET [value] = 'true' WHERE [property] = 'restricted'")
         Assert.Contains("ShowLogin();", New Site().Get(sProject & "/"))
@@ -61,6 +62,29 @@ Public Class ProjectTests
         Dim r = New Site().Client.GetAsync(sProject & "/?sso=init").Result
         Assert.Equal(HttpStatusCode.Redirect, r.StatusCode)
         Assert.StartsWith("https://login.microsoftonline.com/contoso/oauth2/v2.0/authorize?client_id=client-1", r.Headers.Location.ToString())
+    End Sub
+
+    ' Entra ID is not here: each return reaches the token exchange and answers with the code's own error.
+    <Fact>
+    Public Sub EntraReturnsReachTheTokenExchange()
+        Dim sProject = New Site().NewProject()
+        Sql(sProject, "INSERT INTO [_Properties] VALUES ('AzureClientID', 'client-1'), ('AzureTenant', 'contoso'), ('AzureClientSecret', '" & ObbeLia._Misc.Crypto.Encrypt("s3cret") & "')")
+        Dim http As New HttpClient(New HttpClientHandler With {.UseCookies = False, .AllowAutoRedirect = False}) With {.BaseAddress = New Uri(Site.BaseUrl), .Timeout = TimeSpan.FromSeconds(180)}
+        Dim init = http.GetAsync(sProject & "/?sso=init").Result
+        Dim sLocation = init.Headers.Location.OriginalString
+        Assert.Contains("&redirect_uri=" & Uri.EscapeDataString(Site.BaseUrl & sProject & "/") & "&", sLocation)
+        Dim sState = Uri.UnescapeDataString(Text.RegularExpressions.Regex.Match(sLocation, "&state=([^&]+)").Groups(1).Value)
+        Dim sCookie = init.Headers.GetValues("Set-Cookie").First(Function(c) c.StartsWith(sProject & "_obbelia_ssostate=")).Split(";"c)(0)
+        Dim sendBack = Function(sReturnState As String, sField As String) As String
+                           Dim req As New HttpRequestMessage(HttpMethod.Post, sProject & "/") With {.Content = New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"state", sReturnState}, {sField, "access_denied"}})}
+                           req.Headers.Add("Cookie", sCookie)
+                           Dim r = http.SendAsync(req).Result
+                           Return CInt(r.StatusCode) & " " & r.Content.ReadAsStringAsync().Result
+                       End Function
+        Assert.Contains("Token exchange failed: ", sendBack(sState, "code"))
+        Assert.Contains("Authentication failed: access_denied", sendBack(sState, "error"))
+        Assert.StartsWith("200 Error: ", sendBack("AzureAuthCode", "code"))
+        Assert.StartsWith("200 Token exchange failed: ", sendBack("testazure", "code"))
     End Sub
 
     <Fact>
@@ -183,10 +207,13 @@ Public Class ProjectTests
         Assert.Contains("name ='Desk 2'", sPanels)
         Assert.Contains("<div id =""e1""", sPanels)
         Assert.StartsWith("1|", Act(s, sProject, "getfloorhash", "floorid", "f1"))
-        ' Moved, and on desk d1.
-        sJson = "{""panelhtml"":[" & panel("<div id=""e1"" class=""pnl employeepanel"" deskid=""d1""><span f=""firstname"" class=""canedit"">Ann</span><span f=""lastname"" class=""canedit"">Lee</span></div>") & "],""x"":[""30px""],""y"":[""5px""],""w"":[""auto""],""h"":[""auto""]}"
-        Act(s, sProject, "savefloorpanels", "floorid", "f1", "jsonpanels", sJson)
+        Assert.Equal("staff", Sql(sProject, "SELECT [SecurityGroup_id] FROM [_Employees] WHERE [id] = 'e1'"))
+        ' A new desk, then the employee moved onto desk d1: the existing panel is not inserted again.
+        sJson = "{""panelhtml"":[" & panel("<div id=""d3"" class=""pnl deskpanel"" newpanel=""true""><span f=""deskname"" class=""canedit"">Desk 3</span></div>") & "," &
+            panel("<div id=""e1"" class=""pnl employeepanel"" deskid=""d1""><span f=""firstname"" class=""canedit"">Ann</span><span f=""lastname"" class=""canedit"">Lee</span></div>") & "],""x"":[""130px"",""30px""],""y"":[""5px"",""5px""],""w"":[""auto"",""auto""],""h"":[""auto"",""auto""]}"
+        Assert.Equal("", Act(s, sProject, "savefloorpanels", "floorid", "f1", "jsonpanels", sJson))
         Assert.Equal("30", Sql(sProject, "SELECT CAST([left] AS INTEGER) || '' FROM [_Employees] WHERE [id] = 'e1'"))
+        Assert.Equal("Desk 3", Sql(sProject, "SELECT [deskname] FROM [_Desks] WHERE [desk_id] = 'd3'"))
         Act(s, sProject, "assigndesk", "deskid", "d2", "empid", "e1")
         Assert.Equal("d2", Sql(sProject, "SELECT [desk_id] FROM [_Employees] WHERE [id] = 'e1'"))
         Assert.Equal("", Act(s, sProject, "checkemptodeskconflit", "deskid", "d1"))
@@ -195,7 +222,7 @@ Public Class ProjectTests
         Act(s, sProject, "deletepanel", "paneltype", "assetpanel", "panelid", "a1", "deletefromdb", "true")
         Assert.Equal(0L, Sql(sProject, "SELECT COUNT(*) FROM [_Assets]"))
         ' New names, naming rules, stamps.
-        Assert.Equal("Desk 3", Act(s, sProject, "getnewdeskname", "floorid", "f1"))
+        Assert.Equal("Desk 4", Act(s, sProject, "getnewdeskname", "floorid", "f1"))
         Assert.Equal("Asset 1", Act(s, sProject, "getnewassetname", "floorid", "f1"))
         Dim sRules = "{""desk"":{""prefix"":""G-"",""basename"":""Hot"",""separator"":""-"",""startat"":5}}"
         Assert.Equal("ERROR: Unknown floor.", Act(s, sProject, "savefloornamingrules", "floorid", "nosuch", "namingrules", sRules))

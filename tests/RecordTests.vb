@@ -58,6 +58,7 @@ Public Class RecordTests
         Assert.Contains("fieldname=""firstname"" type=""text"" value="""" fieldrequired='true'", Form("loaddetailform", "id", "e1", "parm3", "new", "boxtype", "employee"))
         Assert.Equal("", Save("employee", "new", "e1", "firstname", "Ann", "lastname", "Lee", "username", "ann", "password", "pw1"))
         Assert.Equal("", Save("employee", "new", "e2", "firstname", "Bob", "lastname", "Ray", "username", "bob"))
+        Assert.Equal("staff", Db("SELECT [SecurityGroup_id] FROM [_Employees] WHERE [id] = 'e2'"))
         Assert.Contains("The username 'ann' already exists", Save("employee", "new", "e3", "firstname", "Cy", "username", "ann"))
         Assert.Contains("recname=""Ann Lee""", Form("loaddetailform", "id", "e1", "parm3", "live", "boxtype", "employee"))
         Assert.Contains("value=""Ann""", Form("loaddetailform", "id", "e1", "parm3", "edit", "boxtype", "employee"))

@@ -133,23 +133,40 @@ Public Class ToolsTests
                         End Function)
     End Function
 
-    <Fact>
-    Public Sub TestEmailGoesToTheSmtpServer()
+    ' Runs the sender with the port of a one-message SMTP server on this machine; returns the mail.
+    Private Shared Function MailSentBy(send As Action(Of String)) As String
         Dim oListener As New TcpListener(Net.IPAddress.Loopback, 0)
         oListener.Start()
         Try
             Dim tMail = ReceiveOneMail(oListener)
-            Dim sPort = CType(oListener.LocalEndpoint, Net.IPEndPoint).Port.ToString()
-            Assert.Equal("", Tool("Tools_Settings.aspx", "action", "sendtestemail", "emailprovider", "smtp", "smtpserver", "127.0.0.1", "smtpport", sPort,
-                                  "smtpfromemail", "admin@example.test", "smtptoemail", "ops@example.test", "smtpenablessl", "false"))
+            send(CType(oListener.LocalEndpoint, Net.IPEndPoint).Port.ToString())
             Assert.True(tMail.Wait(30000))
-            Assert.Contains("Subject: Obbelia Test Email", tMail.Result)
-            Assert.Contains("ops@example.test", tMail.Result)
+            Return tMail.Result
         Finally
             oListener.Stop()
         End Try
+    End Function
+
+    <Fact>
+    Public Sub TestEmailGoesToTheSmtpServer()
+        Dim sMail = MailSentBy(Sub(sPort) Assert.Equal("", Tool("Tools_Settings.aspx", "action", "sendtestemail", "emailprovider", "smtp", "smtpserver", "127.0.0.1", "smtpport", sPort,
+                                                              "smtpfromemail", "admin@example.test", "smtptoemail", "ops@example.test", "smtpenablessl", "false")))
+        Assert.Contains("Subject: Obbelia Test Email", sMail)
+        Assert.Contains("ops@example.test", sMail)
         Assert.Equal("SMTP Server field cannot be blank", Tool("Tools_Settings.aspx", "action", "sendtestemail", "smtpserver", "", "smtptoemail", "ops@example.test"))
         Assert.Equal("Error: Mailgun domain is required", Tool("Tools_Settings.aspx", "action", "sendtestemail", "emailprovider", "mailgun", "emailapikey", "k"))
+    End Sub
+
+    <Fact>
+    Public Sub ActivityLogEventsAreMailedThroughTheTemplate()
+        Dim sMail = MailSentBy(Sub(sPort)
+                                   Tool("Tools_Settings.aspx", "action", "savesettings", "emailprovider", "smtp", "smtpserver", "127.0.0.1", "smtpport", sPort,
+                                        "smtpfromemail", "admin@example.test", "smtpenablessl", "false")
+                                   Tool("Tools_Settings.aspx", "action", "savelogevents", "events", "Add Security Group:ops@example.test")
+                                   AddGroup("Mailed")
+                               End Sub)
+        Assert.Contains("Subject: Obbelia Add Security Group", sMail)
+        Assert.Contains("Security Group Added: 'Mailed'", sMail)
     End Sub
 
     <Fact>
@@ -274,6 +291,10 @@ Public Class ToolsTests
         Assert.Contains(">Facilities Team<", Tool("Tools_SecurityGroupList.aspx"))
         DeleteGroup(sID, "Facilities Team")
         Assert.DoesNotContain("Facilities", Tool("Tools_SecurityGroupList.aspx"))
+        ' The administrators' group can be neither saved nor deleted.
+        Dim sAdmin = Tool("Tools_SecurityGroupDetail.aspx", "action", "admin")
+        Assert.DoesNotContain("id=""btnSecGroupSave""", sAdmin)
+        Assert.Contains("id=""divAdminGroupNote"" style=""display:;""", sAdmin)
     End Sub
 
     <Fact>

@@ -3,7 +3,7 @@
 CREATE TABLE [_Employees] ([id] TEXT UNIQUE, [firstname] TEXT, [lastname] TEXT, [username] TEXT, [password] TEXT, [email] TEXT, [department] TEXT,
   [SecurityGroup_id] TEXT, [desk_id] TEXT, [floor_id] TEXT, [top] TEXT, [left] TEXT, [width] TEXT, [height] TEXT, [picalign] TEXT, [latitude] TEXT, [longitude] TEXT,
   [address] TEXT, [city] TEXT, [state] TEXT, [zip] TEXT, [country] TEXT, [CustomClickURL] TEXT, [Enable My iCal] TEXT, [category] TEXT,
-  [sys_supervisor_id] TEXT, [sys_supervisor_key] TEXT, [sys_supervisor_src] TEXT, [sys_dn] TEXT, [sys_azureid] TEXT, [sys_adimagebytes] TEXT, [sys_presence] TEXT, [sys_suppressnotifications] TEXT);
+  [sys_supervisor_id] TEXT, [sys_supervisor_key] TEXT, [sys_supervisor_src] TEXT, [sys_dn] TEXT, [sys_azureid] TEXT, [sys_adimagebytes] TEXT, [sys_presence] TEXT, [sys_suppressnotifications] TEXT, [sys_syncsource] TEXT);
 CREATE TABLE [_Desks] ([desk_id] TEXT UNIQUE, [deskname] TEXT, [floor_id] TEXT, [Category] TEXT, [depts_can_book] TEXT, [top] TEXT, [left] TEXT, [width] TEXT, [height] TEXT,
   [picalign] TEXT, [latitude] TEXT, [longitude] TEXT, [CustomClickURL] TEXT, [key] TEXT);
 CREATE TABLE [_Assets] ([asset_id] TEXT UNIQUE, [name] TEXT, [category] TEXT, [floor_id] TEXT, [employee_id] TEXT, [top] TEXT, [left] TEXT, [width] TEXT, [height] TEXT,
@@ -33,7 +33,7 @@ CREATE TABLE [_ServiceRequests] ([request_id] TEXT, [category] TEXT, [createdby]
 INSERT INTO [_Employees] ([id],[firstname],[lastname],[username],[password],[SecurityGroup_id],[floor_id]) VALUES ('admin','Admin','','admin','','admin','-1');
 INSERT INTO [_Employees] ([id],[firstname],[lastname],[username],[password],[SecurityGroup_id],[floor_id]) VALUES ('user','Sample','User','user','','staff','-1');
 
-INSERT INTO [_SecurityGroups] ([SecurityGroup_id],[Security Group],[permissions],[Hidden Pages]) VALUES ('admin','Administrators','[all]','');
+INSERT INTO [_SecurityGroups] ([SecurityGroup_id],[Security Group],[permissions],[Hidden Pages]) VALUES ('admin','Admin','[all]','');
 INSERT INTO [_SecurityGroups] ([SecurityGroup_id],[Security Group],[permissions],[Hidden Pages]) VALUES ('staff','Staff','request_move,can_book,request_service','folder_tools');
 INSERT INTO [_SecurityGroups] ([SecurityGroup_id],[Security Group],[permissions],[Hidden Pages]) VALUES ('public','Public','','folder_tools');
 
