@@ -262,6 +262,83 @@ Partial Public Class AjaxAction
         End If
     End Sub
 
+    ''' <summary>
+    ''' The import records (JSON) of an uploaded CSV, Active Directory or Entra ID, for the import
+    ''' type named in the query string as the uploads name it; the import functions read the
+    ''' query string's fieldmap, else the map saved for the type.
+    ''' </summary>
+    Sub GetImportJson()
+        Dim cn As Object
+        Dim sJson As String
+        Dim root As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sProjectName As String = Request.QueryString("projectname")
+        Dim sImportType As String = Request.QueryString("importtype")
+
+        If RequireManagePermission(sProjectName) = False Then Exit Sub
+        _Misc.opendb(cn, root, sProjectName)
+        If sImportType = "importad" Or sImportType = "syncad" Then
+            sJson = _Import2.GetImportJson_FromAD(cn, sImportType, Me.Page, root, sProjectName)
+        ElseIf sImportType = "importazuread" Or sImportType = "syncazuread" Then
+            sJson = _Import2.GetImportJson_FromAzureAD(cn, sImportType, Me.Page, root, sProjectName, Session)
+        Else
+            sJson = _Import2.GetImportJson_FromCSV(root, sProjectName, cn, sImportType, Me.Page)
+        End If
+        cn.Close()
+
+        Response.Clear()
+        Response.Write(sJson)
+        Response.End()
+    End Sub
+
+    ''' <summary>
+    ''' Saves the posted Active Directory connection fields as GetADDomains reads them (a password
+    ''' encrypted, a blank one kept) and answers the stored connection without the passwords.
+    ''' </summary>
+    Sub SaveADSettings()
+        Dim cn As Object
+        Dim root As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sProjectName As String = Request.Form("projectname")
+        Dim oSettings As New Dictionary(Of String, String)
+
+        If RequirePermission(sProjectName, "edit_side_menu") = False Then Exit Sub
+        _Misc.opendb(cn, root, sProjectName)
+        For Each sKey In {"adserver", "adfilter", "adusername", "adpassword", "adusessl", "adserver2", "adfilter2", "adusername2", "adpassword2", "adusessl2", "adseconddomain"}
+            If sKey.StartsWith("adpassword") Then
+                If Request.Form(sKey) <> "" Then SyncScheduler.SaveProperty(cn, sKey, _Misc.Crypto.EncryptSecure(Request.Form(sKey)))
+            Else
+                If Request.Form(sKey) IsNot Nothing Then SyncScheduler.SaveProperty(cn, sKey, Request.Form(sKey))
+                oSettings(sKey) = _Azure.GetAzureSetting(cn, sKey)
+            End If
+        Next
+        cn.Close()
+
+        Response.Clear()
+        Response.Write(JsonConvert.SerializeObject(oSettings))
+        Response.End()
+    End Sub
+
+    ''' <summary>
+    ''' Saves the posted fieldmap as the _Properties row named by the import type (the map
+    ''' GetImportMapArray reads when the query string gives none) and answers the stored map.
+    ''' </summary>
+    Sub SaveImportMap()
+        Dim cn As Object
+        Dim sMap As String
+        Dim root As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sProjectName As String = Request.Form("projectname")
+        Dim sImportType As String = Request.Form("importtype")
+
+        If RequirePermission(sProjectName, "edit_side_menu") = False Then Exit Sub
+        _Misc.opendb(cn, root, sProjectName)
+        If Request.Form("fieldmap") IsNot Nothing Then SyncScheduler.SaveProperty(cn, sImportType, Request.Form("fieldmap"))
+        sMap = _Azure.GetAzureSetting(cn, sImportType)
+        cn.Close()
+
+        Response.Clear()
+        Response.Write(sMap)
+        Response.End()
+    End Sub
+
     Sub ResizeAndSaveImage(ByVal [file] As HttpPostedFile, ByVal sImagePath As String, ByVal w As Integer, ByVal h As Integer)
         Dim sourceImage As System.Drawing.Image = System.Drawing.Image.FromStream([file].InputStream)
         sImagePath = sImagePath.Replace("\"c, IO.Path.DirectorySeparatorChar) ' libgdiplus saves to the path itself, without MONO_IOMAP

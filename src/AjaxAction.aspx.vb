@@ -309,6 +309,21 @@ Partial Public Class AjaxAction
             Exit Sub
         End If
 
+        If sAction = "getimportjson" Then
+            Call GetImportJson()
+            Exit Sub
+        End If
+
+        If sAction = "saveadsettings" Then
+            Call SaveADSettings()
+            Exit Sub
+        End If
+
+        If sAction = "saveimportmap" Then
+            Call SaveImportMap()
+            Exit Sub
+        End If
+
         If sAction = "getcustomstamps" Then
             Call GetCustomStamps()
             Exit Sub
