@@ -30,6 +30,10 @@ Partial Public Class Tools_Settings
                 SaveSSOSettings()
             Case "resetsidemenu"
                 ResetSideMenu()
+            Case "savesyncschedule"
+                SaveSyncSchedule()
+            Case "saveazuresettingstest"
+                SaveAzureSettingsTest()
             Case Else
                 LoadSettings()
         End Select
@@ -895,6 +899,47 @@ Partial Public Class Tools_Settings
         cmd.CommandText = sSQL
         cmd.ExecuteNonQuery()
         cn.Close()
+        Response.Clear()
+        Response.Write("")
+        Response.End()
+    End Sub
+
+    ''' <summary>
+    ''' The scheduled sync form of ImportOptions: its five keys, and SyncNextRun emptied so the
+    ''' scheduler computes the next run from them.
+    ''' </summary>
+    Public Sub SaveSyncSchedule()
+        Dim cn As Object = Nothing
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sProjectname As String = Request.Form("projectname")
+        If Session(sProjectname & "_Permissions").Edit_Side_Menu = False Then
+            Response.Clear()
+            Response.Write("<p>Access Denied. User must have EditSideMenu permission.</p>")
+            Response.End()
+            Return
+        End If
+        _Misc.opendb(cn, sRoot, sProjectname)
+        For Each sKey In {"SyncType", "SyncSchedule", "SyncTime1", "SyncTime2", "SyncDay"}
+            SyncScheduler.SaveProperty(cn, sKey, Request.Form(LCase(sKey)) & "")
+        Next
+        SyncScheduler.SaveProperty(cn, "SyncNextRun", "")
+        cn.Close()
+        Response.Clear()
+        Response.Write("")
+        Response.End()
+    End Sub
+
+    ''' <summary>The Entra ID settings that TestAzure_Step1 (Test_AzureAuth.aspx) tests.</summary>
+    Public Sub SaveAzureSettingsTest()
+        Dim sProjectname As String = Request.Form("projectname")
+        If Session(sProjectname & "_Permissions").Edit_Side_Menu = False Then
+            Response.Clear()
+            Response.Write("<p>Access Denied. User must have EditSideMenu permission.</p>")
+            Response.End()
+            Return
+        End If
+        _Import2.SaveAzureSettings_Test(sProjectname, Request.Form("azureclientid"), Request.Form("azureclientsecret"), Request.Form("azuretenant"), Request.Form("azureusername"),
+                                        Request.Form("azurefilter"), Request.Form("azuregroup"), Request.Form("azurenested"), Me, Request.Form("azurecloud"))
         Response.Clear()
         Response.Write("")
         Response.End()
