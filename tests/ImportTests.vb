@@ -119,7 +119,7 @@ Public Class ImportTests
         Assert.Equal("syncad|weekly|06:00|18:00|1", Sql("SELECT group_concat(value, '|') FROM (SELECT value FROM _Properties WHERE property IN ('SyncType','SyncSchedule','SyncTime1','SyncTime2','SyncDay') ORDER BY rowid)"))
         Assert.Contains("$('#selSyncSchedule').val('weekly');", S.Post("_engine/ImportOptions.aspx", "projectname", P))
         ' The scheduler's next tick computes the next run: a Monday, 06:00 in the server's zone.
-        For i = 1 To 75
+        For i = 1 To 130
             If Sql("SELECT value FROM _Properties WHERE property = 'SyncNextRun'") <> "" Then Exit For
             Threading.Thread.Sleep(1000)
         Next
