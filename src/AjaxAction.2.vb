@@ -213,6 +213,8 @@ Inherits System.Web.UI.Page
 			Response.ContentType = "application/jsonp"
 			Response.Write(serializer.Serialize(items))
 			Response.End()
+		Else
+			db.close()
 		End If
 	End Sub
 
