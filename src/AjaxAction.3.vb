@@ -64,7 +64,7 @@ Partial Public Class AjaxAction
             ' Validate file extension based on upload type
             Dim isFloorUpload As Boolean = (sUploadType = "floor" OrElse sUploadType = "replacefloor")
             Dim isImageUpload As Boolean = (sUploadType = "employeepanelpic" OrElse sUploadType = "employee" OrElse sUploadType = "assetpanelpic" OrElse sUploadType = "asset" OrElse sUploadType = "desk" OrElse sUploadType = "deskpanelpic" OrElse sUploadType = "pageicon")
-            Dim isCsvUpload As Boolean = (sUploadType = "importassetcsv" OrElse sUploadType = "syncassetcsv" OrElse sUploadType = "importdeskcsv" OrElse sUploadType = "syncdeskcsv" OrElse sUploadType = "importempcsv" OrElse sUploadType = "syncempcsv")
+            Dim isCsvUpload As Boolean = (sUploadType = "importassetcsv" OrElse sUploadType = "syncassetcsv" OrElse sUploadType = "importdeskcsv" OrElse sUploadType = "syncdeskcsv" OrElse sUploadType = "importempcsv" OrElse sUploadType = "syncempcsv" OrElse sUploadType = "synccsv" OrElse sUploadType = "importcsv")
             Dim isProjectUpload As Boolean = (sUploadType = "project")
             Dim isStampUpload As Boolean = (sUploadType = "stamp")
             Dim allowedStampExt As String() = {".jpg", ".jpeg", ".png", ".svg"}
@@ -136,10 +136,13 @@ Partial Public Class AjaxAction
                     'Check that project.db file exists.
                     If Not System.IO.File.Exists(sExtractTo & "\data\project.db") And Not System.IO.File.Exists(sExtractTo & "\data\project.sdf") Then
                         sError = "Error: The uploaded project '" & sFilename & "' is invalid. Project database missing."
+                        If System.IO.Directory.Exists(sExtractTo) Then
+                            System.IO.Directory.Delete(sExtractTo, True)
+                        End If
                     End If
 
                     'If the username is a hosted account, set an entry in the file for later.
-                    If System.IO.File.Exists(root & "_engine\hosted.txt") Then
+                    If sError = "" AndAlso System.IO.File.Exists(root & "_engine\hosted.txt") Then
 
                         _Startup.RecordHostedAccountID(root, System.IO.Path.GetFileName(sExtractTo), Me.Page)
 
@@ -356,6 +359,7 @@ Partial Public Class AjaxAction
             ElseIf LCase(Right(sImagePath, 4)) = ".png" Then
                 newImage.Save(sImagePath, System.Drawing.Imaging.ImageFormat.Png)
             End If
+            newImage.Dispose()
         Else
             If LCase(Right(sImagePath, 4)) = ".jpg" Then
                 sourceImage.Save(sImagePath, System.Drawing.Imaging.ImageFormat.Jpeg)
@@ -363,6 +367,7 @@ Partial Public Class AjaxAction
                 sourceImage.Save(sImagePath, System.Drawing.Imaging.ImageFormat.Png)
             End If
         End If
+        sourceImage.Dispose()
 
     End Sub
 
@@ -393,7 +398,7 @@ Partial Public Class AjaxAction
         Dim sProjectName As String = Request.QueryString("projectname")
         Dim sZipName As String
 
-        If sProjectName <> "" Then
+        If sProjectName <> "" AndAlso sProjectName.IndexOfAny(IO.Path.GetInvalidFileNameChars()) < 0 AndAlso sProjectName.IndexOf("\"c) < 0 AndAlso sProjectName <> "." AndAlso sProjectName <> ".." Then
 
             sZipName = sProjectName & ".sm5.zip"
 
