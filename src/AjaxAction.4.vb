@@ -122,6 +122,7 @@ Partial Class AjaxAction
     End Sub
 
     Public Sub ClearAllNotifications()
+        Dim failed As Boolean = False
         Dim rootFolder As String = _Misc.GetRoot_FromEngine(Request)
         Dim ProjectName As String = Request.Form("projectname")
         Dim username As String = "" & Session(ProjectName & "_username")
@@ -140,13 +141,18 @@ Partial Class AjaxAction
                 End If
                 cn.Close()
             Catch
+                failed = True
                 If cn IsNot Nothing Then
                     Try : cn.Close() : Catch : End Try
                 End If
             End Try
         End If
         Response.Clear()
-        Response.Write("ok")
+        If failed Then
+            Response.Write("error")
+        Else
+            Response.Write("ok")
+        End If
         Response.End()
     End Sub
 
