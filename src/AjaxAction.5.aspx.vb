@@ -203,10 +203,10 @@ Partial Public Class AjaxAction
 			'  how many requests for this desk are there?
 			'  create a div with the request string
 			Dim requestArray As List(Of String) = sProfiles
-			' Counts the request entries whose text contains this desk id. A non-zero count
+			' Counts the request entries for this desk ("desk_" and its id). A non-zero count
 			' appears as req only for users who may manage service requests.
 			sTotalRequests = requestArray.Where(Function(str)
-													Return str.Contains(sDeskID)
+													Return String.Equals(str, "desk_" & sDeskID, StringComparison.OrdinalIgnoreCase)
 												End Function).Count()
 			' End of 5.2.7
 
@@ -287,6 +287,7 @@ Partial Public Class AjaxAction
 		Dim sDeskID As String = Request.Form("deskid")
 		Dim sEmpID As String = Request.Form("empid")
 		Call _Misc.opendb(cn, sRoot, sProjectName)
+		Try
 
 		' Moves only this employee. Other employees already on the desk keep their assignment.
 		sSQL = "UPDATE [_employees] SET [desk_id] = @deskid WHERE [id] = @empid"
@@ -301,7 +302,9 @@ Partial Public Class AjaxAction
 		' the new desk.
 		Dim sDeskName As String = _Asset.GetDeskNameFromID(cn, sDeskID)
 		_Misc.CreateNotification(sProjectName, cn, Session, sEmpID, "desk_changed", "Desk Assignment Changed", "You have been assigned to " & sDeskName, "employee", sEmpID)
-		cn.Close()
+		Finally
+			cn.Close()
+		End Try
 	End Sub
 
 End Class
