@@ -249,6 +249,8 @@ Partial Public Class AjaxAction
             Response.Clear()
             Response.Write(strOutput)
             Response.End()
+        Else
+            rst.Close()
         End If
     End Sub
 
