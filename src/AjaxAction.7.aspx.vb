@@ -23,6 +23,7 @@ Partial Public Class AjaxAction
             sText = sText.Replace("""", "&quot;")
 
             Dim sFloorURL As String = "" & drProjects("floorURL")
+            sFloorURL = sFloorURL.Replace("&", "&amp;").Replace("""", "&quot;").Replace("<", "&lt;")
             Dim sPanelTheme As String = "" & drProjects("PanelTheme")
 
             Dim nFloorScale As Double = 1
@@ -143,8 +144,11 @@ Partial Public Class AjaxAction
 
                 newsize.Width = img.Width / 4
                 newsize.Height = img.Width / 4
+                Dim imgLarge As System.Drawing.Image = img
                 img = _Misc.ResizeImage(img, newsize)
                 img.Save(sNewFilePath, System.Drawing.Imaging.ImageFormat.Jpeg)
+                img.Dispose()
+                If Not imgLarge Is img Then imgLarge.Dispose()
 
                 ms.Close()
             End Using
