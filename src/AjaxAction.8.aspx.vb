@@ -367,6 +367,7 @@ Partial Public Class AjaxAction
         Dim dLong As Double = -91.837468
 
         Call _Misc.opendb(cn, sRootPath, sProjectName)
+        Try
         ' The extra columns are filled with 'auto' only when both exist. If just one exists, the
         ' shorter insert is used.
         If FieldExists("employee count", "_assets", cn) = True And FieldExists("floors", "_assets", cn) = True Then
@@ -385,7 +386,9 @@ Partial Public Class AjaxAction
         cmd.Parameters.AddWithValue("@longitude", dLong)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
-        cn.Close()
+        Finally
+            cn.Close()
+        End Try
         Response.Clear()
         Response.Write("")
         Response.End()
