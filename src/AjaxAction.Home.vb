@@ -64,7 +64,7 @@ Partial Public Class AjaxAction
                 cmd.Dispose()
                 dbc.Close()
 
-                If File.Exists(root & sProject & "\images\asset" & sId & ".png") Then
+                If sId.IndexOfAny(Path.GetInvalidFileNameChars()) = -1 AndAlso sId.IndexOf("\"c) = -1 AndAlso File.Exists(root & sProject & "\images\asset" & sId & ".png") Then
                     File.Delete(root & sProject & "\images\asset" & sId & ".png")
                 End If
 
@@ -131,6 +131,8 @@ Partial Public Class AjaxAction
                     End If
             End Select
         Next
+        rs.Close()
+        cmd.Dispose()
         dbc.Close()
 
         Response.Clear()
@@ -145,6 +147,7 @@ Partial Public Class AjaxAction
 
         Dim root As String = GetRoot_FromEngine(Request)
         Dim sProject As String = Request.Form("projectname")
+        If Not RequireManagePermission(sProject) Then Exit Sub
         Dim reportname As String = Request.Form("reportname")
         'Require ValidateRequest(False) and Unvalidated.Form because we need accept HTML and script
         Dim sql As String = Request.Unvalidated.Form("sql")
@@ -302,7 +305,7 @@ Partial Public Class AjaxAction
         z = autoNum - 1
         Do
             z += 1
-            If z > autoNum + 10000 Then Exit Sub
+            If z > autoNum + 10000 Then dbc.Close() : Exit Sub
             newname = sSearchPrefix & sSearchMid & sSearchStartNum & z & sSearchSuffix
         Loop While vPanels.IndexOf(newname) <> -1
         dbc.Close()
