@@ -128,6 +128,7 @@ Partial Public Class _default
             Dim cmd As Object = cn.CreateCommand
             cmd.CommandText = sSQL
             cmd.ExecuteNonQuery()
+            cmd.Dispose()
 
             sSQL = "INSERT INTO [_ApplicationProperties] ([name],[value]) VALUES ('Manage Projects Password', @password)"
             cmd = cn.CreateCommand
@@ -348,6 +349,7 @@ Partial Public Class _default
             Dim cmd As Object = cn.CreateCommand
             cmd.CommandText = sSQL
             cmd.ExecuteNonQuery()
+            cmd.Dispose()
 
             sSQL = "DELETE from [_ApplicationProperties] where [name] LIKE 'ManageBackupCode_%'"
             cmd = cn.CreateCommand
@@ -357,6 +359,7 @@ Partial Public Class _default
 
             cn.Close()
 
+            Application("ManageProjectsPassword") = ""
             Session("ManageProjectsPassword") = ""
         End If
     End Sub
