@@ -146,6 +146,12 @@ Partial Public Class _default
 
             Dim sql1 As String
 
+            Dim cmdr = cn.CreateCommand()
+            cmdr.CommandText = "SELECT COUNT(*) FROM [_Reports] WHERE [id] IN ('openrequests', 'closedrequests', 'myassignedrequests', 'myrequests', 'myclosedrequests')"
+            Dim reportCount As Integer = cmdr.ExecuteScalar()
+            cmdr.Dispose()
+            If reportCount = 0 Then
+
 
             ''add the requests list_requests report
             'list open requests
@@ -196,8 +202,8 @@ Partial Public Class _default
             cmd.CommandText = sql1
             cmd.Parameters.AddWithValue("@listsql", listsql)
             cmd.ExecuteNonQuery()
-            cmd.CommandText = sql1
-            cmd.CommandText = sql1
+            cmd.Dispose()
+            End If
 
         Catch ex As Exception
 
@@ -315,7 +321,9 @@ Partial Public Class _default
         cmd.CommandText = sql
         cmd.Parameters.AddWithValue("@encryptedPassword", encryptedPassword)
         cmd.Parameters.AddWithValue("@userId", userId)
-        Return cmd.ExecuteNonQuery()
+        Dim rows As Integer = cmd.ExecuteNonQuery()
+        cmd.Dispose()
+        Return rows
 
     End Function
 
