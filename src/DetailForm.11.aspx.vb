@@ -106,7 +106,7 @@ Partial Public Class DetailForm
             sURL = "#floor_" & sFloorID
         End If
         sHTML = "<div class=""branchFloorRow"">" &
-                "<a href=""" & sURL & """>" & sFloorName & "</a>"
+                "<a href=""" & sURL & """>" & HttpUtility.HtmlEncode(sFloorName) & "</a>"
 
         sSQL = "SELECT COUNT(Id) AS empcount FROM   _Employees WHERE (Floor_Id = @floorid)"
         cmd = cn.CreateCommand
@@ -147,7 +147,7 @@ Partial Public Class DetailForm
         MyReader.Close()
         cmd.Dispose()
         If sEmpID <> "" Then
-            sHTML = "<a href=""javascript:void(0)"" onclick=""sethash('#emp_" & sEmpID & "')"">" & sEmpName & "</a>"
+            sHTML = "<a href=""javascript:void(0)"" onclick=""sethash('#emp_" & sEmpID & "')"">" & HttpUtility.HtmlEncode(sEmpName) & "</a>"
         End If
         Return sHTML
     End Function
@@ -175,9 +175,9 @@ Partial Public Class DetailForm
             sHTML = "<div fieldname=""employee_id"" class=""bgdropdown"" " &
             " empid=""" & sEmpID & """" &
             " fieldtype=""readonly""" &
-            " onclick=""LoadAjaxPopup('detailform.aspx', 'buildpopupemplist','" & sRecID & "','move')"">" & sEmpName & "</div>"
+            " onclick=""LoadAjaxPopup('detailform.aspx', 'buildpopupemplist','" & sRecID & "','move')"">" & HttpUtility.HtmlEncode(sEmpName) & "</div>"
         Else
-            sHTML = "<div fieldname=""employee_id"" empid=""" & sEmpID & """ fieldtype=""readonly"">" & sEmpName & "</div>"
+            sHTML = "<div fieldname=""employee_id"" empid=""" & sEmpID & """ fieldtype=""readonly"">" & HttpUtility.HtmlEncode(sEmpName) & "</div>"
         End If
 
 
@@ -209,9 +209,9 @@ Partial Public Class DetailForm
             " deskid=""" & sDeskID & """" &
             " floorid=""" & sFloorID & """" &
             " fieldtype=""readonly""" &
-            " onclick=""BuildPopupDeskList('" & sRecID & "','move')"">" & sDeskName & "</div>"
+            " onclick=""BuildPopupDeskList('" & sRecID & "','move')"">" & HttpUtility.HtmlEncode(sDeskName) & "</div>"
         Else
-            sHTML = "<div fieldname=""desk_id"" deskid=""" & sDeskID & """ floorid=""" & sFloorID & """ fieldtype=""readonly"">" & sDeskName & "</div>"
+            sHTML = "<div fieldname=""desk_id"" deskid=""" & sDeskID & """ floorid=""" & sFloorID & """ fieldtype=""readonly"">" & HttpUtility.HtmlEncode(sDeskName) & "</div>"
         End If
 
         Return sHTML
