@@ -63,6 +63,14 @@ Partial Public Class DetailForm
             Exit Sub
         End If
 
+        If parentExceptions <> "" AndAlso parentExceptions.Split(",").ToList.IndexOf(occDate) <> -1 Then
+            myConn.Close()
+            Response.Clear()
+            Response.Write("Error: Occurrence already detached")
+            Response.End()
+            Exit Sub
+        End If
+
         ' Create new standalone booking (single-day) for the occurrence date
         Dim newBookingId As String = System.Guid.NewGuid().ToString()
 
@@ -92,8 +100,8 @@ Partial Public Class DetailForm
         ' The guard keeps an empty list from becoming a single blank entry. Entries are compared
         ' as exact strings, so the same date written another way counts as new.
         If parentExceptions <> "" Then parts = parentExceptions.Split(",").ToList
-        ' A second call for the same date leaves the list unchanged, but the insert above has
-        ' already added another booking.
+        ' A second call for the same date is refused before the insert above, so the list
+        ' normally gains a new entry here.
         If parts.IndexOf(occDate) = -1 Then
             parts.Add(occDate)
         End If
