@@ -44,7 +44,7 @@ Partial Public Class DetailForm
         End Try
         cmd.Dispose()
 
-        sOutput &= "<div class=""ToolsHeader""><div class=""HeadingTitle"">Bookings" & If(sDeskName <> "", " — " & sDeskName, "") & "</div></div>"
+        sOutput &= "<div class=""ToolsHeader""><div class=""HeadingTitle"">Bookings" & If(sDeskName <> "", " — " & System.Web.HttpUtility.HtmlEncode(sDeskName), "") & "</div></div>"
 
         Dim iCount As Int32 = 0
 
@@ -71,7 +71,7 @@ Partial Public Class DetailForm
             sOutput &= "<div class=""BookingListRow"" onclick=""ShowDetailForm('" & rsData.Item("booking_id") & "','live', 'booking', false, '', 'bookinglist');"">"
             sOutput &= "<div class=""blr-date"">" & dStartTime.ToString(sDatePattern) & "</div>"
             sOutput &= "<div class=""blr-time"">" & sTimeRange & "</div>"
-            sOutput &= "<div class=""blr-detail"">" & sRequestedBy & If(sBookingTitle <> "", " — " & sBookingTitle, "") & "</div>"
+            sOutput &= "<div class=""blr-detail"">" & System.Web.HttpUtility.HtmlEncode(sRequestedBy) & If(sBookingTitle <> "", " — " & System.Web.HttpUtility.HtmlEncode(sBookingTitle), "") & "</div>"
             sOutput &= "</div>"
             iCount += 1
         Loop
@@ -102,8 +102,8 @@ Partial Public Class DetailForm
             Dim sBookingRecurrence As String = "" & rsData.Item("recurrence")
             Dim sBookingTitleRec As String = "" & rsData.Item("title")
             sOutput &= "<div class=""BookingListRow"" onclick=""ShowDetailForm('" & rsData.Item("booking_id") & "','live', 'booking', false, '', 'bookinglist');"">"
-            sOutput &= "<div class=""blr-detail"">" & sEmployeeName & If(sBookingTitleRec <> "", " — " & sBookingTitleRec, "") & "</div>"
-            sOutput &= "<div class=""blr-recurrence"">" & sBookingRecurrence & "</div>"
+            sOutput &= "<div class=""blr-detail"">" & System.Web.HttpUtility.HtmlEncode(sEmployeeName) & If(sBookingTitleRec <> "", " — " & System.Web.HttpUtility.HtmlEncode(sBookingTitleRec), "") & "</div>"
+            sOutput &= "<div class=""blr-recurrence"">" & System.Web.HttpUtility.HtmlEncode(sBookingRecurrence) & "</div>"
             sOutput &= "</div>"
             iRecurCount += 1
         Loop
