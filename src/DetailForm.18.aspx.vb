@@ -88,6 +88,7 @@ Partial Public Class DetailForm
         Dim objCon As Object
         _Misc.opendb(objCon, sOrgID, sProjectName)
 
+        Try
         For i As Integer = 0 To UBound(aList) - 1
             If Trim(aList(i)) <> "" Then
                 _Misc.RecordAction(sProjectName, objCon, "Delete Service Request", "Deleted Service Request: '" & _Asset.GetLabelFromRequestID(aList(i), objCon) & "'", Me.Page.Request, Me.Page.Session)
@@ -107,7 +108,9 @@ Partial Public Class DetailForm
             End If
         Next
 
-        objCon.Close()
+        Finally
+            objCon.Close()
+        End Try
 
         Response.Clear()
         Response.Write("")
@@ -144,15 +147,18 @@ Partial Public Class DetailForm
         Dim sStatus As String = Request.Form("status")
         Dim objCon As Object
         _Misc.opendb(objCon, sOrgID, sProjectName)
+        Dim cmd As Object = Nothing
+        Dim myrd As Object = Nothing
+        Try
 
         Dim sSQL As String = "SELECT * from [_ServiceRequests] WHERE requestrec = @requestrec and status = @status"
 
-        Dim cmd As Object = objCon.CreateCommand
+        cmd = objCon.CreateCommand
         cmd.Parameters.AddWithValue("@status", sStatus)
         cmd.Parameters.AddWithValue("@requestrec", sFormType & "_" & iRecID)
         cmd.CommandText = sSQL
 
-        Dim myrd As Object = cmd.ExecuteReader
+        myrd = cmd.ExecuteReader
         Do While myrd.Read = True
             Dim sJS As String = "ShowDetailForm('" & System.Web.HttpUtility.JavaScriptStringEncode("" & myrd.Item("request_id")) & "','live','request',false,'','')"
             Dim sLabel As String = "" & myrd.Item("description")
@@ -161,9 +167,11 @@ Partial Public Class DetailForm
             End If
             sReply = sReply & "<a href=""javascript:void(0)"" onclick=""" & Server.HtmlEncode(sJS) & """ >" & Server.HtmlEncode(sLabel) & "</a><br/>"
         Loop
-        myrd.Close()
-        cmd.Dispose()
-        objCon.Close()
+        Finally
+            If myrd IsNot Nothing Then myrd.Close()
+            If cmd IsNot Nothing Then cmd.Dispose()
+            objCon.Close()
+        End Try
         sReply = sReply & "<br/>"
 
         Response.Clear()
