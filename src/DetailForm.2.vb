@@ -130,8 +130,8 @@ Partial Public Class DetailForm
 			' if we have a match then add the row, else dont
 			If blnShowDesk = True Then
 				liststring = "["
-				liststring += """" & strdesk_id & ""","
-				liststring += """" & reader.Item("deskname") & """"
+				liststring += """" & HttpUtility.JavaScriptStringEncode(strdesk_id) & ""","
+				liststring += """" & HttpUtility.JavaScriptStringEncode("" & reader.Item("deskname")) & """"
 				liststring += "],"
 				returnstring.Append(liststring)
 			End If
@@ -217,8 +217,8 @@ Partial Public Class DetailForm
 			strname = "" & reader.item("name")
 
 			liststring = "["
-			liststring += """" & strid & ""","
-			liststring += """" & strname & """"
+			liststring += """" & HttpUtility.JavaScriptStringEncode("" & strid) & ""","
+			liststring += """" & HttpUtility.JavaScriptStringEncode(strname) & """"
 			liststring += "],"
 			returnstring.Append(liststring)
 
