@@ -101,7 +101,6 @@ Partial Public Class DetailForm
             End If
 
             sHTML += "<div class=""value"">" + sRecurLabel + HttpUtility.HtmlEncode(sRecurDays) + sDateRangeLabel + "</div>"
-            sHTML += "</div>"
             Return sHTML
         End If
 
