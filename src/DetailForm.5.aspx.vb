@@ -188,7 +188,7 @@ Partial Public Class DetailForm
             sHTML = sHTML & "<div class=""fldValue nodrag"">" & FieldValue & "</div>"
         ElseIf sFormType = "move" And (LCase(sDBFieldname) = "old desk") Then
             FieldValue = _Asset.GetDeskNameFromID(cn, "" & MyReader("olddesk_id"))
-            sHTML = sHTML & "<div class=""fldValue nodrag"">" & FieldValue & "</div>"
+            sHTML = sHTML & "<div class=""fldValue nodrag"">" & HttpUtility.HtmlEncode(FieldValue) & "</div>"
         ElseIf sFormType = "request" And (LCase(sDBFieldname) = "request for") Then
             sHTML = sHTML & GetRequestFor(MyReader, sRecID, cn, sMode)
         ElseIf sFormType = "request" And (LCase(sDBFieldname) = "requested by") Then
@@ -211,7 +211,7 @@ Partial Public Class DetailForm
                 If sChecked = "" Then
                     bDisplay = "display:none"
                 End If
-                FieldValue = FieldValue & "<button id=""btniCalURL"" type=""button"" class=""btn btn-primary btn-sm"" style=""margin-left:10px;" & bDisplay & """ onclick=""CreateiCalendar('" & MyReader("id") & "',true)"">iCalendar URL</button>"
+                FieldValue = FieldValue & "<button id=""btniCalURL"" type=""button"" class=""btn btn-primary btn-sm"" style=""margin-left:10px;" & bDisplay & """ onclick=""CreateiCalendar('" & If(sMode <> "new", "" & MyReader("id"), "") & "',true)"">iCalendar URL</button>"
             End If
 
             sHTML = sHTML & "<div class=""fldValue nodrag"">" & FieldValue & "</div>"
