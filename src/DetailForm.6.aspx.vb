@@ -217,6 +217,7 @@ Partial Public Class DetailForm
         If sSQL <> "" Then
             'Open connection.
             _Misc.opendb(opencmd, sProjFolder, sProjectName)
+            Try
             'SQL Command.
             cmd = opencmd.CreateCommand
             cmd.CommandText = sSQL
@@ -242,7 +243,11 @@ Partial Public Class DetailForm
             End If
 
             'dispose.
-            MyReader.Close() : cmd.Dispose() : opencmd.Close()
+            Finally
+                If MyReader IsNot Nothing Then MyReader.Close()
+                If cmd IsNot Nothing Then cmd.Dispose()
+                If opencmd IsNot Nothing Then opencmd.Close()
+            End Try
         End If
 
 
