@@ -35,6 +35,8 @@ Partial Public Class DetailForm
             If reader.Read() = False Then
                 sSecurityGroup_id = "public"
             End If
+            reader.Close()
+            cmd.Dispose()
         End If
 
         sql = "SELECT * from [_SecurityGroups]"
