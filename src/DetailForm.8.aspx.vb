@@ -41,6 +41,7 @@ Partial Public Class DetailForm
             If Trim(recid) = "" Then Exit Sub
 
             _Misc.opendb(cmd, serverRoot, projectname)
+            Try
 
             If LCase(mode) = "editprofile" Then
                 If formtype <> "employee" OrElse Not CanEditProfile(projectname, recid, cmd) Then
@@ -146,7 +147,7 @@ Partial Public Class DetailForm
                 ' Missing session permissions count as not allowed to book for others.
                 Dim bookingPermissionEnabled As Boolean = bookingPermissions IsNot Nothing AndAlso bookingPermissions.Book_For_Others
                 Dim bookingMessage As String = ""
-                If LCase(mode) = "edit" AndAlso Not CanChangeBooking(projectname, recid, cmd) Then
+                If mode <> "new" AndAlso Not CanChangeBooking(projectname, recid, cmd) Then
                     bookingMessage = "Error: Access Denied"
                 ElseIf Not bookingPermissionEnabled Then
                     Dim signedInEmployeeID As String = SignedInEmpID(projectname, cmd)
@@ -392,13 +393,14 @@ Partial Public Class DetailForm
                 End Try
             End If
 
-            'close
-            cmd.Close()
-
             ' An empty response means success; any text is returned to the caller as the error.
             Response.Clear()
             Response.Write(message)
             Response.End()
+            Finally
+                'close
+                cmd.Close()
+            End Try
         End If
 
     End Sub
