@@ -83,7 +83,7 @@ Partial Public Class DetailForm
                     End If
                 Case "bookingtype"
                     If sFieldvalue = "recurrence" Then
-                        sErrorMsg = _Asset.CheckForRecurConflict(cn, sRecID, jsonObj)
+                        sErrorMsg += _Asset.CheckForRecurConflict(cn, sRecID, jsonObj)
                         Dim iDay As Object
                         For iDay = 0 To jsonObj("fieldname").count - 1
                             ' Unlike the outer Select, this match is case-sensitive and needs the
@@ -95,7 +95,7 @@ Partial Public Class DetailForm
                             End If
                         Next iDay
                     Else
-                        sErrorMsg = _Asset.CheckForBookingConflict(cn, sRecID, jsonObj)
+                        sErrorMsg += _Asset.CheckForBookingConflict(cn, sRecID, jsonObj)
                     End If
 
                 Case Else
@@ -254,8 +254,8 @@ Partial Public Class DetailForm
             cmd.Parameters.AddWithValue("@deskid", sDeskID)
             deskReader = cmd.ExecuteReader
             If deskReader.Read = True Then
-                sDeskName = deskReader.Item("deskname")
-                sFloorid = deskReader.item("floor_id")
+                sDeskName = "" & deskReader.Item("deskname")
+                sFloorid = "" & deskReader.item("floor_id")
             End If
             deskReader.Close()
             cmd = Nothing
