@@ -23,14 +23,18 @@ Partial Public Class DetailForm
         If sFormType = "asset" And LCase(sFldName) = "assigned to" Then
             sFldValue = GetAssetAssignedTo(MyReader, sRecID, cn, "live")
         ElseIf sFormType = "asset" And LCase(sFldName) = "employee count" Then
-            ' Only a stored "auto" is worked out from the branch. Any other stored value leaves
-            ' sFldValue empty, so the row shows blank.
+            ' Only a stored "auto" is worked out from the branch. Any other stored value is
+            ' shown as stored.
             If LCase("" & MyReader.Item(sFldName)) = "auto" Then
                 sFldValue = GetBranchEmployeeCount(sRecID, cn)
+            Else
+                sFldValue = Web.HttpUtility.HtmlEncode("" & MyReader.Item(sFldName))
             End If
         ElseIf sFormType = "asset" And LCase(sFldName) = "floors" Then
             If LCase("" & MyReader.Item(sFldName)) = "auto" Then
                 sFldValue = GetBranchFloorList(sRecID, cn)
+            Else
+                sFldValue = Web.HttpUtility.HtmlEncode("" & MyReader.Item(sFldName))
             End If
         ElseIf sFormType = "desk" And LCase(sFldName) = "assigned to" Then
             sFldValue = GetDeskAssignedTo(sRecID, cn)
@@ -70,12 +74,12 @@ Partial Public Class DetailForm
             End If
         ElseIf sFldType = "date" Then '//date field type
             sDate = Now
-            ' A value that is not a date shows the current date and time in the project pattern.
+            ' A value that is not a date leaves the row blank; a date is shown in the project pattern.
             If IsDate("" & MyReader.Item(sFldName)) Then
                 sDate = MyReader.Item(sFldName)
+                sFormat = _Misc.GetProjectDatePattern(sProjectName, Session, Request)
+                sFldValue = sDate.ToString(sFormat)
             End If
-            sFormat = _Misc.GetProjectDatePattern(sProjectName, Session, Request)
-            sFldValue = sDate.ToString(sFormat)
         ElseIf sFldType = "check" Then '//checkbox
             ' DBNull is tested first, so a null leaves the cell empty instead of reaching the
             ' Boolean test.
