@@ -162,24 +162,27 @@ Partial Public Class DetailForm
         MySQL = MyConn.CreateCommand
         MySQL.CommandText = sSQL
         MySQL.Parameters.AddWithValue("@bookingid", sBookingID)
-        MyReader = MySQL.ExecuteReader
+        Try
+            MyReader = MySQL.ExecuteReader
 
-        If MyReader.Read = True Then
-            ' load selected values into strings
-            sDeskID = "" & MyReader.Item("desk_id")
-            sFloorID = "" & MyReader.Item("floor_id")
-            dtStart = MyReader.Item("starttime")
-            dtEnd = MyReader.Item("endtime")
-            sBookingType = "" & MyReader.item("bookingtype")
-            sRecurrence = "" & MyReader.item("recurrence")
+            If MyReader.Read = True Then
+                ' load selected values into strings
+                sDeskID = "" & MyReader.Item("desk_id")
+                sFloorID = "" & MyReader.Item("floor_id")
+                dtStart = MyReader.Item("starttime")
+                dtEnd = MyReader.Item("endtime")
+                sBookingType = "" & MyReader.item("bookingtype")
+                sRecurrence = "" & MyReader.item("recurrence")
 
-        Else
-            sWarningMessage = "Record not found."
-        End If
+            Else
+                sWarningMessage = "Record not found."
+            End If
 
-        MyReader.Close()
-        MySQL.Dispose()
-        MyConn.Close()
+        Finally
+            If MyReader IsNot Nothing Then MyReader.Close()
+            MySQL.Dispose()
+            MyConn.Close()
+        End Try
 
         ' complex objects to serialize.
         arrParms(0) = New With {.value = sDeskID}
@@ -257,11 +260,11 @@ Partial Public Class DetailForm
         If IncludeSaveField(FieldName, FieldValue, sFormType) = True Then
             If mode = "new" Then
                 ' get SQL for {sqlx}
-                sSQLFields = sSQLFields & "[" & FieldName & "]" & ", "
+                sSQLFields = sSQLFields & "[" & FieldName.Replace("]", "]]") & "]" & ", "
                 sSQLValues = sSQLValues & "@" & ParmName & ", "
             Else
                 ' get SQL for {sqlx}
-                SQLx = SQLx & "[" & FieldName & "]" & "=" & "@" & ParmName & ", "
+                SQLx = SQLx & "[" & FieldName.Replace("]", "]]") & "]" & "=" & "@" & ParmName & ", "
             End If
 
             If UCase(FieldType) = "DATE" Then
@@ -295,7 +298,7 @@ Partial Public Class DetailForm
             sSQLValues = sSQLValues & "'" & sEmpID & "'" & ", "
 
             sSQLFields = sSQLFields & "[requestdate]" & ", "
-            sSQLValues = sSQLValues & "'" & Now() & "'" & ", "
+            sSQLValues = sSQLValues & "'" & Now().ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'" & ", "
         End If
     End Sub
 
@@ -332,7 +335,7 @@ Partial Public Class DetailForm
             ' explicitly cleared by the user, and the picture should
             ' be removed.
             filepath_old = sRoot & sProjectName & "\images\" & sPictureFolder & "" & sRecID & sExtension
-            If System.IO.File.Exists(filepath_old) Then
+            If System.IO.File.Exists(filepath_old) AndAlso IsInImagesFolder(sRoot, sProjectName, filepath_old) Then
                 System.IO.File.Delete(filepath_old)
             End If
             If sFormType = "employee" Then
@@ -351,7 +354,7 @@ Partial Public Class DetailForm
                     SQLx = SQLx & "[sys_adimagebytes]" & " = " & "'" & FileLen(sRoot & sProjectName & "\images\" & sPictureFolder & "" & sRecID & "-new-" & sExtension) & "', "
                 End If
                 filepath_old = sRoot & sProjectName & "\images\" & sPictureFolder & "" & sRecID & sExtension
-                If System.IO.File.Exists(filepath_old) Then
+                If System.IO.File.Exists(filepath_old) AndAlso IsInImagesFolder(sRoot, sProjectName, filepath_old) Then
                     System.IO.File.Delete(filepath_old)
                 End If
                 My.Computer.FileSystem.RenameFile(sRoot & sProjectName & "\images\" & sPictureFolder & "" & sRecID & "-new-" & sExtension, sPictureFolder & "" & sRecID & sExtension)
@@ -364,6 +367,15 @@ Partial Public Class DetailForm
         _Employee.SetNoCacheValue(sRoot, sProjectName, Me.Page, cn)
 
     End Sub
+
+
+    Private Function IsInImagesFolder(sRoot As String, sProjectName As String, sPath As String) As Boolean
+        Dim sRootFull As String = System.IO.Path.GetFullPath(sRoot)
+        Dim sImagesFull As String = System.IO.Path.GetFullPath(sRoot & sProjectName & "\images")
+        Dim sDirFull As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(sPath))
+        Return sImagesFull.StartsWith(sRootFull, StringComparison.OrdinalIgnoreCase) AndAlso _
+            String.Equals(sDirFull, sImagesFull, StringComparison.OrdinalIgnoreCase)
+    End Function
 
 
     Public Function IncludeSaveField(sFieldName As String, sFieldValue As String, sFormType As String) As Boolean
