@@ -108,9 +108,9 @@ Public Class ImportOptions
                 Dim sLastDisplay As String = ""
                 Try
                     Dim dtLast As DateTime = DateTime.Parse(sSyncLastRun)
-                    ' The last-run time uses the project time zone from GetProjectTimeZone, not
-                    ' the sync zone used for the next run.
-                    dtLast = TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(dtLast, DateTimeKind.Utc), GetProjectTimeZone(projectname, Session))
+                    ' The last-run time uses the same sync zone as the next run and the
+                    ' displayed zone label.
+                    dtLast = TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(dtLast, DateTimeKind.Utc), tzSync)
                     sLastDisplay = "Last sync: " & dtLast.ToString("MMM d, yyyy h:mm tt")
                 Catch
                     ' If parsing or conversion fails, the stored text is shown instead of a
