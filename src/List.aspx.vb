@@ -116,7 +116,7 @@ Partial Public Class List
         If sListName.Length > 13 Then divListHeader.Style("font-size") = "16px"
 
         'ERROR MSGS
-        If LCase(sSQL.Substring(0, 6)) = "error:" Then
+        If LCase(Left("" & sSQL, 6)) = "error:" OrElse "" & sSQL = "" Then
             sErrorMsg = sSQL
             sContent = "<div style='color:red;padding:10px;'>" & sErrorMsg & "</div>"
             imgListAddButton.Visible = False
@@ -156,7 +156,7 @@ Partial Public Class List
             'Check if the SQL contains "Order By" clause
             Dim bOrderBy As Boolean = (sSQL.ToLower().IndexOf("order by") = -1)
 
-            sContent &= "<script>EnableList('" & sListID & "', '" & sListMode & "', '" & bOrderBy & "'); </script>"
+            sContent &= "<script>EnableList('" & System.Web.HttpUtility.JavaScriptStringEncode(sListID) & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(sListMode) & "', '" & bOrderBy & "'); </script>"
 
             rdr.Close()
             cmd.Dispose()
@@ -314,6 +314,10 @@ Partial Public Class List
                                 End If
                             End If
 
+                            'ADD EMPLOYEE LINK TO REQUEST ROW'
+                            If sListType = "request" And LCase(sListFieldname) = "request for" Then sListValue = _Asset.GetNameFromRequestFor(sListValue, cn)
+
+                            sListValue = Server.HtmlEncode(sListValue)
                             'Escape special characters in data so it doesnt mess up the json
                             sListValue = Replace(sListValue, "\", "\\")
                             sListValue = Replace(sListValue, Chr(34), "\""")
@@ -322,9 +326,6 @@ Partial Public Class List
                             sListValue = Replace(sListValue, Chr(9), "\t")
                             sListValue = Replace(sListValue, Chr(8), "\b")
                             sListValue = Replace(sListValue, Chr(12), "\f")
-
-                            'ADD EMPLOYEE LINK TO REQUEST ROW'
-                            If sListType = "request" And LCase(sListFieldname) = "request for" Then sListValue = _Asset.GetNameFromRequestFor(sListValue, cn)
 
                             'ADD EDIT LINK TO LIST'
                             sListValue = "<span class='ListTextLink' onclick=\""ShowDetailForm('" & sListItemID & "','" & sEditAccess & "','" & sBookmark & "',false,'','" & sListID & "')\"">" & sListValue & "</span>"
@@ -508,6 +509,8 @@ SkipToNextLoop:
             End If
         End If
 
+        sX = Replace(System.Web.HttpUtility.JavaScriptStringEncode(sX), "\", "\\")
+        sY = Replace(System.Web.HttpUtility.JavaScriptStringEncode(sY), "\", "\\")
         GetListMapIcons = Chr(34)
         GetListMapIcons &= "<div class='EditMapToggleIcons ListIconColumn'>"
 
@@ -625,6 +628,7 @@ SkipToNextLoop:
             End If
             sFieldValue = Replace(sFieldValue, Chr(92), Chr(92) & Chr(92))
             sFieldValue = Replace(sFieldValue, Chr(34), Chr(92) & Chr(34))
+            sFieldValue = Replace(sFieldValue, "'", "&#39;")
             sFieldOutput = "f_" & sFieldName & "='" & sFieldValue & "' "
             GetListDragPanel &= sFieldOutput
         Next
@@ -640,7 +644,7 @@ SkipToNextLoop:
 
         ' IF CURRENT USER OT THEN DONT ADD TO EMPLOYEE LIST
         If sRecID = "admin" Or sRecID = "user" Or sRecID = "public" Then
-            If Session(sProjectName & "_Permissions").Manage_Employees = False And sListType = "list" Then
+            If Session(sProjectName & "_Permissions").Manage_Employees = False And sListType = "employee" Then
                 ShowListRow = False
             End If
         End If
@@ -709,7 +713,7 @@ SkipToNextLoop:
                 dtCheck = dtCheck.AddDays(1)
             End While
             If bRecurMatches Then
-                sEmpID = rdr.Item("employee_id")
+                sEmpID = "" & rdr.Item("employee_id")
                 If Array_BookingEmpID.IndexOf(sEmpID) = -1 Then
                     Array_BookingEmpID.Add("" & rdr.Item("employee_id"))
                     Array_BookingID.Add("" & rdr.Item("booking_id"))
@@ -723,19 +727,20 @@ SkipToNextLoop:
         '################################################################################
         '#BOOKINGS - GET SINGLE DAY BOOKING LIST
         '################################################################################
-        sSQL = "Select starttime, booking_id, employee_id FROM _Bookings WHERE (NOT (BookingType = 'recurrence')) AND (EndTime > @starttime) ORDER BY StartTime"
+        sSQL = "Select starttime, booking_id, employee_id FROM _Bookings WHERE (NOT (BookingType = 'recurrence')) AND (EndTime > @starttime) AND (StartTime < @endtime) ORDER BY StartTime"
         cmd = cn.CreateCommand()
         cmd.CommandText = sSQL
         cmd.Parameters.AddWithValue("@starttime", dtStart)
+        cmd.Parameters.AddWithValue("@endtime", dtEnd.AddDays(1).ToString("yyyy-MM-dd"))
         rdr = cmd.ExecuteReader()
 
-        If rdr.Read() = True Then
-            sEmpID = rdr.Item("employee_id")
+        While rdr.Read() = True
+            sEmpID = "" & rdr.Item("employee_id")
             If Array_BookingEmpID.IndexOf(sEmpID) = -1 Then
                 Array_BookingEmpID.Add("" & rdr.Item("employee_id"))
                 Array_BookingID.Add("" & rdr.Item("booking_id"))
             End If
-        End If
+        End While
 
         rdr.Close()
         cmd.Dispose()
@@ -766,6 +771,8 @@ SkipToNextLoop:
             sMoveTargetTitle = "New Desk (Not Occupied)"
             GetMoveTargetSrc = "../_engine/images/target.png"
         End If
+        rdr.Close()
+        cmd.Dispose()
 
     End Function
 
