@@ -10,10 +10,10 @@ Public Class PageProperties
         Dim sProjectName As String
 
         sAction = LCase(Request.Form("action"))
-        If sAction = "" Then sAction = UCase(Request.QueryString("action"))
+        If sAction = "" Then sAction = LCase(Request.QueryString("action"))
 
         sProjectName = Request.Form("projectname")
-        If sProjectName = "" Then sProjectName = UCase(Request.QueryString("projectname"))
+        If sProjectName = "" Then sProjectName = Request.QueryString("projectname")
 
         If sProjectName = "" Or sAction = "" Then
             ShowNoViewMsg(Response)
@@ -101,7 +101,7 @@ Public Class PageProperties
             ' that didn't work, so a new method was created where a list of the themes stored in [_engine/Themes] is accessible to all projects
             tdProp_FloorPanelTheme.InnerHtml = GetPanelThemeList(cn, "" & r.Item("PanelTheme"), sRootPath)
 
-            divProp_UploadFloor.Attributes("onclick") = "UploadFile('replacefloor','" & sPageID & "')"
+            divProp_UploadFloor.Attributes("onclick") = "UploadFile('replacefloor','" & HttpUtility.JavaScriptStringEncode(sPageID) & "')"
 
             If Not IsDBNull(r.item("floorscale")) Then
                 sFloorScale = r.item("floorscale")
@@ -289,7 +289,7 @@ Public Class PageProperties
 
         s = s & "<div Class=""dropdown"" style=""width:100%;"">"
         s = s & "<Button Class=""prop_list dropdown-toggle"" type=""button"" data-toggle=""dropdown"" style=""width:100%; text-align:left;border:none;background-color:transparent;padding-left:5px;"">"
-        s = s & "<img id=""imgPagePropIcon"" class=""pageprop_listicon"" propicon=""" & sPageIcon & """ src=""" & sPageIcon & """/>"
+        s = s & "<img id=""imgPagePropIcon"" class=""pageprop_listicon"" propicon=""" & HttpUtility.HtmlAttributeEncode(sPageIcon) & """ src=""" & HttpUtility.HtmlAttributeEncode(sPageIcon) & """/>"
         s = s & "<span id=""spanPagePropIconValue"">" & s1 & "</span>"
         s = s & "<span Class=""caret"" style=""float:right; margin-top:7px;""></span>"
         s = s & "</button>"
@@ -369,7 +369,13 @@ Public Class PageProperties
         sProjectName = Request.Form("projectname")
 
         'check for lock
-        If GetLockMsg(sRootPath, sProjectName) <> "" Then Exit Sub
+        Dim sLockMsg As String = GetLockMsg(sRootPath, sProjectName)
+        If sLockMsg <> "" Then
+            Response.Clear()
+            Response.Write(sLockMsg)
+            Response.End()
+            Exit Sub
+        End If
 
         sPageID = Request.Form("pageid")
         sType = Request.Form("pagetype")
@@ -377,6 +383,7 @@ Public Class PageProperties
 
         'open db
         opendb(cn, sRootPath, sProjectName)
+        Try
 
         'check pagename
         sError = sError & ValidPageName(sPageName)
@@ -397,7 +404,9 @@ Public Class PageProperties
             End If
         End If
 
-        cn.Close()
+        Finally
+            cn.Close()
+        End Try
 
         Response.Clear()
         Response.Write(sError)
@@ -470,6 +479,8 @@ Public Class PageProperties
                 sFloorURLOld = "" & r1.Item("floorurl")
 
             End If
+            r1.Close()
+            cmd.Dispose()
 
             'if the old floor url dimensions are different from the current
             'clear them
@@ -624,8 +635,13 @@ Public Class PageProperties
             sIconFile = Mid(sIconFile, 8)
         End If
 
-        If System.IO.File.Exists(sRootPath & sProjectName & "\images\" & sIconFile) Then
-            System.IO.File.Delete(sRootPath & sProjectName & "\images\" & sIconFile)
+        Dim sImagesDir As String = Path.GetFullPath(sRootPath & sProjectName & "\images\")
+        Dim sIconPath As String = Path.GetFullPath(sImagesDir & sIconFile)
+        Dim bInProject As Boolean = String.Equals(Path.GetFullPath(sRootPath & sProjectName & "\..\"), Path.GetFullPath(sRootPath), StringComparison.OrdinalIgnoreCase)
+        Dim bInImages As Boolean = String.Equals(Path.GetDirectoryName(sIconPath), sImagesDir.TrimEnd("\"c, "/"c), StringComparison.OrdinalIgnoreCase)
+
+        If bInProject AndAlso bInImages AndAlso System.IO.File.Exists(sIconPath) Then
+            System.IO.File.Delete(sIconPath)
         End If
 
     End Sub
