@@ -109,9 +109,9 @@ Public Class Tools_SpaceAnalytics
             ' A non-numeric value, zero or a negative count falls back to 30 days.
             iDays = If(IsNumeric(sAction), CInt(sAction), 30)
             If iDays < 1 Then iDays = 30
-            ' The window starts at the calendar day N days back, because only the date part of
-            ' dateFrom is used. It runs through the end of today.
-            dateFrom = Date.Now.AddDays(-iDays) : dateTo = Date.Now    'the quick ranges run up to now, so today is included
+            ' The window starts at the calendar day N - 1 days back, because only the date part of
+            ' dateFrom is used. It runs through the end of today, so it spans N calendar days.
+            dateFrom = Date.Now.AddDays(-(iDays - 1)) : dateTo = Date.Now    'the quick ranges run up to now, so today is included
         Else
             ' Both ends are whole dates, so equal dates give 1.
             iDays = CInt((dateTo - dateFrom).TotalDays) + 1             'inclusive length, used for averaging
