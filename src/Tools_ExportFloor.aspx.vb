@@ -74,7 +74,7 @@ Public Class Tools_ExportFloor
                 iWidth = CInt(iWidth * dblScale)
                 iHeight = CInt(iHeight * dblScale)
 
-                sHTML &= "<div class=""form-check""><label class=""form-check-label""><input id=""chkExportFloor_" & sFloorID & """ type=""checkbox"" class=""form-check-input"" floorid=""" & sFloorID & """ floorurl=""" & sFloorURL & """ floorwidth=""" & iWidth & """ floorheight=""" & iHeight & """/><span id=""spanExportFloor_" & sFloorID & """>" & sFloorName & "</span></label></div>"
+                sHTML &= "<div class=""form-check""><label class=""form-check-label""><input id=""chkExportFloor_" & sFloorID & """ type=""checkbox"" class=""form-check-input"" floorid=""" & sFloorID & """ floorurl=""" & Server.HtmlEncode(sFloorURL) & """ floorwidth=""" & iWidth & """ floorheight=""" & iHeight & """/><span id=""spanExportFloor_" & sFloorID & """>" & Server.HtmlEncode(sFloorName) & "</span></label></div>"
             End If
 
             rs.Close
