@@ -8,6 +8,12 @@ Public Class Tools_SQLServerSettings
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
         If SessionOK(GetRoot_FromEngine(Request), Request.Form("projectname"), Page) Then
+            If Session(Request.Form("projectname") & "_Permissions").Edit_Side_Menu = False Then
+                Response.Clear()
+                Response.Write("Access Denied")
+                Response.End()
+                Exit Sub
+            End If
             Select Case LCase(Request.Form("action"))
                 Case "loadform" : LoadForm()
                 Case "testsqlserverconnection" : TestSQLServerConnection()
@@ -63,10 +69,10 @@ Public Class Tools_SQLServerSettings
                 If first_instance = "" Then first_instance = "localhost\" & instance
             Next
             instances.Close()
-            regKey.Close()
             sqlservers.InnerHtml = resultHTML
             If first_instance <> "" Then txtSQLServer.Value = first_instance
         End If
+        regKey.Close()
     End Sub
     Sub TestSQLServerConnection()
         Dim errormsg As String = ""
@@ -80,7 +86,7 @@ Public Class Tools_SQLServerSettings
         sqlpassword = System.Web.HttpUtility.UrlDecode(sqlpassword)
         Dim sProjectName As String = Request.Form("projectname")
         Dim strConn As String = "Connection Timeout=3; " & "Data Source=" & sqlserver & ";Database=master;"
-        Dim cn_to As SqlClient.SqlConnection
+        Dim cn_to As SqlClient.SqlConnection = Nothing
         If windowsauth Then
             strConn = strConn & "Trusted_Connection=True;"
         Else
@@ -94,10 +100,10 @@ Public Class Tools_SQLServerSettings
             cmd.Connection = cn_to
             cmd.CommandType = CommandType.Text
             cmd.CommandText = "SELECT name FROM master.sys.databases where name = @name"
-            cmd.Parameters.AddWithValue("@name", If(sProjectName, ""))
+            cmd.Parameters.AddWithValue("@name", If(sqldatabase, ""))
             Dim dr As SqlDataReader = cmd.ExecuteReader
             If dr.Read Then
-                errormsg = errormsg & "✓ Database found: " & sProjectName & "<br/>"
+                errormsg = errormsg & "✓ Database found: " & sqldatabase & "<br/>"
             Else
                 errormsg &= "<br/><span style='color:red'>Error: Database not found. Please add a database named '" & sqldatabase & "' on " & sqlserver & ".</span>"
                 hasError = True
@@ -135,6 +141,8 @@ Public Class Tools_SQLServerSettings
         Catch ex As Exception
             errormsg &= "<br/><span style='color:red'>ERROR: " & ex.Message.ToString & "</span>"
             hasError = True
+        Finally
+            If cn_to IsNot Nothing Then cn_to.Close()
         End Try
         Response.Clear()
         Response.Write(errormsg)
@@ -175,8 +183,9 @@ Public Class Tools_SQLServerSettings
     'Existing Project Database
     Sub ConverDBToSQLServer(sRootPath As String, sProjectName As String)
         Dim errormsg As String = ""
-        Dim cn_from As SqlServerCe.SqlCeConnection
-        Dim cn_to As SqlClient.SqlConnection
+        Dim cn_from As SqlServerCe.SqlCeConnection = Nothing
+        Dim cn_to As SqlClient.SqlConnection = Nothing
+        Dim cn As SQLiteConnection = Nothing
         Dim sqldatabase As String = Request.Form("sqldatabase")
         Dim sqlserver As String = Request.Form("sqlserver")
         Dim windowsauth As Boolean = Request.Form("windowsauth")
@@ -196,7 +205,7 @@ Public Class Tools_SQLServerSettings
                 If fileInfo.Length > 0 Then isSQLite = True
             End If
             If isSQLite Then
-                Dim cn As New SQLiteConnection("Data Source=" & sRootPath & sProjectName & "\data\project.db;Version=3;")
+                cn = New SQLiteConnection("Data Source=" & sRootPath & sProjectName & "\data\project.db;Version=3;")
                 cn.Open()
                 cn_to = New SqlClient.SqlConnection(strConn)
                 cn_to.Open()
@@ -223,6 +232,10 @@ Public Class Tools_SQLServerSettings
             objWriter.Close()
         Catch ex As Exception
             errormsg = "ERROR: " & ex.Message.ToString
+        Finally
+            If cn IsNot Nothing Then cn.Close()
+            If cn_from IsNot Nothing Then cn_from.Close()
+            If cn_to IsNot Nothing Then cn_to.Close()
         End Try
         If errormsg = "" Then
             Try
