@@ -172,6 +172,9 @@ Public Class Tools_SecurityGroupDetail
 
         divDeleteSecurityGroup.Style.Item("display") = "none"
 
+        'Close db objects
+        myConnection.Close()
+
     End Sub
 
     Sub EditGroup(sGroupid As String)
@@ -291,7 +294,7 @@ Public Class Tools_SecurityGroupDetail
                 sDaysArray = sBookingAllowedDays.Split(","c)
 
                 For Each s In sDaysArray
-                    sJS += "document.querySelector('[bookingrule=""day""][value=""" & Trim(s) & """]').checked=true;"
+                    sJS += "document.querySelector('[bookingrule=""day""][value=""" & HttpUtility.JavaScriptStringEncode(Trim(s)) & """]').checked=true;"
                 Next
 
             End If
@@ -397,8 +400,8 @@ Public Class Tools_SecurityGroupDetail
         If sError <> "" Then
             Response.Clear()
             Response.Write("Error: " & sError)
-            Response.End()
             myConnection.Close()
+            Response.End()
             Exit Sub
         End If
 
