@@ -169,7 +169,7 @@ Public Class Tools_Theme
         cmdTmp.CommandText = sql
         rs = cmdTmp.ExecuteReader
 
-        If rs.Read = True Then
+        If rs.FieldCount > 0 Then
 
             For iCtr = 0 To rs.FieldCount - 1
 
@@ -306,8 +306,16 @@ Public Class Tools_Theme
         sStyles = Request.Unvalidated.Form("styles")
         sStyles = System.Uri.UnescapeDataString(sStyles)
 
+        If Session(sProjectName & "_Permissions").Edit_Side_Menu = False Then
+            Response.Clear()
+            Response.Write("Access Denied. User must have EditSideMenu Permission.")
+            Response.End()
+            Exit Sub
+        End If
+
         'exit if project/theme name is blank
         If sProjectName = "" Or sNewThemeName = "" Then Exit Sub
+        If Not IsPlainName(sProjectName) Or Not IsPlainName(sOldThemeName) Or Not IsPlainName(sNewThemeName) Then Exit Sub
 
         'delete existing theme file
         If File.Exists(sRoot & sProjectName & "\" & sOldThemeName & ".css") = True Then File.Delete(sRoot & sProjectName & "\" & sOldThemeName & ".css")
@@ -331,9 +339,22 @@ Public Class Tools_Theme
         Dim sProjectName As String = Request.Form("projectname")
         Dim sThemeName As String = Request.Form("themename")
 
+        If Session(sProjectName & "_Permissions").Edit_Side_Menu = False Then
+            Response.Clear()
+            Response.Write("Access Denied. User must have EditSideMenu Permission.")
+            Response.End()
+            Exit Sub
+        End If
+        If Not IsPlainName(sProjectName) Or Not IsPlainName(sThemeName) Then Exit Sub
+
         If File.Exists(sRoot & sProjectName & "\" & sThemeName & ".css") = True Then File.Delete(sRoot & sProjectName & "\" & sThemeName & ".css")
 
     End Sub
+
+    Private Function IsPlainName(s As String) As Boolean
+        If s Is Nothing Then Return True
+        Return s <> "." AndAlso s <> ".." AndAlso s.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 AndAlso s.IndexOf("\"c) < 0
+    End Function
 
     Public Sub LoadSettingsThemeList()
 
@@ -367,7 +388,7 @@ Public Class Tools_Theme
         Next
 
         For i = 0 To alist.Count - 1
-            html = html & "<div class=""dropdown-item""><a href=""JavaScript:void(0);"" onclick=""ThemeClicked(this)"">" & alist(i) & "</a><img src=""../_engine/images/settings.png"" onclick=""EditTheme('" & alist(i) & "')"" title=""Edit Theme""/></div>"
+            html = html & "<div class=""dropdown-item""><a href=""JavaScript:void(0);"" onclick=""ThemeClicked(this)"">" & System.Web.HttpUtility.HtmlEncode(CStr(alist(i))) & "</a><img src=""../_engine/images/settings.png"" onclick=""EditTheme('" & System.Web.HttpUtility.HtmlAttributeEncode(System.Web.HttpUtility.JavaScriptStringEncode(CStr(alist(i)))) & "')"" title=""Edit Theme""/></div>"
         Next
 
         Response.Clear()
