@@ -202,7 +202,7 @@ Partial Module _Asset
             sw.Close()
 
             sHTML = ConvertPathToURL(sRootPath & sProjectName & "\" & sICalFile, page, sRootPath)
-            sHTML = sCalendarName & " iCalendar Updated: <a href='" & sHTML & "' >" & sHTML & "</a> "
+            sHTML = HttpUtility.HtmlEncode(sCalendarName) & " iCalendar Updated: <a href='" & sHTML & "' >" & sHTML & "</a> "
         Else
             ' When the feed is disabled and not forced, the old file is removed and an empty
             ' string is returned.
@@ -250,6 +250,7 @@ Partial Module _Asset
             cmd.commandtext = sSQL
             cmd.parameters.addwithvalue("@propvalue", sValue)
             cmd.executenonquery
+            cmd.dispose()
 
         End If
 
