@@ -68,9 +68,9 @@ Partial Module _Asset
             ' yields " Tu", which never matches.
             Dim aAllowedDays As List(Of String) = sAllowedDays.Split(","c).ToList
             Dim sDays = New String() {"Su", "Mo", "Tu", "We", "Th", "Fr", "Sa"}
-            ' Steps from the start time itself. Start Mon 09:00 and end Tue 08:00 tests only
-            ' Monday, because Tue 09:00 is not before the end.
-            Dim dateIterator As DateTime = CDate(StartTime)
+            ' Starts at midnight of the start date, so every calendar day the booking touches is
+            ' tested. Start Mon 09:00 and end Tue 08:00 tests both Monday and Tuesday.
+            Dim dateIterator As DateTime = CDate(StartTime).Date
             Dim endDate As DateTime = CDate(EndTime)
             While dateIterator < endDate
                 ' DayOfWeek counts from Sunday = 0, which matches the order of sDays.
