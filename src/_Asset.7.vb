@@ -162,8 +162,8 @@ Partial Module _Asset
             ed = CDate(rs.item("endtime"))
 
             ' Tests each calendar day the booking touches, keeping the start's time of day. A
-            ' booking from 09:00 on day 1 to 08:00 on day 3 tests day 1 and day 2 only.
-            Do While sd < ed
+            ' booking from 09:00 on day 1 to 08:00 on day 3 tests day 1, day 2 and day 3.
+            Do While sd.Date < ed
                 If DoesRecurMatchDate(sd, recurrence, recurType, recurStart, recurEnd, "") Then
                     bKeepGoing = True
                     errmsg = "Cannot save booking because it conflicts with booking: " & rs.item("Starttime") & " - " & rs.item("firstname") & " " & rs.item("lastname")
@@ -247,6 +247,8 @@ Partial Module _Asset
                             ' Both this booking and the other booking are offset by n weeks (we don't know which yet).
                             ' We need to find the 'next' occurrance of `sDay`.
                             Dim checkingDate As DateTime = Date.Today, iCount As Integer = 0
+                            If IsDate(recurStart) AndAlso CDate(recurStart).Date > checkingDate Then checkingDate = CDate(recurStart).Date
+                            If IsDate(sOtherRecurStart) AndAlso CDate(sOtherRecurStart).Date > checkingDate Then checkingDate = CDate(sOtherRecurStart).Date
 
                             ' The cap of 7 ends the loop even if no date within a week yields
                             ' sDay.
