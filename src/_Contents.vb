@@ -49,6 +49,8 @@ Module _Contents
             ' Concatenating with "" turns a DBNull name into an empty string.
             aName(a) = "" & dr.Item("floorname")
         Loop
+        dr.Close()
+        cmd.Dispose()
 
         ' Get the REPORTS
         Filter = "Select id, name, type from [_Reports]"
@@ -66,6 +68,8 @@ Module _Contents
             End If
             aName(a) = "" & dr.Item("name")
         Loop
+        dr.Close()
+        cmd.Dispose()
 
         ' Change the node Title to the CONTENT Name
         GetContentsJSON_AddAttributes_Children(d("children"), aID, aName)
