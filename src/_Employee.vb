@@ -359,6 +359,9 @@ Module _Employee
 
         Loop
 
+        rData.Close()
+        cmd.Dispose()
+
         'Add current fields (fields that are currently in the _employees table)
 
         sSQL = "SELECT * from [_Employees] WHERE id = 'template'"
@@ -402,6 +405,9 @@ Module _Employee
 
             Next
         End If
+
+        rData.Close()
+        cmd.Dispose()
 
         ' Built-ins go last, and only when no configured or template field already has that name.
         Call AddRequiredFieldstoArray(Arr_FieldName, Arr_FieldType, Arr_ListItems, Arr_Required, sMode)
@@ -798,7 +804,10 @@ Err:
             rData = cmd.ExecuteReader
 
             If rData.Read = True Then
-                Return ("" & rData.Item("id"))
+                Dim sFoundID As String = "" & rData.Item("id")
+                rData.Close()
+                cmd.Dispose()
+                Return sFoundID
             Else
                 rData.Close()
                 cmd.Dispose()
@@ -1204,7 +1213,10 @@ Err:
             rData = cmd.ExecuteReader
 
             If rData.Read = True Then
-                Return ("" & rData.Item("employee_id"))
+                Dim sFoundEmpID As String = "" & rData.Item("employee_id")
+                rData.Close()
+                cmd.Dispose()
+                Return sFoundEmpID
             Else
                 rData.Close()
                 cmd.Dispose()
