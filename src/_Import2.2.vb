@@ -138,6 +138,8 @@ Partial Module _Import2
             Catch ex As Exception
                 ' A failure on any server aborts the whole import and returns this message, which
                 ' discards records already built from earlier servers.
+                dirSearch.Dispose()
+                dirEntry.Dispose()
                 Return "Error: AD server '" & sServer & "' failed: " & ex.Message & " Nothing was changed."
             End Try
 
@@ -146,6 +148,9 @@ Partial Module _Import2
             If iCount = 0 Then
                 ' An empty result from any one server also aborts everything, even when other
                 ' servers returned records.
+                colRecords.Dispose()
+                dirSearch.Dispose()
+                dirEntry.Dispose()
                 Return "Error: AD server '" & sServer & "' returned 0 records — nothing was changed. Check the filter, credentials, and connectivity."
             End If
 
@@ -215,9 +220,9 @@ Partial Module _Import2
                         If sFields.IndexOf(sArray(iArray)) > -1 Then sKey = sList(sFields.IndexOf(sArray(iArray))) Else sKey = ""
                         sb.Append("""floor_id"":""" & GetImportFloor_id(sKey, sFloorList_ID, sFloorList_Name) & """,")
                     ElseIf (sImportArray(iArray) = "security group") Then
-                        AddtoImportJson_SecurityGroup(sb, sList(sFields.IndexOf(sArray(iArray))), sGroupList_Name, sGroupList_ID, cn)
+                        AddtoImportJson_SecurityGroup(sb, If(sFields.IndexOf(sArray(iArray)) > -1, sList(sFields.IndexOf(sArray(iArray))), ""), sGroupList_Name, sGroupList_ID, cn)
                     ElseIf sImportArray(iArray) = "assigned to username" Then
-                        sb.Append("""employee_id"":""" & GetImportEmp_id(sList(sFields.IndexOf(sArray(iArray))), sEmpList_IDs, sEmpList_Usernames) & """,")
+                        sb.Append("""employee_id"":""" & If(sFields.IndexOf(sArray(iArray)) > -1, GetImportEmp_id(sList(sFields.IndexOf(sArray(iArray))), sEmpList_IDs, sEmpList_Usernames), "") & """,")
                     ElseIf sImportArray(iArray) = "image file" Then
                         sImage = sArray(iArray)
                         ' Backslashes in the template are escaped before substitution, so the
@@ -226,7 +231,7 @@ Partial Module _Import2
                         ' JsonConvert.ToString wraps the value in quotes. The next line strips
                         ' them, leaving only the escaped text. For example, a"b becomes "a\"b" and
                         ' then a\"b.
-                        Dim sImageValue As String = JsonConvert.ToString(sList(iADImageProperty) & "")
+                        Dim sImageValue As String = JsonConvert.ToString(If(sFields.IndexOf(sADImageProperty) > -1, sList(sFields.IndexOf(sADImageProperty)), "") & "")
                         sImageValue = sImageValue.Substring(1, sImageValue.Length - 2)
                         sImage = sImage.Replace("[" & sADImageProperty & "]", sImageValue)
                         sb.Append("""" & sImportArray(iArray) & """:""" & sImage & """,")
@@ -259,8 +264,8 @@ Partial Module _Import2
                         iImageColumn = sFields.IndexOf(sArray(iArray))
                         If iImageColumn > -1 Then sKey = sList(iImageColumn)
 
-                        sKey = sKey.Replace("\", "\\")
-                        sKey = sKey.Replace("""", "\""")
+                        sKey = JsonConvert.ToString(sKey & "")
+                        sKey = sKey.Substring(1, sKey.Length - 2)
 
                         'json does not allow for the use of the pipe character "|".'
                         sKey = sKey.Replace("|", "?")
@@ -272,7 +277,7 @@ Partial Module _Import2
                     ' Distinguished name of the record, escaped for json.
                     Dim sDnValue As String = ""
                     If sFields.IndexOf("distinguishedname") > -1 Then sDnValue = sList(sFields.IndexOf("distinguishedname")) & ""
-                    sDnValue = sDnValue.Replace("\", "\\").Replace("""", "\""").Replace("|", "?")
+                    sDnValue = JsonConvert.ToString(sDnValue) : sDnValue = sDnValue.Substring(1, sDnValue.Length - 2).Replace("|", "?")
                     sb.Append("""sys_dn"":""" & sDnValue & """,")
                 End If
 
@@ -284,6 +289,10 @@ Partial Module _Import2
                 sb.Append("},")
 
             Next
+
+            colRecords.Dispose()
+            dirSearch.Dispose()
+            dirEntry.Dispose()
 
         Next
 
@@ -453,7 +462,7 @@ Partial Module _Import2
                     End If
                     sImage = sArray(iArray)
                     sImage = sImage.Replace("\", "\\")
-                    Dim sImageValue As String = JsonConvert.ToString(sList(iADImageProperty) & "")
+                    Dim sImageValue As String = JsonConvert.ToString(If(sFields.IndexOf(sADImageProperty) > -1, sList(sFields.IndexOf(sADImageProperty)), "") & "")
                     sImageValue = sImageValue.Substring(1, sImageValue.Length - 2)
                     sImage = sImage.Replace("[" & sADImageProperty & "]", sImageValue)
                     sb.Append("""" & sImportArray(iArray) & """:""" & sImage & """,")
