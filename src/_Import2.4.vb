@@ -123,6 +123,8 @@ Partial Module _Import2
                 If rst.read() = True Then
                     sImportMapJson = "" & rst.Item("value")
                 End If
+                rst.Close()
+                cmd.Dispose()
             End If
 
             '( does deserialise to an object )
