@@ -57,13 +57,18 @@ Partial Module _Import2
             Dim sAzureIDSub As String = ""
             ' This starts by closing the username quote; the final quote in the Append then closes
             ' the azureid value.
-            If sAzureID <> "" Then sAzureIDSub = """, ""azureid"":""" & sAzureID
+            If sAzureID <> "" Then sAzureIDSub = """, ""azureid"":""" & JsonEscape(sAzureID)
             ' Each entry ends with a comma, so the buffer is not a JSON array until the last comma
             ' is dropped and brackets are added. Example: {"id":"5", "username":"jdoe",
             ' "azureid":"x"},
-            sJsonADImgUpdates.Append("{""id"":""" & sImportID & """, ""username"":""" & sImportUsername & sAzureIDSub & """},")
+            sJsonADImgUpdates.Append("{""id"":""" & JsonEscape(sImportID) & """, ""username"":""" & JsonEscape(sImportUsername) & sAzureIDSub & """},")
         End If
     End Sub
+
+    Private Function JsonEscape(s As String) As String
+        Dim sQuoted As String = JsonConvert.ToString("" & s)
+        Return sQuoted.Substring(1, sQuoted.Length - 2)
+    End Function
 
     Public Function GetSyncProtectedGroupIDs(cn As Object) As List(Of String)
 
