@@ -153,6 +153,19 @@ Partial Module _Import2
                             End If
                         End If
 
+                        ' The lock is taken before the table is read, so the data read below
+                        ' cannot be changed by another sync. If another sync holds it, nothing
+                        ' is written. Preview never takes the lock.
+                        If Not bPreview Then
+                            If Not SyncScheduler.TryEnterProjectSyncLock(sProjectName) Then
+                                sMessage = "Error: A sync is already running for this project — nothing was changed. Wait for it to finish and try again."
+                                db.Close()
+                                Exit Try
+                            End If
+
+                            lockAcquiredForThisSync = True
+                        End If
+
                         GetSyncKeysLists(db, dBResult, uniqueIDs_Current_map, uniqueIDs_sync_source, rows_current_map, field_names, sTable, sLookUpCol)
 
                         Dim crossover_keys_sourcedata = uniqueIDs_Current_map.GroupBy(Function(i) i).Where(Function(g) g.Count > 1).Select(Function(g) g.Key)
@@ -465,16 +478,6 @@ Partial Module _Import2
                             Exit Try
                         End If
 
-                        ' The lock is taken only after every check has passed. If another sync
-                        ' holds it, nothing is written.
-                        If Not SyncScheduler.TryEnterProjectSyncLock(sProjectName) Then
-                            sMessage = "Error: A sync is already running for this project — nothing was changed. Wait for it to finish and try again."
-                            db.Close()
-                            Exit Try
-                        End If
-
-                        lockAcquiredForThisSync = True
-
                         ' Existing rows are renamed to "<prefix>_<id>" so the bulk write can reuse
                         ' the same IDs without a clash. For example, id 42 with prefix a1b2c
                         ' becomes a1b2c_42. The renamed copies are recycled and then deleted
@@ -531,19 +534,23 @@ Partial Module _Import2
                                 cmdBulkCopy.ColumnMappings.Add(column.ColumnName, column.ColumnName)
                             Next
 
-                            cmdBulkCopy.WriteToServer(table_current_map)
-
-                            dbBulk.Close()
+                            Try
+                                cmdBulkCopy.WriteToServer(table_current_map)
+                            Finally
+                                cmdBulkCopy.Close()
+                                dbBulk.Close()
+                            End Try
                         Else
 
                             ' Write it to the db
                             Dim db2 As Object = Nothing
 
                             opendb(db2, sRoot, sProjectName)
-
-                            BulkInsertToSQLite(db2, sTable, table_current_map)
-
-                            db2.Close
+                            Try
+                                BulkInsertToSQLite(db2, sTable, table_current_map)
+                            Finally
+                                db2.Close
+                            End Try
 
                         End If
 
@@ -596,6 +603,8 @@ Partial Module _Import2
                 ' Any exception, including a failed parse of empty or invalid JSON, becomes the
                 ' returned error message.
                 sMessage = ex.Message
+
+                db.Close()
 
             Finally
 
