@@ -26,6 +26,7 @@ Partial Module _Import2
 
         _Misc.opendb(conn, _Misc.GetRoot_FromProject(page.Request), sProjectName)
 
+        Try
         ' Deleting every test property first keeps one row per property. All eight are then
         ' inserted again, empty values included.
         sSQL = "Delete from [_properties] " & _
@@ -94,8 +95,10 @@ Partial Module _Import2
         cmd.Parameters.AddWithValue("@value", LCase(Trim(If(sAzCloud, ""))))
         cmd.ExecuteNonQuery()
 
-        cmd.Dispose()
-        conn.close()
+        Finally
+            If cmd IsNot Nothing Then cmd.Dispose()
+            conn.close()
+        End Try
     End Sub
 
     Public Sub AzureAuthCodeReturned(page As UI.Page, sProjectName As String)
