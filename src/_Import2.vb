@@ -91,7 +91,7 @@ Partial Module _Import2
         sID = GetUniqueID()
 
         'Open file and read rows one by one...
-        Dim MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(sRootPath & sProjectName & "\import\" & fn)
+        Using MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(sRootPath & sProjectName & "\import\" & fn)
         MyReader.TextFieldType = FileIO.FieldType.Delimited
         MyReader.SetDelimiters(",")
 
@@ -204,7 +204,7 @@ Partial Module _Import2
                             field = aMap(x)
                             field = field.Replace("\", "\\")
                             For iImage = 0 To imagenames.Count - 1
-                                field = field.Replace("[" & imagenames(iImage) & "]", line_fields(imagefields(iImage)))
+                                field = field.Replace("[" & imagenames(iImage) & "]", JsonEscapeImportValue(line_fields(imagefields(iImage)) & ""))
                             Next
                             line.Append("""" & aData(x) & """:""" & field & """,")
                         End If
@@ -227,6 +227,7 @@ Partial Module _Import2
         line.Append("]")
         MyReader.Dispose()
         MyReader.Close()
+        End Using
 
         'Check the desk ownership claims against other people's upcoming bookings.
         'If any conflicts or bad desk names are found, reject the CSV.
@@ -434,6 +435,12 @@ Partial Module _Import2
 
         Return aConflicts
 
+    End Function
+
+    Private Function JsonEscapeImportValue(sValue As String) As String
+        'Escape a value for placing between literal quotes in the import JSON:
+        Dim sQuoted As String = JsonConvert.ToString(sValue)
+        Return sQuoted.Substring(1, sQuoted.Length - 2)
     End Function
 
     Private Sub AddImportDeskName(names As List(Of String), sName As String)
