@@ -60,12 +60,15 @@ Partial Module _Misc
         ' Add sys_suppressnotifications column to _Employees (SQLite uses TEXT, SQL Server uses NVARCHAR)
         Try
             Dim cmd = cn.CreateCommand
-            ' ALTER fails once the column exists, and the empty Catch lets repeated calls pass.
-            cmd.CommandText = AlterAddColumnSQL(cn, "_Employees", "sys_suppressnotifications", _
-                "TEXT DEFAULT ''", _
-                "NVARCHAR(MAX) DEFAULT ''")
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Try
+                ' ALTER fails once the column exists, and the empty Catch lets repeated calls pass.
+                cmd.CommandText = AlterAddColumnSQL(cn, "_Employees", "sys_suppressnotifications", _
+                    "TEXT DEFAULT ''", _
+                    "NVARCHAR(MAX) DEFAULT ''")
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch
         End Try
 

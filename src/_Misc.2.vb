@@ -351,9 +351,12 @@ Partial Module _Misc
             Try
                 Dim sSQL As String = AlterAddColumnSQL(cn, "_SecurityGroups", sColumn, "TEXT", "NVARCHAR(MAX)")
                 Dim cmd = cn.CreateCommand
-                cmd.CommandText = sSQL
-                cmd.ExecuteNonQuery()
-                cmd.Dispose()
+                Try
+                    cmd.CommandText = sSQL
+                    cmd.ExecuteNonQuery()
+                Finally
+                    cmd.Dispose()
+                End Try
             Catch ex As Exception
                 ' Column already exists - ignore error
             End Try
@@ -368,9 +371,12 @@ Partial Module _Misc
             Try
                 Dim sSQL As String = AlterAddColumnSQL(cn, "_Bookings", sColumn, "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
                 Dim cmd = cn.CreateCommand
-                cmd.CommandText = sSQL
-                cmd.ExecuteNonQuery()
-                cmd.Dispose()
+                Try
+                    cmd.CommandText = sSQL
+                    cmd.ExecuteNonQuery()
+                Finally
+                    cmd.Dispose()
+                End Try
             Catch ex As Exception
                 ' Column already exists - ignore error
             End Try
@@ -382,9 +388,12 @@ Partial Module _Misc
         Try
             Dim sSQL As String = AlterAddColumnSQL(cn, "_Floors", "namingrules", "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
             Dim cmd = cn.CreateCommand
-            cmd.CommandText = sSQL
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Try
+                cmd.CommandText = sSQL
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch ex As Exception
             ' Column already exists - ignore error
         End Try
@@ -395,9 +404,12 @@ Partial Module _Misc
         Try
             Dim sSQL As String = AlterAddColumnSQL(cn, "_Bookings", "employee_name", "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
             Dim cmd = cn.CreateCommand
-            cmd.CommandText = sSQL
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Try
+                cmd.CommandText = sSQL
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch ex As Exception
             ' Column already exists - ignore error
         End Try

@@ -203,9 +203,12 @@ Partial Module _Misc
             Try
                 Dim sSQL As String = AlterAddColumnSQL(cn, "_Employees", sColumn, "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
                 Dim cmd = cn.CreateCommand
-                cmd.CommandText = sSQL
-                cmd.ExecuteNonQuery()
-                cmd.Dispose()
+                Try
+                    cmd.CommandText = sSQL
+                    cmd.ExecuteNonQuery()
+                Finally
+                    cmd.Dispose()
+                End Try
             Catch ex As Exception
             End Try
         Next
@@ -220,9 +223,12 @@ Partial Module _Misc
         Try
             Dim sSQL As String = AlterAddColumnSQL(cn, "_Employees", "sys_presence", "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
             Dim cmd = cn.CreateCommand
-            cmd.CommandText = sSQL
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Try
+                cmd.CommandText = sSQL
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch ex As Exception
         End Try
     End Sub

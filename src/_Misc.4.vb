@@ -24,9 +24,12 @@ Partial Module _Misc
         Try
             Dim sql = AlterAddColumnSQL(cn, "_Layers", "scope", "TEXT DEFAULT 'global'", "NVARCHAR(20) DEFAULT 'global'")
             Dim cmd = cn.CreateCommand()
-            cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Try
+                cmd.CommandText = sql
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch ex As Exception
             ' Column already exists — expected on subsequent runs
         End Try
@@ -35,9 +38,12 @@ Partial Module _Misc
         Try
             Dim sql = AlterAddColumnSQL(cn, "_Layers", "floor_id", "TEXT", "NVARCHAR(255)")
             Dim cmd = cn.CreateCommand()
-            cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Try
+                cmd.CommandText = sql
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch ex As Exception
             ' Column already exists — expected on subsequent runs
         End Try

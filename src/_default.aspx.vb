@@ -117,9 +117,12 @@ Partial Public Class _default
 
                 Dim strsql As String = _Misc.AlterAddColumnSQL(cn, "_SecurityGroups", bookingField, "TEXT", "NVARCHAR(MAX)")
                 Dim cmd = cn.CreateCommand
-                cmd.CommandText = strsql
-                cmd.ExecuteNonQuery()
-                cmd.Dispose()
+                Try
+                    cmd.CommandText = strsql
+                    cmd.ExecuteNonQuery()
+                Finally
+                    cmd.Dispose()
+                End Try
                 cmd = Nothing
 
             Catch ex As Exception
