@@ -39,6 +39,7 @@ Partial Module _Misc
             Dim sID As String = Guid.NewGuid().ToString()
             Dim sDate As String = DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")
             Dim cmd As Object = cn.CreateCommand()
+            Try
             Dim sIsRead As String = If(bSuppress, "1", "0")
             cmd.CommandText = "INSERT INTO [_Notifications] (notification_id, employee_id, event_type, title, message, link_entity, link_id, is_read, created_date) VALUES (@id, @empid, @type, @title, @msg, @entity, @linkid, @isread, @date)"
             cmd.Parameters.AddWithValue("@id", sID)
@@ -51,7 +52,9 @@ Partial Module _Misc
             cmd.Parameters.AddWithValue("@isread", sIsRead)
             cmd.Parameters.AddWithValue("@date", sDate)
             cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch ex As Exception
         End Try
     End Sub
