@@ -12,7 +12,7 @@ Partial Module _Misc
             Dim cmd = cn.CreateCommand
             ' A single list_bookings report already containing employee_name counts as done for
             ' all of them.
-            cmd.CommandText = "SELECT COUNT(*) FROM [_Reports] WHERE [type] = 'list_bookings' AND [sql] LIKE '%employee_name%'"
+            cmd.CommandText = "SELECT COUNT(*) FROM [_Reports] WHERE [type] = 'list_bookings' AND [sql] LIKE '%employee\_name%' ESCAPE '\'"
             Dim iCount As Integer = cmd.ExecuteScalar()
             cmd.Dispose()
             If iCount > 0 Then
