@@ -11,9 +11,12 @@ Partial Module _Misc
             ' run on every start without checking the schema first.
             Dim sql = AlterAddColumnSQL(cn, "_Layers", "opacity", "REAL DEFAULT 1.0", "FLOAT DEFAULT 1.0")
             Dim cmd = cn.CreateCommand()
-            cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
+            Try
+                cmd.CommandText = sql
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Dispose()
+            End Try
         Catch ex As Exception
             ' Column already exists — expected on subsequent runs
         End Try
