@@ -351,6 +351,7 @@ Partial Module _Misc
 
     Private Sub ContentsEnsureAfter(ByVal children As Object, ByVal sFolderKey As String, ByVal sNodeKey As String, ByVal sAfterKey As String)
         'Remove the node from its current location and re-insert it directly after sAfterKey in folder sFolderKey
+        If ContentsFindNode(children, sFolderKey) Is Nothing Then Exit Sub
         Dim oNode As Dictionary(Of String, Object) = ContentsRemoveNode(children, sNodeKey)
         If oNode Is Nothing Then Exit Sub
         ContentsInsertAfter(children, sFolderKey, sNodeKey, oNode, sAfterKey)
