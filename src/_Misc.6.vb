@@ -160,8 +160,8 @@ Partial Module _Misc
                 Dim sHiddenPages As String = "" & rsGroups("Hidden Pages")
                 Dim bChanged As Boolean = False
                 For Each pageKey As String In pageKeys
-                    ' Presence is a substring test on the whole list, not a match on one entry.
-                    If sHiddenPages.IndexOf(pageKey) = -1 Then
+                    ' Presence is a match on one comma-separated entry, not a substring of the list.
+                    If Array.IndexOf(sHiddenPages.Split(","c), pageKey) = -1 Then
                         ' The comma goes only between entries. For example, "" plus tool_a and
                         ' tool_b gives "tool_a,tool_b".
                         If sHiddenPages <> "" Then sHiddenPages &= ","
@@ -484,11 +484,14 @@ Partial Module _Misc
         GetSQLSettings(sRootPath, sProjectName, sSQLServer, sSQLServer_Database, sSQLServer_Username, sSQLServer_Password, sSQLServer_TrustedConnection)
 
         '--create and open sql compact db
+        Dim eng As System.Data.SqlServerCe.SqlCeEngine = Nothing
+        Dim cnl As System.Data.SqlServerCe.SqlCeConnection = Nothing
+        Dim cn As System.Data.SqlClient.SqlConnection = Nothing
         Try
-            Dim eng As New System.Data.SqlServerCe.SqlCeEngine("Data Source = " & sRootPath & sProjectName & "\data\project(moved to sql server).sdf")
+            eng = New System.Data.SqlServerCe.SqlCeEngine("Data Source = " & sRootPath & sProjectName & "\data\project(moved to sql server).sdf")
             eng.CreateDatabase()
 
-            Dim cnl As New System.Data.SqlServerCe.SqlCeConnection("Data Source = " & sRootPath & sProjectName & "\data\project(moved to sql server).sdf")
+            cnl = New System.Data.SqlServerCe.SqlCeConnection("Data Source = " & sRootPath & sProjectName & "\data\project(moved to sql server).sdf")
             cnl.Open()
 
             '--open connection to sql server
@@ -500,7 +503,7 @@ Partial Module _Misc
             Else
                 sSQLConnection &= "User Id=" & sSQLServer_Username & ";" & "Password=" & sSQLServer_Password & ";"
             End If
-            Dim cn As New System.Data.SqlClient.SqlConnection(sSQLConnection)
+            cn = New System.Data.SqlClient.SqlConnection(sSQLConnection)
             cn.Open()
 
             '--create and copy data to sql compact
@@ -511,6 +514,10 @@ Partial Module _Misc
 
         Catch ex As Exception
             Dim sError As String = "ERROR: " & ex.Message.ToString
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
+            If cnl IsNot Nothing Then cnl.Dispose()
+            If eng IsNot Nothing Then eng.Dispose()
         End Try
 
     End Sub

@@ -60,12 +60,12 @@ Partial Public Class _default
 
                 ' 2018-07-19 adjustments to staff to compare new and old permissions
                 If LCase(groupname) = "staff" Then
-                    ' These substring checks stop the pages and permission from being appended
+                    ' These entry checks stop the pages and permission from being appended
                     ' again if the upgrade is rerun.
-                    If hiddenpages.IndexOf("list_openrequests") = -1 Then
+                    If Array.IndexOf(hiddenpages.Split(","c), "list_openrequests") = -1 Then
                         hiddenpages += ",list_openrequests"
                     End If
-                    If hiddenpages.IndexOf("list_closedrequests") = -1 Then
+                    If Array.IndexOf(hiddenpages.Split(","c), "list_closedrequests") = -1 Then
                         hiddenpages += ",list_closedrequests"
                     End If
                     If permissions.IndexOf("request_service") = -1 Then

@@ -76,6 +76,7 @@ Namespace System.Data.SqlServerCe
     End Class
 
     Public Class SqlCeEngine
+        Implements IDisposable
         Private ReadOnly sPath As String
 
         Public Sub New(sConnectionString As String)
@@ -86,6 +87,8 @@ Namespace System.Data.SqlServerCe
         Public Sub CreateDatabase()
             If IO.File.Exists(sPath) Then Throw New IO.IOException("The database file already exists: " & sPath)
             SQLiteConnection.CreateFile(sPath)
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
