@@ -104,13 +104,29 @@ Partial Module _Misc
 
         Dim sUserName As String = "API:admin"
 
+        ' Get the currently configured timezone
+        Dim timeZone As TimeZoneInfo = TimeZoneInfo.Local
+        Try
+            Dim sTimeZone As String = ""
+            Dim tzCmd = cn.CreateCommand
+            tzCmd.CommandText = "SELECT [value] FROM [_Properties] WHERE [property] = 'timezone'"
+            Dim result = tzCmd.ExecuteScalar
+            tzCmd.Dispose()
+            If Not result Is Nothing AndAlso Not TypeOf result Is DBNull Then
+                sTimeZone = Trim("" & result)
+            End If
+            If sTimeZone <> "" Then
+                timeZone = TimeZoneInfo.FindSystemTimeZoneById(sTimeZone)
+            End If
+        Catch : End Try
+
         Dim sID As String = GetUniqueID()
 
         Dim sql = "INSERT INTO [_ActivityLog] ([id],[time],[user],[action],[description]) VALUES (@id, @time, @username, @action, @desc)"
         Dim cmd = cn.CreateCommand
         cmd.CommandText = sql
         cmd.Parameters.AddWithValue("@id", sID)
-        cmd.Parameters.AddWithValue("@time", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+        cmd.Parameters.AddWithValue("@time", TimeZoneInfo.ConvertTimeFromUtc(Date.UtcNow, timeZone).ToString("yyyy-MM-dd HH:mm:ss"))
         cmd.Parameters.AddWithValue("@username", sUserName)
         cmd.Parameters.AddWithValue("@action", sAction)
         cmd.Parameters.AddWithValue("@desc", sDesc)
@@ -140,10 +156,12 @@ Partial Module _Misc
         End If
 
         If SMTPServer = "" Then
+            smtp.Dispose()
             Return "SMTP Server field cannot be blank"
         End If
 
         If Trim(sTo) = "" Then
+            smtp.Dispose()
             Return "Error: To field cannot be blank"
         End If
 
@@ -162,10 +180,14 @@ Partial Module _Misc
         mailMessage.IsBodyHtml = True
         mailMessage.Body = sBody
         smtp.Send(mailMessage)
+        mailMessage.Dispose()
+        smtp.Dispose()
 
         Return ""
 
 Error_Handler:
+        If mailMessage IsNot Nothing Then mailMessage.Dispose()
+        If smtp IsNot Nothing Then smtp.Dispose()
         ' Error 5 adds the inner exception's message and a settings hint. The hint includes HTML
         ' line breaks, so this text is meant for display on a page.
         If Err.Number = 5 Then
