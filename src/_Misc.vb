@@ -57,9 +57,11 @@ Partial Module _Misc
 		
 		' Any error ends the copy with nothing reported. The SQLite file may then hold only the
 		' tables copied so far.
+		Dim cnSql As SqlClient.SqlConnection = Nothing
+		Dim cnLite As SQLiteConnection = Nothing
 		Try
 			' --- Open SQL Server connection ---
-			Dim cnSql As New SqlClient.SqlConnection(sSqlServerCS)
+			cnSql = New SqlClient.SqlConnection(sSqlServerCS)
 			cnSql.Open()
 
 			' --- Delete SQLite file if it exists ---
@@ -67,7 +69,7 @@ Partial Module _Misc
 
 			' --- Create SQLite file ---
 			SQLiteConnection.CreateFile(sSQLiteFile)
-			Dim cnLite As New SQLiteConnection("Data Source=" & sSQLiteFile & ";Version=3;")
+			cnLite = New SQLiteConnection("Data Source=" & sSQLiteFile & ";Version=3;")
 			cnLite.Open()
 
 			' Get list of tables from the SQL Server database
@@ -80,6 +82,9 @@ Partial Module _Misc
 			cnSql.Close()
 			cnLite.Close()
 		Catch ex As Exception
+		Finally
+			If cnLite IsNot Nothing Then cnLite.Dispose()
+			If cnSql IsNot Nothing Then cnSql.Dispose()
 		End Try
 	End Sub
 
