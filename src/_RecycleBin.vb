@@ -310,11 +310,13 @@ Module _RecycleBin
                     ' The parent goes in first so the bookings and moves restored next can
                     ' reference it.
                     InsertRecordFromSnapshot(cn, "_Employees", record, sError, "id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Employees", "id", GetDictValue(record, "id")) Then Return sError
                     RestoreCascadeList(cn, "_Bookings", cascade, "bookings", sError, "booking_id")
                     RestoreCascadeList(cn, "_Moves", cascade, "moves", sError, "move_id")
 
                 Case "desk"
                     InsertRecordFromSnapshot(cn, "_Desks", record, sError, "desk_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Desks", "desk_id", GetDictValue(record, "desk_id")) Then Return sError
                     RestoreCascadeList(cn, "_Bookings", cascade, "bookings", sError, "booking_id")
                     ' Re-assign employees to the desk
                     If cascade IsNot Nothing AndAlso cascade.ContainsKey("assigned_employees") Then
@@ -340,9 +342,11 @@ Module _RecycleBin
 
                 Case "asset"
                     InsertRecordFromSnapshot(cn, "_Assets", record, sError, "asset_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Assets", "asset_id", GetDictValue(record, "asset_id")) Then Return sError
 
                 Case "floor"
                     InsertRecordFromSnapshot(cn, "_Floors", record, sError, "floor_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Floors", "floor_id", GetDictValue(record, "floor_id")) Then Return sError
                     ' Restore children
                     RestoreFloorChildren(cn, cascade, "employees_on_floor", "_Employees", "id")
                     RestoreFloorChildren(cn, cascade, "desks_on_floor", "_Desks", "desk_id")
@@ -365,18 +369,23 @@ Module _RecycleBin
                         Return "Cannot restore booking — " & sConflict
                     End If
                     InsertRecordFromSnapshot(cn, "_Bookings", record, sError, "booking_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Bookings", "booking_id", GetDictValue(record, "booking_id")) Then Return sError
 
                 Case "move"
                     InsertRecordFromSnapshot(cn, "_Moves", record, sError, "move_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Moves", "move_id", GetDictValue(record, "move_id")) Then Return sError
 
                 Case "request"
                     InsertRecordFromSnapshot(cn, "_ServiceRequests", record, sError, "request_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_ServiceRequests", "request_id", GetDictValue(record, "request_id")) Then Return sError
 
                 Case "securitygroup"
                     InsertRecordFromSnapshot(cn, "_SecurityGroups", record, sError, "SecurityGroup_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_SecurityGroups", "SecurityGroup_id", GetDictValue(record, "SecurityGroup_id")) Then Return sError
 
                 Case "report"
                     InsertRecordFromSnapshot(cn, "_Reports", record, sError, "id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Reports", "id", GetDictValue(record, "id")) Then Return sError
                     Dim sKey As String
                     ' Reports of type "list" use a list_ key. All other reports use report_.
                     If LCase(GetDictValue(record, "type") & "") = "list" Then
@@ -388,12 +397,13 @@ Module _RecycleBin
 
                 Case "layer"
                     InsertRecordFromSnapshot(cn, "_Layers", record, sError, "layer_id")
+                    If sError <> "" AndAlso Not RecordExists(cn, "_Layers", "layer_id", GetDictValue(record, "layer_id")) Then Return sError
 
             End Select
 
             ' Remove .recycled extension from image files
             If sImageFiles <> "" Then
-                ' Files are renamed back even when some inserts failed.
+                ' Files are renamed back even when some dependant inserts failed.
                 For Each sFilePath In sImageFiles.Split(",")
                     If sFilePath <> "" AndAlso IO.File.Exists(sFilePath) Then
                         Try
@@ -411,7 +421,8 @@ Module _RecycleBin
             ' Remove recycle bin record
             Dim cmdDel = cn.CreateCommand()
             ' This row is removed even when sError already holds a partial-restore message from
-            ' the inserts. Only an exception before this point leaves the item in the bin.
+            ' the inserts. Only an exception before this point, or a main record that could not be
+            ' inserted, leaves the item in the bin.
             cmdDel.CommandText = "DELETE FROM [_RecycleBin] WHERE [recycle_id] = @id"
             cmdDel.Parameters.AddWithValue("@id", sRecycleId)
             cmdDel.ExecuteNonQuery()
@@ -515,7 +526,12 @@ Module _RecycleBin
         ' InsertRecordFromSnapshot skips it and GetDictValue reads it as "".
         If obj Is Nothing Then Return New Dictionary(Of String, Object)()
         If TypeOf obj Is Dictionary(Of String, Object) Then
-            Return CType(obj, Dictionary(Of String, Object))
+            Dim dict = CType(obj, Dictionary(Of String, Object))
+            ' The serializer hands dates back as UTC, so they are returned to server local time.
+            For Each k In New List(Of String)(dict.Keys)
+                If TypeOf dict(k) Is DateTime Then dict(k) = CDate(dict(k)).ToLocalTime()
+            Next
+            Return dict
         End If
         Return New Dictionary(Of String, Object)()
     End Function
