@@ -46,6 +46,9 @@ Module _SSO
             sAzureCloud = GetAzureCloud(cn)
             cn.Close()
         Catch ex As Exception
+            If Not cn Is Nothing Then
+                Try : cn.Close() : Catch : End Try
+            End If
             SSO_ShowError(page, "SSO configuration error: " & ex.Message)
             Exit Sub
         End Try
@@ -207,7 +210,9 @@ Module _SSO
 
         Dim sDepartment As String = "[none]"
         Dim sSecurityGroup As String = ""
+        Dim sToken As String = ""
 
+        Try
         Dim sq As Object = cn.CreateCommand
         sq.CommandText = "SELECT [department], [SecurityGroup_id] FROM [_Employees] WHERE [username] = @username" & CollateNoCase(cn)
         sq.Parameters.AddWithValue("@username", sUsername)
@@ -228,7 +233,14 @@ Module _SSO
         End If
 
         EnsureAuthTokensTable(cn)
-        Dim sToken As String = IssueAuthToken(sProjectName, sUsername, cn)
+        sToken = IssueAuthToken(sProjectName, sUsername, cn)
+        Catch ex As Exception
+            If Not cn Is Nothing Then
+                Try : cn.Close() : Catch : End Try
+            End If
+            SSO_ShowError(page, "Session setup failed: " & ex.Message)
+            Exit Sub
+        End Try
 
         cn.Close()
 
