@@ -749,6 +749,8 @@ Module _Search
         If rs.Read = True Then
             sDeskName = "" & rs.Item("deskname")
         End If
+        rs.Close()
+        cmd.Dispose()
         Return sDeskName
     End Function
 
@@ -770,6 +772,8 @@ Module _Search
         If rs.Read = True Then
             sDeskID = "" & rs.Item("desk_id")
         End If
+        rs.Close()
+        cmd.Dispose()
         Return sDeskID
 
     End Function
@@ -1480,6 +1484,10 @@ Module _Search
 
         ''find all employees whose firstname, lastname or full name contain the search text
         SQL = "SELECT id FROM _Employees WHERE LastName like @searchtext Or FirstName like @searchtext or FirstName + ' ' + Lastname like @searchtext"
+        ' SQLite concatenates strings with ||, SQL Server Compact with +.
+        If TypeOf (cn) Is SQLiteConnection Then
+            SQL = "SELECT id FROM _Employees WHERE LastName like @searchtext Or FirstName like @searchtext or FirstName || ' ' || Lastname like @searchtext"
+        End If
         cmd = cn.CreateCommand()
         cmd.CommandText = SQL
         cmd.Parameters.AddWithValue("@searchtext", "%" & sSearchText & "%")
