@@ -115,7 +115,7 @@ Public Class Report
                 sCol = oDR.GetName(iCount)
                 sCol = Replace(sCol, "{floordesk}", "")
                 sCol = Replace(sCol, "{empfullname}", "")
-                oSB.Append("<th class=""col" & iCount + 1 & """>" & sCol & "</th>")
+                If LCase(oDR.GetName(iCount)) <> "id" Then oSB.Append("<th class=""col" & iCount + 1 & """>" & Server.HtmlEncode(sCol) & "</th>")
             Next
             oSB.Append("</tr>")
             oSB.Append("</thead>")
@@ -134,7 +134,7 @@ Public Class Report
                         If InStr(sCol, "{empfullname}", CompareMethod.Text) > 0 Then
                             sVal = _Employee.GetEmpNameFromID(sVal, oDB)
                         End If
-                        oSB.Append("<td>" & sVal & "</td>")
+                        oSB.Append("<td>" & Server.HtmlEncode(sVal) & "</td>")
                     End If
                 Next
                 oSB.Append("</tr>")
@@ -159,6 +159,7 @@ Public Class Report
         End If
 
 Finished:
+        If oDB IsNot Nothing Then oDB.Close()
         Return sHTML
 
     End Function

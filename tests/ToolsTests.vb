@@ -100,7 +100,7 @@ Public Class ToolsTests
         Assert.Contains("<td>Delete Security Group</td><td><input type=""checkbox"" />", sLogSettings)
         AddGroup("Logged")
         Dim sLog = Tool("_report.aspx", "reportid", "admin reports~Activity Log.rpt")
-        Assert.Contains("<td>Security Group Added: 'Logged'</td>", sLog)
+        Assert.Contains("<td>Security Group Added: &#39;Logged&#39;</td>", sLog)
         Assert.Contains("ClearActivityLog(this)", sLog)
         Assert.Equal("", Tool("Tools_Settings.aspx", "action", "clearactivitylog"))
         sLog = Tool("_report.aspx", "reportid", "admin reports~Activity Log.rpt")
