@@ -178,7 +178,7 @@ Partial Public Class AjaxAction
         sHTML = sHTML & GetPanels_Employee(sProjectName, sRootPath, cn, sFloorID, dFloorScale, sNoCache)
         sHTML = sHTML & GetPanels_Asset(sProjectName, sRootPath, cn, sFloorID, dFloorScale, sNoCache)
 
-        Dim verString As String = "<span id='spanPanels_" & sFloorID & "' canrequestmove='" & LCase(Session(sProjectName & "_Permissions").Request_Move) & "' canrequestservice='" & LCase(Session(sProjectName & "_Permissions").Request_Service) & "'>"
+        Dim verString As String = "<span id='spanPanels_" & System.Web.HttpUtility.HtmlAttributeEncode(sFloorID) & "' canrequestmove='" & LCase(Session(sProjectName & "_Permissions").Request_Move) & "' canrequestservice='" & LCase(Session(sProjectName & "_Permissions").Request_Service) & "'>"
         sHTML = verString & sHTML & "</span>"
 
         Return sHTML
