@@ -218,6 +218,8 @@ Partial Public Class AjaxAction
                 Else
                     sSQL = GetLayerSQL(cn, sLayer, sFormType)
                     If sSQL <> "" Then
+                        rs = Nothing
+                        cmd = Nothing
                         Try
                             cmd = cn.CreateCommand
                             cmd.CommandText = sSQL
@@ -236,6 +238,9 @@ Partial Public Class AjaxAction
                             cmd.Dispose()
                         Catch ex As Exception
                             Dim sError As String = ex.Message
+                        Finally
+                            If rs IsNot Nothing Then rs.Close()
+                            If cmd IsNot Nothing Then cmd.Dispose()
                         End Try
                     End If
                 End If
