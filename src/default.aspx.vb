@@ -265,6 +265,11 @@ Partial Public Class _default
                     Try
                         codes = InitialiseNewProject(Root, newprojectname, adminpassword)
                     Catch ex As Exception
+                        Try
+                            SQLiteConnection.ClearAllPools()
+                            Directory.Delete(Root & newprojectname, True)
+                        Catch
+                        End Try
                         Response.Clear()
                         Response.Write("Error: Failed to initialise project. Please try again.")
                         Response.End()
