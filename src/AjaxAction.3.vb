@@ -457,7 +457,7 @@ Partial Public Class AjaxAction
         cmd = db.CreateCommand
         cmd.CommandText = sql
         cmd.Parameters.AddWithValue("@deskid", sDeskID)
-        cmd.Parameters.AddWithValue("@now", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"))
+        cmd.Parameters.AddWithValue("@now", TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, _Misc.GetProjectTimeZone(sProjectName, Session)).ToString("yyyy-MM-dd HH:mm:ss"))
         Dim bookingCount As Integer = CInt(cmd.ExecuteScalar())
         cmd.Dispose()
 

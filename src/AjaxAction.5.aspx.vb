@@ -79,11 +79,11 @@ Partial Public Class AjaxAction
 		Try
 			Dim bcmd = cn.CreateCommand
 			' Counts bookings per desk that have not ended yet, comparing EndTime with the current
-			' UTC time as "yyyy-MM-dd HH:mm:ss". If the query fails, the dictionary stays empty
+			' project time as "yyyy-MM-dd HH:mm:ss". If the query fails, the dictionary stays empty
 			' and no panel gets data-futurebookings.
 			bcmd.CommandText = "SELECT b.desk_id, COUNT(*) AS cnt FROM _Bookings b INNER JOIN _Desks d ON b.desk_id = d.desk_id WHERE d.floor_id = @fid AND b.EndTime >= @now GROUP BY b.desk_id"
 			bcmd.Parameters.AddWithValue("@fid", sFloorID)
-			bcmd.Parameters.AddWithValue("@now", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"))
+			bcmd.Parameters.AddWithValue("@now", TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, _Misc.GetProjectTimeZone(sProjectName, Session)).ToString("yyyy-MM-dd HH:mm:ss"))
 			Dim brs = bcmd.ExecuteReader
 			Do While brs.Read
 				bookingByDesk("" & brs("desk_id")) = CInt(brs("cnt"))

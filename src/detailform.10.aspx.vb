@@ -69,10 +69,10 @@ Partial Public Class DetailForm
             If startDate <> "" AndAlso IsDate(startDate) Then dtFirstBooking = CDate(startDate)
             Dim dateHasBooking = False
             Dim dayCounter = dtSearchDateStart
-            ' Only days before dtSearchDateEnd are checked. The counter keeps the time of day of
-            ' the start, so a search from Monday 09:00 to Wednesday 09:00 checks Monday and
-            ' Tuesday. The loop stops at the first matching day.
-            While dayCounter < dtSearchDateEnd AndAlso dateHasBooking = False
+            ' Every day that starts before dtSearchDateEnd is checked. The counter keeps the time
+            ' of day of the start, so its date is compared, and a search from Monday 09:00 to
+            ' Wednesday 09:00 checks Monday to Wednesday. The loop stops at the first matching day.
+            While dayCounter.Date < dtSearchDateEnd AndAlso dateHasBooking = False
                 Dim ymd As String = dayCounter.ToString("yyyy-MM-dd")
                 ' Exceptions must match yyyy-MM-dd exactly. The list is split on commas without
                 ' trimming, so an entry with a space never matches.
@@ -151,8 +151,8 @@ Partial Public Class DetailForm
     Public Function GetUpcomingBookingsForDesk(ByVal sDeskID As String, ByVal cn As Object, ByVal sProjectName As String) As String
         Dim sCode As String = ""
         Try
-            Dim dtNow As Date = DateTime.UtcNow
-            ' Now is taken in UTC and passed as text in yyyy-MM-dd HH:mm:ss form for the
+            Dim dtNow As Date = TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, _Misc.GetProjectTimeZone(sProjectName, Me.Session))
+            ' Now is taken in the project's time zone and passed as text in yyyy-MM-dd HH:mm:ss form for the
             ' comparison with EndTime.
             Dim sNowStr As String = dtNow.ToString("yyyy-MM-dd HH:mm:ss")
             Dim cmd = cn.CreateCommand()
