@@ -167,15 +167,15 @@ Public Class FieldList
 
                 'DEFAULTVALUE
                 If hidden_DefaultValue = False Then
-                    sHTML = sHTML & "<input type=""text"" placeholder=""Default Value"" class=""fieldDefault nodrag"" onkeyup=""fieldDefault_Changed(this, 'field" & i & "')"" onchange=""fieldDefault_Changed(this)"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"" value=""" & Fields(i)(2) & """/>"
+                    sHTML = sHTML & "<input type=""text"" placeholder=""Default Value"" class=""fieldDefault nodrag"" onkeyup=""fieldDefault_Changed(this, 'field" & i & "')"" onchange=""fieldDefault_Changed(this)"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"" value=""" & HttpUtility.HtmlEncode(Fields(i)(2)) & """/>"
                 End If
 
                 'ALIAS
-                sHTML = sHTML & "<input type=""text"" placeholder=""Alias"" class=""fieldAlias nodrag"" onkeyup=""fieldAlias_Changed(this, 'field" & i & "')"" onchange=""fieldAlias_Changed(this)"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"" value=""" & Fields(i)(11) & """/>"
+                sHTML = sHTML & "<input type=""text"" placeholder=""Alias"" class=""fieldAlias nodrag"" onkeyup=""fieldAlias_Changed(this, 'field" & i & "')"" onchange=""fieldAlias_Changed(this)"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"" value=""" & HttpUtility.HtmlEncode(Fields(i)(11)) & """/>"
 
                 'LIST ITEMS
                 If hidden_ListItems = False Then
-                    sHTML = sHTML & "<textarea placeholder=""" & sLabel & """ class=""fieldListItems nodrag"" onkeyup=""fieldList_Changed(this, 'field" & i & "')"" onchange=""fieldList_Changed(this)"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"">" & Fields(i)(3) & "</textarea>"
+                    sHTML = sHTML & "<textarea placeholder=""" & sLabel & """ class=""fieldListItems nodrag"" onkeyup=""fieldList_Changed(this, 'field" & i & "')"" onchange=""fieldList_Changed(this)"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"">" & HttpUtility.HtmlEncode(Fields(i)(3)) & "</textarea>"
                 End If
 
                 sHTML = sHTML & "</div>"
@@ -380,6 +380,8 @@ Public Class FieldList
 
         Loop
 
+        sAlias = ""
+
         'get all field types 
         If sFormType = "employee" Then sSQL = "SELECT * from [_Employees]"
         If sFormType = "asset" Then sSQL = "SELECT * from [_Assets]"
@@ -392,7 +394,7 @@ Public Class FieldList
         cmd1.CommandText = sSQL
         ds1 = cmd1.ExecuteReader()
 
-        If ds1.Read = True Then
+        If ds1.FieldCount > 0 Then
             For i = 0 To ds1.FieldCount - 1
                 sFieldName = ds1.GetName(i)
                 sFieldType = ds1.GetDataTypeName(i)
@@ -568,8 +570,15 @@ Public Class FieldList
 
         _Misc.opendb(dbs, sRoot, sProjectName)
 
+        Try
+
         'validate the fieldnames
         sError = ValidateFields(dictResult, sFormType)
+
+        'validate list items before anything is changed
+        For i = 0 To dictResult("origfieldname").count - 1
+            If sError = "" AndAlso dictResult("newfieldname")(i) <> "-delete-" AndAlso dictResult("fieldtype")(i) = "list" Then sError = ValidateListItems(("" & dictResult("listitems")(i)).Replace(vbLf, ","), dictResult("newfieldname")(i))
+        Next
 
         If sError = "" Then
 
@@ -579,6 +588,7 @@ Public Class FieldList
             cmd.Parameters.AddWithValue("@formtype", sFormType)
             cmd.CommandText = sSQL
             cmd.ExecuteNonQuery()
+            cmd.Dispose()
 
             'loop through each field 
             For i = 0 To dictResult("origfieldname").count - 1
@@ -666,6 +676,7 @@ Public Class FieldList
                     cmd.Parameters.AddWithValue("@formtype", sFormType)
                     cmd.CommandText = sSQL
                     cmd.ExecuteNonQuery()
+                    cmd.Dispose()
 
                 End If
 
@@ -676,6 +687,7 @@ Public Class FieldList
                     cmd = dbs.CreateCommand
                     cmd.CommandText = sSQL
                     cmd.ExecuteNonQuery()
+                    cmd.Dispose()
 
                     sHTML = sHTML & "deleted '" & sOrigFieldName & "', "
 
@@ -685,6 +697,7 @@ Public Class FieldList
                     cmd = dbs.CreateCommand
                     cmd.CommandText = sSQL
                     cmd.ExecuteNonQuery()
+                    cmd.Dispose()
 
                     sHTML = sHTML & "added '" & sNewFieldName & "', "
 
@@ -695,6 +708,7 @@ Public Class FieldList
                     cmd = dbs.CreateCommand
                     cmd.CommandText = sSQL
                     cmd.ExecuteNonQuery()
+                    cmd.Dispose()
 
 
                     'copy data to new field with target name
@@ -702,12 +716,14 @@ Public Class FieldList
                     cmd = dbs.CreateCommand
                     cmd.CommandText = sSQL
                     cmd.ExecuteNonQuery()
+                    cmd.Dispose()
 
                     'delete the field
                     sSQL = "alter Table [" & sTableName & "] drop column [" & sOrigFieldName.Replace("]", "]]") & "]"
                     cmd = dbs.CreateCommand
                     cmd.CommandText = sSQL
                     cmd.ExecuteNonQuery()
+                    cmd.Dispose()
 
                     sHTML = sHTML & "renamed '" & sOrigFieldName & "' to '" & sNewFieldName & "', "
 
@@ -720,7 +736,9 @@ Public Class FieldList
 
         End If
 
-        dbs.Close()
+        Finally
+            dbs.Close()
+        End Try
 
         Response.Clear()
         Response.Write(sError)
@@ -753,6 +771,8 @@ Public Class FieldList
             If InStr(sNewFieldName, "~") > 0 Then sError = "Fieldnames cannot contain the character: ~"
             If InStr(sNewFieldName, "&") > 0 Then sError = "Fieldnames cannot contain the character: &"
             If InStr(sNewFieldName, ":") > 0 Then sError = "Fieldnames cannot contain the character: :"
+
+            If sNewFieldName <> "-delete-" AndAlso _Asset.IsHiddenSystemField(sNewFieldName, sFormType) = True Then sError = "The field '" & sNewFieldName & "' is a reserved word or system field"
 
             If sOrigFieldName = "-new-" And sNewFieldName <> "-delete-" Then
 
