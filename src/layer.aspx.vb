@@ -26,9 +26,9 @@ Public Class Layer
                 Case "showlayerform"
                     ShowLayerForm()
                 Case "savelayer"
-                    SaveLayer()
+                    If Session(Request.Form("projectname") & "_Permissions").Edit_Side_Menu = True Then SaveLayer()
                 Case "deletelayer"
-                    DeleteLayer()
+                    If Session(Request.Form("projectname") & "_Permissions").Edit_Side_Menu = True Then DeleteLayer()
                 Case "showvisiblelayerslist"
                     ShowVisibleLayersList()
 
@@ -149,7 +149,9 @@ Public Class Layer
 
         lockMsg = _Misc.GetLockMsg(projectid, projectname)
         If lockMsg <> "" Then
-            Exit Sub
+            Response.Clear()
+            Response.Write(lockMsg)
+            Response.End()
         End If
 
         If Trim(layername) = "" Then
