@@ -21,7 +21,7 @@ Partial Module _Misc
                     ' CopyTo does not overwrite, so a file already at the destination throws here
                     ' and the existing copy is kept.
                     oFromFile.CopyTo(Path.Combine(sTo, oFromFile.Name))
-                Catch ex As Exception
+                Catch ex As IOException When File.Exists(Path.Combine(sTo, oFromFile.Name))
                 End Try
             Next
 
@@ -237,7 +237,7 @@ Partial Module _Misc
         ' Strip N prefix from string literals (N'...' → '...')
         ' SQL Server uses N'...' for Unicode literals; SQLite doesn't support this prefix.
         '--------------------------------------------------------
-        sSQL = Regex.Replace(sSQL, "N'", "'")
+        sSQL = Regex.Replace(sSQL, "'[^']*'|\bN(?=')", Function(m As Match) If(m.Value = "N", "", m.Value))
 
         '--------------------------------------------------------
         ' Normalize string concatenation operator: + → ||
@@ -253,12 +253,14 @@ Partial Module _Misc
         ' SELECT TOP n → appended LIMIT n (SQLite/PostgreSQL)
         ' SQL Server uses SELECT TOP n syntax; SQLite requires LIMIT at end of query.
         '--------------------------------------------------------
+        ' A TOP inside a parenthesised subquery becomes that subquery's own LIMIT.
+        sSQL = Regex.Replace(sSQL, "\(\s*SELECT\s+TOP\s*\(?\s*(\d+)\s*\)?\s+((?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!)))\)", "(SELECT $2 LIMIT $1)", RegexOptions.IgnoreCase)
         Dim oMatch As Match = Regex.Match(sSQL, "SELECT\s+TOP\s*\(?\s*(\d+)\s*\)?\s+", RegexOptions.IgnoreCase)
         If oMatch.Success Then
-            ' Every SELECT TOP is stripped, but only the first match's count is appended as LIMIT
-            ' at the very end of the statement.
+            ' Every other SELECT TOP is stripped, and the first one's count is appended as LIMIT
+            ' at the very end of the statement, in place of any trailing semicolon.
             sSQL = Regex.Replace(sSQL, "SELECT\s+TOP\s*\(?\s*(\d+)\s*\)?\s+", "SELECT ", RegexOptions.IgnoreCase)
-            sSQL = sSQL.TrimEnd() & " LIMIT " & oMatch.Groups(1).Value
+            sSQL = sSQL.TrimEnd().TrimEnd(";"c).TrimEnd() & " LIMIT " & oMatch.Groups(1).Value
         End If
 
         Return sSQL
