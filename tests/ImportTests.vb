@@ -88,6 +88,8 @@ Public Class ImportTests
                 Dim sMap = "{""firstname"":""givenname"",""lastname"":""sn"",""username"":""samaccountname"",""department"":""department""}"
                 Assert.Equal(sMap, S.Post(Ajax, "action", "saveimportmap", "projectname", P, "importtype", "syncad", "fieldmap", sMap))
                 Assert.Equal(2, JArray.Parse(Query("&action=getimportjson&importtype=syncad")).Count)
+                ' A mapped attribute that no user has leaves the field empty.
+                Assert.Equal(2, JArray.Parse(Query("&action=getimportjson&importtype=importad&fieldmap=" & Uri.EscapeDataString("{""username"":""samaccountname"",""security group"":""title""}"))).Count)
                 Assert.Equal("samaccountname", Sql("SELECT value FROM _Properties WHERE property = 'LastManualUsernameAttr_syncad'"))
                 S.Post("_engine/Tools_Settings.aspx", "projectname", P, "action", "savesyncschedule", "synctype", "syncad", "syncschedule", "off")
                 Assert.Contains("started", Api("Sync/run"))

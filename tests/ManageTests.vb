@@ -54,6 +54,7 @@ Public Class ManageTests
         Assert.Equal("", s.Post(Manage, "action", "upgradeproject", "projectname", sName))
         Assert.True(File.Exists(Path.Combine(Site.Root, sName, "data", "Obbelia5.txt")))
         Assert.True(File.Exists(Path.Combine(Site.Root, sName, "default.aspx")))
+        Assert.Equal(1L, Site.Sql(sName, "SELECT COUNT(*) FROM [_Reports] WHERE [id] = 'openrequests'"))
     End Sub
 
     <Fact>

@@ -206,6 +206,11 @@ Public Class ProjectTests
         Dim sPanels = Act(s, sProject, "getpanels", "floorid", "f1")
         Assert.Contains("name ='Desk 2'", sPanels)
         Assert.Contains("<div id =""e1""", sPanels)
+        ' A request for desk d12 is counted for d12 only, not for d1.
+        Sql(sProject, "INSERT INTO [_Desks] ([desk_id],[deskname],[floor_id]) VALUES ('d12','Desk 12','f1'); INSERT INTO [_ServiceRequests] ([request_id],[requestrec],[status]) VALUES ('q1','desk_d12','Pending')")
+        sPanels = Act(s, sProject, "getpanels", "floorid", "f1")
+        Assert.Contains("<div id ='d12' req='1' name", sPanels)
+        Assert.Contains("<div id ='d1' name", sPanels)
         Assert.StartsWith("1|", Act(s, sProject, "getfloorhash", "floorid", "f1"))
         Assert.Equal("staff", Sql(sProject, "SELECT [SecurityGroup_id] FROM [_Employees] WHERE [id] = 'e1'"))
         ' A new desk, then the employee moved onto desk d1: the existing panel is not inserted again.
@@ -282,6 +287,8 @@ Public Class ProjectTests
                          "selectedstart", "2026-01-01", "selectedend", "2026-01-02")
         Assert.Contains("Ann Lee", sFound)
         Assert.DoesNotContain("Bob", sFound)
+        Assert.Contains("QuickSearch_Booking_Clicked('b1'", Act(s, sProject, "getsuggestlist", "searchtext", "Ann Lee", "search_emps", "false", "search_desks", "false", "search_assets", "false",
+                                                              "search_bookings", "true", "selectedstart", "2026-01-01", "selectedend", "2026-01-02"))
         Assert.Contains("e1.ics", Act(s, sProject, "createicalendar", "empid", "e1"))
         Assert.Contains("SUMMARY:Ann Lee Visit Desk 1", File.ReadAllText(Path.Combine(Site.Root, sProject, "e1.ics")))
         Assert.StartsWith("{""unread"":1,", Act(s, sProject, "getnotifications"))

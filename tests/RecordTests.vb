@@ -113,6 +113,9 @@ Public Class RecordTests
         Assert.Equal("", Save("booking", "new", "b1", "employee_id", "admin", "desk_id", "d1", "starttime", "2030-01-07 09:00:00", "endtime", "2030-01-07 17:00:00", "bookingtype", "", "title", "Work"))
         Assert.StartsWith("Error: This booking conflicts with 'Admin'", Save("booking", "new", "b2", "employee_id", "admin", "desk_id", "d1", "starttime", "2030-01-07 12:00:00", "endtime", "2030-01-07 13:00:00", "bookingtype", "", "title", "Clash"))
         Assert.Equal("", Save("booking", "new", "b3", "employee_id", "admin", "desk_id", "d2", "starttime", "2030-01-07 12:00:00", "endtime", "2030-01-07 13:00:00", "bookingtype", "", "title", "Other"))
+        ' A weekly series on Tuesdays meets a Monday evening to Tuesday morning booking on its last day.
+        Assert.Equal("", Save("booking", "new", "b4", "employee_id", "admin", "desk_id", "d2", "starttime", "2030-01-14 18:00:00", "endtime", "2030-01-15 08:00:00", "bookingtype", ""))
+        Assert.Contains("Cannot save booking because it conflicts with booking: ", Save("booking", "new", "r1", "employee_id", "admin", "desk_id", "d2", "starttime", "2030-01-01 09:00:00", "endtime", "2030-01-01 10:00:00", "bookingtype", "recurrence", "recurrence", "Tu", "recurrence_type", "weekly", "recurrence_start", "2030-01-01", "recurrence_end", "2030-01-31"))
         Assert.StartsWith("[{""value"":""d1""}", Form("getbookingvalues", "bookingid", "b1"))
         Assert.Contains("""deskname"":""Desk One"",""timerange"":""9:00 AM – 5:00 PM""", Form("getbookingsummary", "bookingid", "b1"))
         Assert.Contains("Admin — Work", Form("getbookinglist", "parm3", "d1", "parm4", sFloor, "parm5", "2030-01-01", "parm6", "2030-01-31"))
@@ -131,6 +134,8 @@ Public Class RecordTests
         Assert.Equal("", Form("deleteoccurrence", "bookingid", "r1", "date", "2030-02-06"))
         Dim sDetached = Form("detachoccurrence", "bookingid", "r1", "date", "2030-02-11")
         Assert.Equal("r1|2030-02-11 00:00:00", Db("SELECT recurrence_parent_id || '|' || StartTime FROM _Bookings WHERE booking_id = '" & sDetached & "'"))
+        Assert.StartsWith("Error:", Form("detachoccurrence", "bookingid", "r1", "date", "2030-02-11"))
+        Assert.Equal("1", Db("SELECT count(*) FROM _Bookings WHERE recurrence_parent_id = 'r1' AND StartTime LIKE '2030-02-11%'"))
         Dim sSplit = Form("splitrecurrence", "bookingid", "r1", "removedays", "We")
         Assert.Equal("We", Db("SELECT recurrence FROM _Bookings WHERE booking_id = '" & sSplit & "'"))
         Dim sRange = Form("splitrangefromseries", "bookingid", "r1", "startdate", "2030-03-01", "enddate", "2030-03-31")
@@ -147,6 +152,8 @@ Public Class RecordTests
                "permissions", "request_move,can_book,request_service", "hidepages", "folder_tools", "bookingalloweddays", "Mo")
         Assert.Equal("Error: Bookings are not allowed on Tuesdays. Allowed days: Mo", Save("booking", "new", "b1", "employee_id", "e1", "desk_id", "d1", "starttime", "2030-01-08 09:00:00", "endtime", "2030-01-08 10:00:00", "bookingtype", ""))
         Assert.Equal("", Save("booking", "new", "b2", "employee_id", "e1", "desk_id", "d1", "starttime", "2030-01-07 09:00:00", "endtime", "2030-01-07 10:00:00", "bookingtype", ""))
+        ' A booking from Monday evening to Tuesday morning also touches Tuesday.
+        Assert.Equal("Error: Bookings are not allowed on Tuesdays. Allowed days: Mo", Save("booking", "new", "b3", "employee_id", "e1", "desk_id", "d2", "starttime", "2030-01-07 18:00:00", "endtime", "2030-01-08 08:00:00", "bookingtype", ""))
     End Sub
 
     <Fact>
@@ -208,6 +215,13 @@ Public Class RecordTests
         Dim sBody = S.Post("_engine/List.aspx?action=getlistbody&projectname=" & P & "&listid=" & sList)
         Assert.StartsWith("{""data"": [[""d1"",""<span class='ListTextLink'", sBody)
         Assert.Contains(">Desk Two</span>", sBody)
+        ' Every employee booked in the chosen days gets the booking icon.
+        Assert.Equal("", Save("employee", "new", "e1", "firstname", "Ann"))
+        Assert.Equal("", Save("booking", "new", "b1", "employee_id", "admin", "desk_id", "d1", "starttime", "2030-01-07 09:00:00", "endtime", "2030-01-07 17:00:00", "bookingtype", ""))
+        Assert.Equal("", Save("booking", "new", "b2", "employee_id", "e1", "desk_id", "d2", "starttime", "2030-01-07 09:00:00", "endtime", "2030-01-07 17:00:00", "bookingtype", ""))
+        Dim sPeople = S.Post("_engine/List.aspx", "action", "addlist", "projectname", P, "listname", "People", "listtype", "list", "sql", "SELECT firstname AS [First] FROM _Employees")
+        sBody = S.Post("_engine/List.aspx?action=getlistbody&projectname=" & P & "&listid=" & sPeople & "&selstart=2030-01-07&selend=2030-01-07")
+        Assert.Equal(2, Regex.Matches(sBody, "calendaricon").Count)
     End Sub
 
     <Fact>

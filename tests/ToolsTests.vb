@@ -221,6 +221,11 @@ Public Class ToolsTests
         DeleteGroup(Db("SELECT [SecurityGroup_id] FROM [_SecurityGroups] WHERE [Security Group] = 'Gamma'"), "Gamma")
         Assert.Equal("OK", Tool("Tools_RecycleBin.aspx", "action", "purgeall"))
         Assert.Contains("id=""divRecycleBinEmpty"" style=""display:block;""", Tool("Tools_RecycleBin.aspx"))
+        ' A restore that fails keeps the item in the bin.
+        DeleteGroup(AddGroup("Delta"), "Delta")
+        Db("UPDATE [_RecycleBin] SET [snapshot_json] = REPLACE([snapshot_json], '""permissions""', '""nosuchcol""')")
+        Assert.StartsWith("ERROR: ", Tool("Tools_RecycleBin.aspx", "action", "restore", "recycleid", Db("SELECT [recycle_id] FROM [_RecycleBin]")))
+        Assert.Equal("1", Db("SELECT COUNT(*) FROM [_RecycleBin]"))
     End Sub
 
     <Fact>
@@ -253,6 +258,16 @@ Public Class ToolsTests
         Assert.Contains("<style id=""reportStyles"">th{color:red}</style>", sReport)
         Assert.Contains("<td>Staff</td>", sReport)
         Assert.DoesNotContain("<td>Public</td>", sReport)
+        ' A literal ending in N keeps it, and an id column gets no header.
+        Db("UPDATE [_Reports] SET [sql] = 'SELECT [SecurityGroup_id] AS [id], [Security Group] AS [Group] FROM _SecurityGroups WHERE UPPER([Security Group]) <> ''ADMIN''' WHERE [id] = 'r1'")
+        sReport = Tool("_report.aspx", "reportid", "r1")
+        Assert.DoesNotContain(">id</th>", sReport)
+        Assert.DoesNotContain("<td>Admin</td>", sReport)
+        ' A subquery keeps its own TOP.
+        Db("UPDATE [_Reports] SET [sql] = 'SELECT [Security Group] AS [Group] FROM _SecurityGroups WHERE [Security Group] IN (SELECT TOP 1 [Security Group] FROM _SecurityGroups ORDER BY [Security Group] DESC);' WHERE [id] = 'r1'")
+        sReport = Tool("_report.aspx", "reportid", "r1")
+        Assert.Contains("<td>Staff</td>", sReport)
+        Assert.DoesNotContain("<td>Public</td>", sReport)
         Db("UPDATE [_Reports] SET [sql] = 'SELECT nosuchcolumn FROM _Desks' WHERE [id] = 'r1'")
         Assert.Contains("Error: ", Tool("_report.aspx", "reportid", "r1"))
     End Sub
@@ -265,6 +280,7 @@ Public Class ToolsTests
         Assert.Contains("sa-range-btn sa-active' onclick='LoadAnalytics(7, this)'", sDays)
         Assert.Contains("id='saDataJson'", sDays)
         Assert.DoesNotContain("Error loading analytics", sDays)
+        Assert.Contains("""from"":""" & Date.Today.AddDays(-6).ToString("yyyy-MM-dd") & """", System.Net.WebUtility.HtmlDecode(sDays))
         Dim sDates = System.Net.WebUtility.HtmlDecode(Tool("SpaceAnalytics.aspx", "action", "2024-02-10:2024-02-01|Hot"))
         Assert.Contains("""from"":""2024-02-01"",""to"":""2024-02-10""", sDates)
         Assert.Contains("""category"":""Hot""", sDates)
