@@ -1,4 +1,4 @@
-' Issue 7: the project Web API ({project}/api/{controller}/{id}), imports, syncs, the sync
+' The project Web API ({project}/api/{controller}/{id}), imports, syncs, the sync
 ' scheduler and presence, called over HTTP with the project's API key.
 Imports System.IO
 Imports System.Net

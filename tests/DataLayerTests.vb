@@ -1,4 +1,4 @@
-' Issue 2: the data layer every page stands on (opendb, OpenAppDb, SessionOK, ReloadSession).
+' The data layer every page stands on (opendb, OpenAppDb, SessionOK, ReloadSession).
 Imports System.IO
 
 Public Class DataLayerTests

@@ -1,4 +1,4 @@
-' Issue 12: the import page's server calls (records from a CSV or the directory, their settings),
+' The import page's server calls (records from a CSV or the directory, their settings),
 ' the scheduled sync form's save and the Entra ID test, called as the page's scripts call them. The
 ' directory is an own slapd on 127.0.0.1 (tests/Ldap: the AD attributes the import reads).
 Imports System.IO

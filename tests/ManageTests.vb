@@ -1,4 +1,4 @@
-' Issue 3: the manage screen (_engine/default.aspx): projects, licence, manage password and SSO,
+' The manage screen (_engine/default.aspx): projects, licence, manage password and SSO,
 ' hosted accounts. Tests that change site-wide settings run in a collection of their own, alone.
 Imports System.IO
 Imports System.Net

@@ -1,4 +1,4 @@
-' Issue 4: opening a project (/<project>/ -> _engine/default_project.aspx) and the jobs of
+' Opening a project (/<project>/ -> _engine/default_project.aspx) and the jobs of
 ' _engine/AjaxAction.aspx, posted as the project page's scripts post them.
 Imports System.IO
 Imports System.Net

@@ -1,4 +1,4 @@
-' Issue 5: the record forms (detailform.aspx), lists, layers, the add dialog and annotations, driven over
+' The record forms (detailform.aspx), lists, layers, the add dialog and annotations, driven over
 ' HTTP as the browser's scripts drive them: form posts, the admin's session cookie and the CSRF token.
 Imports System.IO
 Imports System.Text.RegularExpressions

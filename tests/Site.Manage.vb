@@ -1,4 +1,4 @@
-' Manage-screen helper for every area's tests (issue 3).
+' Manage-screen helper for every area's tests.
 Partial Public Class Site
 
     ''' <summary>

@@ -1,4 +1,4 @@
-' Issue 6: the tools and settings pages (side menu, settings, about, panels toolbar, export, recycle
+' The tools and settings pages (side menu, settings, about, panels toolbar, export, recycle
 ' bin, reports, space analytics, security groups, themes, page properties, custom fields, import
 ' options, SQL Server settings, test pages), driven over HTTP as the browser's scripts drive them.
 Imports System.IO
