@@ -237,7 +237,7 @@ Partial Public Class AjaxAction
                         sql = sql & "@y"
 
 
-                        _Misc.RecordAction(strDBName, objDb, "Add Employee", "Added '" & strNewAssetID & "' to floor '" & _Misc.GetFloortNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
+                        _Misc.RecordAction(strDBName, objDb, "Add Employee", "Added '" & strNewAssetID & "' to floor '" & _Misc.GetFloorNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
 
                     ElseIf LCase(strType) = "asset" Then
                         sql = "INSERT INTO [_Assets] ("
@@ -263,7 +263,7 @@ Partial Public Class AjaxAction
                         sql = sql & "@y"
 
 
-                        _Misc.RecordAction(strDBName, objDb, "Add Asset", "Added '" & strNewAssetID & "' to floor '" & _Misc.GetFloortNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
+                        _Misc.RecordAction(strDBName, objDb, "Add Asset", "Added '" & strNewAssetID & "' to floor '" & _Misc.GetFloorNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
 
                     Else
                         sql = "INSERT INTO [_Desks] ("
@@ -297,7 +297,7 @@ Partial Public Class AjaxAction
 
                         sql = sql & "@x, "
                         sql = sql & "@y"
-                        _Misc.RecordAction(strDBName, objDb, "Add Desk", "Added '" & strNewAssetID & "' to floor '" & _Misc.GetFloortNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
+                        _Misc.RecordAction(strDBName, objDb, "Add Desk", "Added '" & strNewAssetID & "' to floor '" & _Misc.GetFloorNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
                     End If
 
 
@@ -319,7 +319,7 @@ Partial Public Class AjaxAction
                         sql = sql & "[top] = @y"
                         sql = sql & " WHERE [id] = @panelid"
 
-                        _Misc.RecordAction(strDBName, objDb, "Edit Employee", "Edited '" & strNewAssetID & "' on floor '" & _Misc.GetFloortNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
+                        _Misc.RecordAction(strDBName, objDb, "Edit Employee", "Edited '" & strNewAssetID & "' on floor '" & _Misc.GetFloorNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
 
 
                     ElseIf LCase(strType) = "asset" Then
@@ -332,7 +332,7 @@ Partial Public Class AjaxAction
                         sql = sql & "[left] = @x, "
                         sql = sql & "[top] = @y"
                         sql = sql & " WHERE [asset_id] = @panelid"
-                        _Misc.RecordAction(strDBName, objDb, "Edit Asset", "Edited '" & strNewAssetID & "' on floor '" & _Misc.GetFloortNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
+                        _Misc.RecordAction(strDBName, objDb, "Edit Asset", "Edited '" & strNewAssetID & "' on floor '" & _Misc.GetFloorNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
 
                     Else
                         sql = "UPDATE [_Desks] SET "
@@ -344,7 +344,7 @@ Partial Public Class AjaxAction
                         sql = sql & "[left] = @x, "
                         sql = sql & "[top] = @y"
                         sql = sql & " WHERE [desk_id] = @panelid"
-                        _Misc.RecordAction(strDBName, objDb, "Edit Desk", "Edited '" & strNewAssetID & "' on floor '" & _Misc.GetFloortNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
+                        _Misc.RecordAction(strDBName, objDb, "Edit Desk", "Edited '" & strNewAssetID & "' on floor '" & _Misc.GetFloorNameFromID(strFloorID, objDb) & "'", Me.Request, Me.Session)
 
                     End If
 

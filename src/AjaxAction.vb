@@ -275,7 +275,7 @@ Partial Public Class AjaxAction
             ' When the position is unchanged, nothing is logged.
             If sLogMsg <> "" Then
                 sLogMsg = "'" & sNameForLog & "'" & " Moved " & sLogMsg
-                sLogMsg = sLogMsg & " on " & GetFloortNameFromID(sFloorid, cn)
+                sLogMsg = sLogMsg & " on " & GetFloorNameFromID(sFloorid, cn)
                 RecordAction(sProjectName, cn, sActionType, sLogMsg, Request, Session)
             End If
         End If

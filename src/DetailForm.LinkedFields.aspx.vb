@@ -202,7 +202,7 @@ Partial Public Class DetailForm
             sDeskID = sSelDeskID
         End If
         sFloorID = _Asset.GetFloorIDFromDeskID(cn, sDeskID)
-        sDeskName = _Misc.GetFloortNameFromID(sFloorID, cn) & " - " & _Asset.GetDeskNameFromID(cn, sDeskID)
+        sDeskName = _Misc.GetFloorNameFromID(sFloorID, cn) & " - " & _Asset.GetDeskNameFromID(cn, sDeskID)
 
         If LCase(sStatus) = "pending" Then
             sHTML = "<div fieldname=""desk_id"" class=""bgdropdown"" " &

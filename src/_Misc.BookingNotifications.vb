@@ -176,7 +176,7 @@ Partial Module _Misc
     ''' <summary>
     ''' A blank id returns Nothing, not "". An unknown id returns "".
     ''' </summary>
-    Public Function GetFloortNameFromID(ByVal sFloorID As String, ByVal cn As Object) As String
+    Public Function GetFloorNameFromID(ByVal sFloorID As String, ByVal cn As Object) As String
         Dim sSQL As String
         Dim cmdRun As Object
         Dim rs As Object
@@ -193,7 +193,7 @@ Partial Module _Misc
             End If
             rs.Close()
             cmdRun.Dispose()
-            GetFloortNameFromID = sResult
+            GetFloorNameFromID = sResult
         End If
     End Function
     ''' <summary>
