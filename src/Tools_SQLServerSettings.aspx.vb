@@ -157,7 +157,7 @@ Public Class Tools_SQLServerSettings
             UpdateSQLServerSettings(sRootPath, sProjectName)
         Else
             'New Database
-            ConverDBToSQLServer(sRootPath, sProjectName)
+            ConvertDBToSQLServer(sRootPath, sProjectName)
         End If
     End Sub
     Sub UpdateSQLServerSettings(sRootPath As String, sProjectName As String)
@@ -181,7 +181,7 @@ Public Class Tools_SQLServerSettings
     End Sub
 
     'Existing Project Database
-    Sub ConverDBToSQLServer(sRootPath As String, sProjectName As String)
+    Sub ConvertDBToSQLServer(sRootPath As String, sProjectName As String)
         Dim errormsg As String = ""
         Dim cn_from As SqlServerCe.SqlCeConnection = Nothing
         Dim cn_to As SqlClient.SqlConnection = Nothing
