@@ -27,7 +27,7 @@ Partial Public Class DetailForm
         Dim DeleteButton As Boolean = False
         Dim SaveButton As Boolean = False
         Dim CancelButton As Boolean = False
-        Dim UploadButtton As Boolean = False
+        Dim UploadButton As Boolean = False
         Dim DeletePictureButton As Boolean = False
         Dim sHeading As String = ""
         Dim sButtonsHTML As String = ""
@@ -102,7 +102,7 @@ Partial Public Class DetailForm
                 CancelButton = True
             End If
 
-            UploadButtton = True
+            UploadButton = True
             DeletePictureButton = True
 
         ElseIf Not (sFormType = "booking" And sMode = "new") _
@@ -110,14 +110,14 @@ Partial Public Class DetailForm
                     AndAlso (sMode = "editprofile" Or sMode = "new") Then
 
             SaveButton = True
-            UploadButtton = True
+            UploadButton = True
             DeletePictureButton = True
         End If
 
-        If Not bPictureLoaded Then UploadButtton = False
+        If Not bPictureLoaded Then UploadButton = False
         If Not bPictureLoaded Then DeletePictureButton = False
 
-        If bPictureLocked Then UploadButtton = False
+        If bPictureLocked Then UploadButton = False
         If bPictureLocked Then DeletePictureButton = False
 
 
@@ -191,7 +191,7 @@ Partial Public Class DetailForm
                             & "<button type=""button"" class=""btn btn-cancel btn-sm"" onclick=""ShowDetailForm('" & sRecID & "','live','" & sFormType & "',true)"">Cancel</button>"
         End If
 
-        If UploadButtton Then
+        If UploadButton Then
             sButtonsHTML = sButtonsHTML _
                                     & "<span class=""sm-add-btn"" title=""Add Picture"" onclick=""UploadFile('" & sFormType & "', '" & sRecID & "')""><svg xmlns=""http://www.w3.org/2000/svg"" width=""14"" height=""14"" viewBox=""0 0 24 24"" fill=""none"" stroke=""#fff"" stroke-width=""2.5"" stroke-linecap=""round"" stroke-linejoin=""round"" style=""display:block;pointer-events:none;""><rect x=""3"" y=""3"" width=""18"" height=""18"" rx=""2""/><circle cx=""8.5"" cy=""8.5"" r=""1.5""/><path d=""M21 15l-5-5L5 21""/></svg></span>"
         End If
