@@ -137,9 +137,9 @@ Partial Public Class DetailForm
             sLogTitle &= _Asset.GetDeskNameFromID(cn, "" & rsData.Item("desk_id")) & ", "
             If IsDate(rsData.Item("starttime")) Then
                 Dim dStartTime As Date = rsData.Item("starttime")
-                Dim sDateTimePattern As String = Request.Form("projectname")
-                Dim sDatePattern As String = _Misc.GetProjectDatePattern(sDateTimePattern, Me.Session, Me.Request)
-                sLogTitle &= dStartTime.ToString(sDatePattern) & " " & LCase(dStartTime.ToString(_Misc.GetProjectTimeFmt(sDateTimePattern, Me.Session)))
+                Dim sProjectName As String = Request.Form("projectname")
+                Dim sDatePattern As String = _Misc.GetProjectDatePattern(sProjectName, Me.Session, Me.Request)
+                sLogTitle &= dStartTime.ToString(sDatePattern) & " " & LCase(dStartTime.ToString(_Misc.GetProjectTimeFmt(sProjectName, Me.Session)))
             End If
         End If
         rsData.Close() : cmd.Dispose()
