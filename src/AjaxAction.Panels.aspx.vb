@@ -11,7 +11,7 @@ Partial Public Class AjaxAction
     Inherits System.Web.UI.Page
 
     Public Sub AddDefaultValues(sPanelType As String, sProjectName As String, ByRef SQLFields_AddFields As String, ByRef SQLFields_AddValues As String, cn As Object)
-        Dim sSQL, sDefaultValue, sFieldType, sMonth As String
+        Dim sSQL, sDefaultValue, sFieldType, sDatePattern As String
         Dim rs, cmd As Object
 
         Dim sFormType As String = ""
@@ -41,8 +41,8 @@ Partial Public Class AjaxAction
             If sFieldType = "date" Then
                 sDefaultValueDate = Now
                 If IsDate(sDefaultValue) Then sDefaultValueDate = CDate(sDefaultValue)
-                sMonth = _Misc.GetProjectDatePattern(sProjectName, Session, Request)
-                sDefaultValue = sDefaultValueDate.ToString(sMonth)
+                sDatePattern = _Misc.GetProjectDatePattern(sProjectName, Session, Request)
+                sDefaultValue = sDefaultValueDate.ToString(sDatePattern)
             ElseIf sFieldType = "number" Then
                 If Not IsNumeric(sDefaultValue) Then sDefaultValue = ""
             ElseIf sFieldType = "check" Then 'true if checked
