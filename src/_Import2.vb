@@ -29,7 +29,7 @@ Partial Module _Import2
         Dim sID As String
         Dim colID As String
 
-        Dim sParentNameList As String = ""
+        Dim sError As String = ""
         Dim sFloorColName As New List(Of String)
         Dim sFloorColMap As New List(Of String)
         Dim sGroupColName As New List(Of String)
@@ -56,10 +56,10 @@ Partial Module _Import2
         Dim iDeskClaimTotal As Integer = 0
 
         'Get field names and field map from commandline arguments, arrays passed by ref:
-        sParentNameList = GetImportMapArray(cn, sImportType, aData, aMap, page.Request.QueryString("fieldmap"))
+        sError = GetImportMapArray(cn, sImportType, aData, aMap, page.Request.QueryString("fieldmap"))
 
-        If sParentNameList <> "" Then
-            Return sParentNameList 'Error occured while mapping fields
+        If sError <> "" Then
+            Return sError 'Error occured while mapping fields
         End If
         'PROCESS EACH OBJECT
         '=======================
