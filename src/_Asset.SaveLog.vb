@@ -150,8 +150,8 @@ Partial Module _Asset
                 ' The in-app notification is skipped when the booking has no employee_id. Its
                 ' message names the desk from desk_id.
                 If sEmpId <> "" Then
-                    Dim sEmpName As String = GetDeskNameFromID(cn, GetJsonFieldValue(jsonObj, "desk_id"))
-                    CreateNotification(sProjectName, cn, page.Session, sEmpId, "booking_created", "Booking Created", "A booking has been created for you at " & sEmpName, "booking", sNotifRecID)
+                    Dim sDeskName As String = GetDeskNameFromID(cn, GetJsonFieldValue(jsonObj, "desk_id"))
+                    CreateNotification(sProjectName, cn, page.Session, sEmpId, "booking_created", "Booking Created", "A booking has been created for you at " & sDeskName, "booking", sNotifRecID)
                 End If
             ElseIf sFormType = "request" Then
                 RecordAction(sProjectName, cn, "Add Service Request", "Added Service Request: '" & sRecName & "'", page.Request, page.Session)
