@@ -202,11 +202,11 @@ Inherits System.Web.UI.Page
 		_Misc.opendb(db, root, ProjectName)
 
 		If _Misc.SessionOK(root, ProjectName, Page) = True Then
-			Dim iMedia As String = _Employee.GetNoCacheValue(db)
-			GetMapMarkers_Employees(items, mapid, db, iMedia, ProjectName, root)
-			GetMapMarkers_Bookings(items, mapid, db, iMedia, ProjectName, root)
-			GetMapMarkers_Desks(items, mapid, db, iMedia, ProjectName, root)
-			GetMapMarkers_Assets(items, mapid, db, iMedia, ProjectName, root)
+			Dim sNoCache As String = _Employee.GetNoCacheValue(db)
+			GetMapMarkers_Employees(items, mapid, db, sNoCache, ProjectName, root)
+			GetMapMarkers_Bookings(items, mapid, db, sNoCache, ProjectName, root)
+			GetMapMarkers_Desks(items, mapid, db, sNoCache, ProjectName, root)
+			GetMapMarkers_Assets(items, mapid, db, sNoCache, ProjectName, root)
 
 			db.close()
 			Response.Clear()
