@@ -1365,7 +1365,7 @@ Module _Search
         Dim sBookingids As New ArrayList
         Dim keycount As Integer
         Dim rankWeight As Single = 0
-        Dim iMaxImgWidth As Integer : iMaxImgWidth = 8
+        Dim iRank As Integer : iRank = 8
         Dim aryFloorNames As New ArrayList
         Dim aryFloorIDs As New ArrayList
         Dim sFloorName As String = ""
@@ -1448,7 +1448,7 @@ Module _Search
                     ' Every booking gets 100 - 8 plus 0.01 per position in sBookingids. The first
                     ' is 92.01, the second 92.02, which keeps the order returned by
                     ' QS_GetMatchingBookings.
-                    array_Rank(intArrayCount) = 100 - iMaxImgWidth + rankWeight
+                    array_Rank(intArrayCount) = 100 - iRank + rankWeight
                     sResults = ""
                     ''stash search results in array
                     Dim nb As String = If(sBooking_imgUrl.Contains("qs_booking"), " class=""qs-booking-result""", "")
