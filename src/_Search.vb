@@ -1451,11 +1451,11 @@ Module _Search
                     array_Rank(intArrayCount) = 100 - iRank + rankWeight
                     sResults = ""
                     ''stash search results in array
-                    Dim nb As String = If(sBooking_imgUrl.Contains("qs_booking"), " class=""qs-booking-result""", "")
+                    Dim sBookingClass As String = If(sBooking_imgUrl.Contains("qs_booking"), " class=""qs-booking-result""", "")
                     ' The two times use the sortable "s" pattern, which holds only digits, '-',
                     ' 'T' and ':', so they need no QS_JsArg encoding. Every other argument goes
                     ' through QS_JsArg.
-                    sResults = sResults & "<div" & nb & " style=""background-image:url(" & sBooking_imgUrl & ");"" onclick=""QuickSearch_Booking_Clicked('" & QS_JsArg(s10) & "','" & QS_JsArg(sBookingDeskFloor) & "','" & QS_JsArg(sBookingDeskId) & "','" & dtStartTime.ToString("s") & "','" & dtEndTime.ToString("s") & "','" & QS_JsArg(sBooking_BookingType) & "','" & QS_JsArg(sBooking_Recurrence) & "')"">" & HttpUtility.HtmlEncode(sBookingName) & " " & HttpUtility.HtmlEncode(sBookingLastname) & "<br/>"
+                    sResults = sResults & "<div" & sBookingClass & " style=""background-image:url(" & sBooking_imgUrl & ");"" onclick=""QuickSearch_Booking_Clicked('" & QS_JsArg(s10) & "','" & QS_JsArg(sBookingDeskFloor) & "','" & QS_JsArg(sBookingDeskId) & "','" & dtStartTime.ToString("s") & "','" & dtEndTime.ToString("s") & "','" & QS_JsArg(sBooking_BookingType) & "','" & QS_JsArg(sBooking_Recurrence) & "')"">" & HttpUtility.HtmlEncode(sBookingName) & " " & HttpUtility.HtmlEncode(sBookingLastname) & "<br/>"
                     sResults = sResults & "<span>" & HttpUtility.HtmlEncode(sBookingTime_multi) & "</span><span>" & HttpUtility.HtmlEncode(sbookingdeskname) & "</span><span>" & HttpUtility.HtmlEncode(sFloorName) & "</span></div>"
                     array_html(intArrayCount) = sResults
                     intArrayCount = UBound(aryBookingIDs) + 1
