@@ -74,11 +74,11 @@ Partial Public Class DetailForm
     End Function
     Sub DeleteRequests()
 
-        Dim sOrgID As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim sProjectName As String = Request.Form("projectname")
         Dim sRequestIDs As String = Request.Form("ids")
 
-        Dim sMsg As String = _Misc.GetLockMsg(sOrgID, sProjectName)
+        Dim sMsg As String = _Misc.GetLockMsg(sRoot, sProjectName)
         If sMsg <> "" Then Exit Sub
 
         If Trim(sRequestIDs) = "" Then Exit Sub
@@ -86,7 +86,7 @@ Partial Public Class DetailForm
         Dim aList() As String = Split(sRequestIDs, ",")
 
         Dim objCon As Object
-        _Misc.opendb(objCon, sOrgID, sProjectName)
+        _Misc.opendb(objCon, sRoot, sProjectName)
 
         Try
         For i As Integer = 0 To UBound(aList) - 1
@@ -94,7 +94,7 @@ Partial Public Class DetailForm
                 _Misc.RecordAction(sProjectName, objCon, "Delete Service Request", "Deleted Service Request: '" & _Asset.GetLabelFromRequestID(aList(i), objCon) & "'", Me.Page.Request, Me.Page.Session)
 
                 Try
-                    _RecycleBin.MoveToRecycleBin(sOrgID, sProjectName, "request", aList(i), objCon, Request, Session)
+                    _RecycleBin.MoveToRecycleBin(sRoot, sProjectName, "request", aList(i), objCon, Request, Session)
                 Catch
                     'do nothing
                 End Try
@@ -140,13 +140,13 @@ Partial Public Class DetailForm
 
     Sub GetDetailRequestList()
         Dim sReply As String
-        Dim sOrgID As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim sProjectName As String = Request.Form("projectname")
         Dim sFormType As String = Request.Form("formtype")
         Dim iRecID As String = Request.Form("recid")
         Dim sStatus As String = Request.Form("status")
         Dim objCon As Object
-        _Misc.opendb(objCon, sOrgID, sProjectName)
+        _Misc.opendb(objCon, sRoot, sProjectName)
         Dim cmd As Object = Nothing
         Dim myrd As Object = Nothing
         Try
@@ -189,7 +189,7 @@ Partial Public Class DetailForm
     ' =======================
     Sub GetBookingSummary()
         'get OriginId from request
-        Dim sOrgID As String = _Misc.GetRoot_FromProject(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromProject(Request)
         Dim sProjectName As String = Request.Form("projectname")
         Dim sBookingID As String = If(Request.Form("bookingid"), "")
 
@@ -200,7 +200,7 @@ Partial Public Class DetailForm
         Dim objCon As Object = Nothing
         Try
             'open database
-            _Misc.opendb(objCon, sOrgID, sProjectName)
+            _Misc.opendb(objCon, sRoot, sProjectName)
 
             Dim cmd As Object = objCon.CreateCommand()
             cmd.CommandText = "SELECT _Bookings.Title, _Bookings.StartTime, _Bookings.EndTime, " +
