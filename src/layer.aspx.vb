@@ -40,7 +40,7 @@ Public Class Layer
 
     Sub ShowLayerForm()
 
-        Dim projectid As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim projectname As String = Request.Form("projectname")
         Dim layerid As String = Request.Form("parm1")
         Dim mode As String = Request.Form("parm2")
@@ -64,7 +64,7 @@ Public Class Layer
 
         Else
 
-            Call _Misc.opendb(cn, projectid, projectname)
+            Call _Misc.opendb(cn, sRoot, projectname)
 
             checkwhere = "SELECT * from _Layers"
             If mode <> "new" Then checkwhere += " WHERE layer_id = @layerid"
@@ -134,7 +134,7 @@ Public Class Layer
     End Sub
     Sub SaveLayer()
 
-        Dim projectid As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim projectname As String = Request.Form("projectname")
         Dim mode As String = Request.Form("mode")
         Dim layerid As String = Request.Form("layerid")
@@ -147,7 +147,7 @@ Public Class Layer
         Dim cn As Object
         Dim cmdLayer As Object, checkwhere As String
 
-        lockMsg = _Misc.GetLockMsg(projectid, projectname)
+        lockMsg = _Misc.GetLockMsg(sRoot, projectname)
         If lockMsg <> "" Then
             Response.Clear()
             Response.Write(lockMsg)
@@ -203,7 +203,7 @@ Public Class Layer
                 If Trim(floorid) = "" Then scope = "global"
             End If
 
-            Call _Misc.opendb(cn, projectid, projectname)
+            Call _Misc.opendb(cn, sRoot, projectname)
             cmdLayer = cn.CreateCommand
 
             If mode = "new" Then
@@ -249,7 +249,7 @@ Public Class Layer
     End Sub
     Sub DeleteLayer()
 
-        Dim projectid As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim projectname As String = Request.Form("projectname")
         Dim cn As Object
         Dim cmdLayer As Object
@@ -258,11 +258,11 @@ Public Class Layer
         Dim layername As String = Request.Form("layername")
         Dim layertype As String = Request.Form("layertype")
 
-        If _Misc.GetLockMsg(projectid, projectname) = "" Then
+        If _Misc.GetLockMsg(sRoot, projectname) = "" Then
 
-            Call _Misc.opendb(cn, projectid, projectname)
+            Call _Misc.opendb(cn, sRoot, projectname)
 
-            _RecycleBin.MoveToRecycleBin(projectid, projectname, "layer", layerid, cn, Request, Session)
+            _RecycleBin.MoveToRecycleBin(sRoot, projectname, "layer", layerid, cn, Request, Session)
 
             ' Delete from database
             checkwhere = "Delete from [_Layers] where layer_id = @layerid"
@@ -285,14 +285,14 @@ Public Class Layer
         Dim result As String = ""
         Dim checkwhere As String
         Dim cmdLayers As Object, rstLayers As Object, cn As Object
-        Dim projectname As String, projectid As String, layername As String, layerid As String, checked As String
+        Dim projectname As String, sRoot As String, layername As String, layerid As String, checked As String
         Dim i As Integer = 0
-        projectid = _Misc.GetRoot_FromEngine(Request)
+        sRoot = _Misc.GetRoot_FromEngine(Request)
         projectname = Request.Form("projectname")
         Dim arrVisibleLayers As String() = Request.Form("parm1").Split(",")
         Dim currentFloorId As String = Request.Form("parm2") & ""
 
-        Call _Misc.opendb(cn, projectid, projectname)
+        Call _Misc.opendb(cn, sRoot, projectname)
 
         result &= "<div Class=""modal-header"">"
         result &= "<h4 Class=""modal-title"">Visible Layers</h4>"
