@@ -4,12 +4,12 @@ Public Class Add
     Inherits System.Web.UI.Page
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim sNextPage As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim sProjectName As String = Request.Form("projectname")
         ' Declared Object so either provider's connection goes through the same late-bound calls.
         Dim cn As Object
-        If (_Misc.SessionOK(sNextPage, sProjectName, Me.Page)) Then
-            _Misc.opendb(cn, sNextPage, sProjectName)
+        If (_Misc.SessionOK(sRoot, sProjectName, Me.Page)) Then
+            _Misc.opendb(cn, sRoot, sProjectName)
             Me.PopulateReportTablesList(sProjectName, cn)
             Me.PopulateBranchFloorList(sProjectName, cn)
             cn.Close()
