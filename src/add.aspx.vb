@@ -16,7 +16,6 @@ Public Class Add
         End If
     End Sub
     Sub PopulateReportTablesList(sProjectName As String, cn As Object)
-        Dim sNextPage As String = _Misc.GetRoot_FromEngine(Request)
         Dim sSQL As String
         ' SQLite keeps table names in sqlite_master; the alias TABLE_NAME lets the loop read both
         ' providers by one column name.
@@ -36,7 +35,6 @@ Public Class Add
         End While
     End Sub
     Sub PopulateBranchFloorList(sProjectName As String, cn As Object)
-        Dim sNextPage As String = _Misc.GetRoot_FromEngine(Request)
         Dim sSQL As String = "Select * from [_floors]"
         Dim cmd As Object = cn.CreateCommand
         cmd.CommandText = sSQL
