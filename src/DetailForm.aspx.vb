@@ -21,13 +21,13 @@ Partial Public Class DetailForm
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         'gather variables
-        Dim DBFile As String = _Misc.GetRoot_FromEngine(Request)
+        Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim ProjectName As String = Request.Form("projectname")
         ' The posted value wins; only the query-string fallback is lowercased.
         If ProjectName = "" Then ProjectName = LCase(Request.QueryString("projectname"))
 
         'make sure they have a session to this project
-        If _Misc.SessionOK(DBFile, ProjectName, Page) = False Then Exit Sub
+        If _Misc.SessionOK(sRoot, ProjectName, Page) = False Then Exit Sub
 
         'get action variable
         Dim action As String = LCase(Request.Form("action"))
