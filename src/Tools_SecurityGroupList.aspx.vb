@@ -14,25 +14,25 @@ Public Class Tools_SecurityGroupList
 
     Sub DisplaySecurityGroupList()
 
-        Dim strProjectNameLog As String = GetRoot_FromEngine(Request)
+        Dim strRoot As String = GetRoot_FromEngine(Request)
         Dim strProjectName As String = Request.Form("projectname")
-        Dim dbASPNet As Object = Nothing
-        opendb(dbASPNet, strProjectNameLog, strProjectName)
+        Dim cn As Object = Nothing
+        opendb(cn, strRoot, strProjectName)
 
 
         Dim strSQL As String = "SELECT * from _SecurityGroups order by [Security Group]"
-        Dim iTrackCmd As Object = dbASPNet.CreateCommand()
-        iTrackCmd.CommandText = strSQL
-        Dim iTrackReader As Object = iTrackCmd.ExecuteReader
+        Dim cmd As Object = cn.CreateCommand()
+        cmd.CommandText = strSQL
+        Dim reader As Object = cmd.ExecuteReader
 
 
         Dim strHTML As String = Nothing
 
         ' With no rows strHTML stays Nothing and the list div renders empty.
-        While (iTrackReader.Read())
+        While (reader.Read())
 
-            Dim strGroupName As String = iTrackReader.Item("Security Group")
-            Dim strGroupId As String = iTrackReader.Item("SecurityGroup_id")
+            Dim strGroupName As String = reader.Item("Security Group")
+            Dim strGroupId As String = reader.Item("SecurityGroup_id")
 
             ' The id sits in a JavaScript string inside an HTML attribute, so it is
             ' JavaScript-escaped first and attribute-encoded last; the browser decodes the
@@ -44,10 +44,10 @@ Public Class Tools_SecurityGroupList
         End While
 
 
-        iTrackReader.Close()
-        iTrackCmd.Dispose()
+        reader.Close()
+        cmd.Dispose()
 
-        dbASPNet.Close()
+        cn.Close()
 
         divSecurityGroupList.InnerHtml = strHTML
 
