@@ -173,7 +173,7 @@ Partial Public Class AjaxAction
         Dim nFloorWidth As Integer = 0
         Dim nFloorHeight As Integer = 0
 
-        Dim tg As Object
+        Dim cn As Object
 
         Dim ValueArray(3) As Object
         Dim jss As New JavaScriptSerializer()
@@ -205,7 +205,7 @@ Partial Public Class AjaxAction
         Dim sFloorID As String = _Misc.GetUniqueID()
 
         ' Open the project database
-        Call _Misc.opendb(tg, sRoot, sProjectName)
+        Call _Misc.opendb(cn, sRoot, sProjectName)
 
         ' Get the floor width and height
         Dim sFloorPath As String = sRoot & sProjectName & "\images\" & sFloorFile
@@ -213,7 +213,7 @@ Partial Public Class AjaxAction
 
         If UCase(Page.Session("appedition")) = "STANDARD EDITION" Then
             Dim sSQL As String = "SELECT COUNT(floor_id) AS floorcount FROM [_Floors] WHERE (NOT (FloorURL = 'map'))"
-            Dim cmd2 As Object = tg.CreateCommand()
+            Dim cmd2 As Object = cn.CreateCommand()
             cmd2.CommandText = sSQL
             Dim rs2 As Object = cmd2.ExecuteReader()
             rs2.Read()
@@ -239,7 +239,7 @@ Partial Public Class AjaxAction
 
             ' Add the floor record
             Dim sSQL As String = "INSERT INTO [_FLOORS] ([floor_id],[floorname],[width],[height],[floorurl]) VALUES (@floor_id, @floorname, @width, @height, @floorurl)"
-            Dim cmd As Object = tg.CreateCommand()
+            Dim cmd As Object = cn.CreateCommand()
             cmd.CommandText = sSQL
             cmd.Parameters.AddWithValue("@floor_id", sFloorID)
             cmd.Parameters.AddWithValue("@floorname", sFloorName)
@@ -250,10 +250,10 @@ Partial Public Class AjaxAction
             cmd.Dispose()
 
             ' Add a record to the action log
-            Call _Misc.RecordAction(sProjectName, tg, "Add Floorplan", "Added Floorplan: '" & sFloorName & "'", Request, Session)
+            Call _Misc.RecordAction(sProjectName, cn, "Add Floorplan", "Added Floorplan: '" & sFloorName & "'", Request, Session)
 
         End If
-        tg.Close()
+        cn.Close()
 
         ValueArray(0) = sFloorID
         ValueArray(1) = sErrMsg
