@@ -7,7 +7,7 @@ Partial Public Class DetailForm
     Inherits System.Web.UI.Page
 
     Public Sub SaveDetailForm()
-        Dim cmd As Object
+        Dim cn As Object
         Dim strUpdateFields As String = ""
         Dim strFieldNames As String = ""
         Dim strFieldValues As String = ""
@@ -40,19 +40,19 @@ Partial Public Class DetailForm
             ' An empty recid ends the request without writing any response.
             If Trim(recid) = "" Then Exit Sub
 
-            _Misc.opendb(cmd, serverRoot, projectname)
+            _Misc.opendb(cn, serverRoot, projectname)
             Try
 
             If LCase(mode) = "editprofile" Then
-                If formtype <> "employee" OrElse Not CanEditProfile(projectname, recid, cmd) Then
-                    cmd.Close()
+                If formtype <> "employee" OrElse Not CanEditProfile(projectname, recid, cn) Then
+                    cn.Close()
                     Response.Clear()
                     Response.Write("Error: Access Denied")
                     Response.End()
                     Exit Sub
                 End If
 
-                Dim editableFields = GetEditProfileFieldNames(projectname, cmd)
+                Dim editableFields = GetEditProfileFieldNames(projectname, cn)
                 Dim editFieldNames = CType(jsonObject("fieldname"), JArray)
                 Dim editFieldValues = CType(jsonObject("fieldvalue"), JArray)
                 Dim editFieldTypes = CType(jsonObject("fieldtype"), JArray)
@@ -68,7 +68,7 @@ Partial Public Class DetailForm
                 Next
                 ' Nothing left to save; an empty response is returned as if the save succeeded.
                 If editFieldNames.Count = 0 Then
-                    cmd.Close()
+                    cn.Close()
                     Response.Clear()
                     Response.Write("")
                     Response.End()
@@ -81,7 +81,7 @@ Partial Public Class DetailForm
                 Dim moveFieldNames = CType(jsonObject("fieldname"), JArray)
                 Dim moveFieldValues = CType(jsonObject("fieldvalue"), JArray)
                 Dim moveFieldTypes = CType(jsonObject("fieldtype"), JArray)
-                Dim moveAllowedFields = GetMoveFieldNames(cmd)
+                Dim moveAllowedFields = GetMoveFieldNames(cn)
                 ' Same backward walk as the profile filter, but removal goes through
                 ' RemovePostedField on the whole posted object.
                 For moveFieldIndex = moveFieldNames.Count - 1 To 0 Step -1
@@ -97,11 +97,11 @@ Partial Public Class DetailForm
                     ' A new move for no employee, or for one the user may not manage, is
                     ' reassigned to the signed-in user. An empty or public username ends in Access
                     ' Denied.
-                    If moveEmployeeValue = "" OrElse Not CanManageMove(projectname, moveEmployeeValue, cmd) Then
+                    If moveEmployeeValue = "" OrElse Not CanManageMove(projectname, moveEmployeeValue, cn) Then
                         Dim currentUsername As String = "" & Session(projectname & "_username")
                         Dim moveEmployeeID As String = ""
                         If Trim(currentUsername) <> "" AndAlso LCase(currentUsername) <> "public" Then
-                            moveEmployeeID = If(_Employee.GetEmpIDFromUsername(currentUsername, cmd), "")
+                            moveEmployeeID = If(_Employee.GetEmpIDFromUsername(currentUsername, cn), "")
                         End If
                         If moveEmployeeID = "" Then
                             moveMessage = "Error: Access Denied"
@@ -116,7 +116,7 @@ Partial Public Class DetailForm
                 ElseIf LCase(mode) = "edit" Then
                     Dim existingEmployeeID As String = ""
                     Dim existingMoveStatus As String = ""
-                    If Not GetMoveInfo(cmd, recid, existingEmployeeID, existingMoveStatus) OrElse Not CanManageMove(projectname, existingEmployeeID, cmd) Then
+                    If Not GetMoveInfo(cn, recid, existingEmployeeID, existingMoveStatus) OrElse Not CanManageMove(projectname, existingEmployeeID, cn) Then
                         moveMessage = "Error: Access Denied"
                     ElseIf existingMoveStatus <> "pending" Then
                         ' Once a move is no longer pending, employee and desk changes are dropped
@@ -134,7 +134,7 @@ Partial Public Class DetailForm
 
                 ' An empty field list after filtering ends with an empty response and no save.
                 If moveMessage <> "" OrElse moveFieldNames.Count = 0 Then
-                    cmd.Close()
+                    cn.Close()
                     Response.Clear()
                     Response.Write(moveMessage)
                     Response.End()
@@ -147,10 +147,10 @@ Partial Public Class DetailForm
                 ' Missing session permissions count as not allowed to book for others.
                 Dim bookingPermissionEnabled As Boolean = bookingPermissions IsNot Nothing AndAlso bookingPermissions.Book_For_Others
                 Dim bookingMessage As String = ""
-                If mode <> "new" AndAlso Not CanChangeBooking(projectname, recid, cmd) Then
+                If mode <> "new" AndAlso Not CanChangeBooking(projectname, recid, cn) Then
                     bookingMessage = "Error: Access Denied"
                 ElseIf Not bookingPermissionEnabled Then
-                    Dim signedInEmployeeID As String = SignedInEmpID(projectname, cmd)
+                    Dim signedInEmployeeID As String = SignedInEmpID(projectname, cn)
                     Dim bookingFieldNames = CType(jsonObject("fieldname"), JArray)
                     Dim bookingFieldValues = CType(jsonObject("fieldvalue"), JArray)
                     Dim bookingFieldTypes = CType(jsonObject("fieldtype"), JArray)
@@ -166,7 +166,7 @@ Partial Public Class DetailForm
                     End If
                 End If
                 If bookingMessage <> "" Then
-                    cmd.Close()
+                    cn.Close()
                     Response.Clear()
                     Response.Write(bookingMessage)
                     Response.End()
@@ -185,13 +185,13 @@ Partial Public Class DetailForm
                     ' Case-insensitive comparison with the record's own id.
                     If supervisorValue <> "" AndAlso String.Equals(supervisorValue, recid, StringComparison.OrdinalIgnoreCase) Then
                         supervisorChangedMessage = "Error: An employee can't be their own supervisor."
-                    ElseIf supervisorValue <> "" AndAlso Trim(_Employee.GetEmpNameFromID(supervisorValue, cmd)) = "" Then
+                    ElseIf supervisorValue <> "" AndAlso Trim(_Employee.GetEmpNameFromID(supervisorValue, cn)) = "" Then
                         supervisorChangedMessage = "Error: The selected supervisor was not found."
-                    ElseIf supervisorValue <> "" AndAlso IsPublicAccount(supervisorValue, cmd) Then
+                    ElseIf supervisorValue <> "" AndAlso IsPublicAccount(supervisorValue, cn) Then
                         supervisorChangedMessage = "Error: The public account can't be a supervisor."
                     End If
                     If supervisorChangedMessage <> "" Then
-                        cmd.Close()
+                        cn.Close()
                         Response.Clear()
                         Response.Write(supervisorChangedMessage)
                         Response.End()
@@ -199,17 +199,17 @@ Partial Public Class DetailForm
                     End If
                     ' Compared against the stored supervisor before the update runs; after the
                     ' save both values would match and the cleanup further down would never fire.
-                    boo_SupervisorChanged = Not String.Equals(supervisorValue, _Employee.GetSupervisorID(recid, cmd), StringComparison.OrdinalIgnoreCase)
+                    boo_SupervisorChanged = Not String.Equals(supervisorValue, _Employee.GetSupervisorID(recid, cn), StringComparison.OrdinalIgnoreCase)
                 End If
             End If
 
             If formtype = "booking" Then
                 ' Orphaned bookings are removed before validation and the save.
-                _Asset.DeleteOrphanedBookings(cmd)
+                _Asset.DeleteOrphanedBookings(cn)
             End If
 
             'validate and adjust field values as necessary
-            message = ValidateFieldValues(jsonObject, recid, cmd, formtype)
+            message = ValidateFieldValues(jsonObject, recid, cn, formtype)
 
             ' Filled before the save statement runs, then passed to the desk-change log
             ' afterwards.
@@ -219,7 +219,7 @@ Partial Public Class DetailForm
             Dim mySQL3 As String
 
             'enumerate through all posted fields to build formatted sql query
-            saveCmd = cmd.CreateCommand
+            saveCmd = cn.CreateCommand
             ' Field names and values are parallel arrays sharing index i.
             For i = 0 To jsonObject("fieldname").count - 1
 
@@ -230,11 +230,11 @@ Partial Public Class DetailForm
                 'determine if the field is a floor field
                 If UCase(field_name) = "FLOOR_ID" Then
                     ' When several FLOOR_ID fields are posted, the last one decides.
-                    boo_FloorChanged = CheckFloorChanged(recid, CStr(field_value2), cmd, formtype)
+                    boo_FloorChanged = CheckFloorChanged(recid, CStr(field_value2), cn, formtype)
                 End If
 
                 'build the insert or update string
-                GetSaveField(saveCmd, cmd, i, formtype, strUpdateFields, strFieldNames, strFieldValues, jsonObject)
+                GetSaveField(saveCmd, cn, i, formtype, strUpdateFields, strFieldNames, strFieldValues, jsonObject)
 
                 ' While this message is set, the insert or update below is not run; the
                 ' placeholder is still replaced by 0 in both lists.
@@ -280,7 +280,7 @@ Partial Public Class DetailForm
                         Next
                         ' The employee's name is stored on the booking row alongside the id.
                         If bookingEmployeeID <> "" Then
-                            Dim bookingEmployeeName As String = _Employee.GetEmpNameFromID(bookingEmployeeID, cmd)
+                            Dim bookingEmployeeName As String = _Employee.GetEmpNameFromID(bookingEmployeeID, cn)
                             strFieldNames &= "[employee_name], "
                             strFieldValues &= "@empname, "
                             saveCmd.Parameters.AddWithValue("@empname", bookingEmployeeName)
@@ -326,9 +326,9 @@ Partial Public Class DetailForm
                 saveCmd.Dispose()
 
                 If mode = "new" AndAlso formtype = "employee" Then
-                    Dim newEmpGroupID As String = _Misc.GetGroupIDFromName("staff", cmd)
+                    Dim newEmpGroupID As String = _Misc.GetGroupIDFromName("staff", cn)
                     If newEmpGroupID <> "" Then
-                        Dim seccmd As Object = cmd.CreateCommand
+                        Dim seccmd As Object = cn.CreateCommand
                         ' Sets the staff group only when the insert left no group, so a group
                         ' posted with the form is kept.
                         seccmd.CommandText = "UPDATE [_Employees] SET [SecurityGroup_id] = @gid WHERE [id] = @eid AND ([SecurityGroup_id] IS NULL OR [SecurityGroup_id] = '')"
@@ -341,7 +341,7 @@ Partial Public Class DetailForm
 
                 'record a log if employee location changed
                 If formtype = "employee" Then
-                    _Employee.RecordEmployeeDeskChange(projectname, recid, oldLocation, oldDeskid, cmd, Me.Page)
+                    _Employee.RecordEmployeeDeskChange(projectname, recid, oldLocation, oldDeskid, cn, Me.Page)
                 End If
             End If
 
@@ -349,13 +349,13 @@ Partial Public Class DetailForm
             If formtype = "booking" And message = "" Then
                 ' One calendar file for the booking's employee and one with an empty id. Both
                 ' results are appended, so text from either reaches the response.
-                message = _Asset.CreateCalendarFile(serverRoot, projectname, _Employee.GetEmpIDFromBookingID(recid, cmd), cmd, Me.Page, "false")
-                message &= _Asset.CreateCalendarFile(serverRoot, projectname, "", cmd, Me.Page, "false")
-                _Asset.DeleteOldBookings(cmd, projectname, Request, Session)
+                message = _Asset.CreateCalendarFile(serverRoot, projectname, _Employee.GetEmpIDFromBookingID(recid, cn), cn, Me.Page, "false")
+                message &= _Asset.CreateCalendarFile(serverRoot, projectname, "", cn, Me.Page, "false")
+                _Asset.DeleteOldBookings(cn, projectname, Request, Session)
             End If
 
             ' The audit entry is written even when message holds an error.
-            _Asset.RecordSaveDetailAction(jsonObject, cmd, mode, projectname, formtype, Me.Page, recid)
+            _Asset.RecordSaveDetailAction(jsonObject, cn, mode, projectname, formtype, Me.Page, recid)
 
             ' Runs only after a successful save; any failure is swallowed so the response is
             ' unaffected.
@@ -363,7 +363,7 @@ Partial Public Class DetailForm
                 Try
                     'zero out old sys_supervisor_src and key
                     Dim supervisorCleanupCmd As Object
-                    supervisorCleanupCmd = cmd.CreateCommand
+                    supervisorCleanupCmd = cn.CreateCommand
                     supervisorCleanupCmd.CommandText = "UPDATE [_Employees] SET [sys_supervisor_src] = '', [sys_supervisor_key] = '' WHERE [id] = @id"
                     supervisorCleanupCmd.Parameters.AddWithValue("@id", recid)
                     supervisorCleanupCmd.ExecuteNonQuery()
@@ -374,7 +374,7 @@ Partial Public Class DetailForm
 
             ' Approvers are notified only for new moves saved without a message.
             If formtype = "move" AndAlso LCase(mode) = "new" AndAlso message = "" Then
-                NotifyApproversOfMoveRequest(projectname, cmd, recid)
+                NotifyApproversOfMoveRequest(projectname, cn, recid)
             End If
 
             If formtype = "employee" Then
@@ -382,7 +382,7 @@ Partial Public Class DetailForm
                     Dim suppressNotifications As String = LCase(_Asset.GetJsonFieldValue(jsonObject, "sys_suppressnotifications"))
                     ' Accepts "true" or "1", case-insensitively.
                     If suppressNotifications = "true" OrElse suppressNotifications = "1" Then
-                        Dim notifCmd As Object = cmd.CreateCommand
+                        Dim notifCmd As Object = cn.CreateCommand
                         ' Only unread notifications are changed.
                         notifCmd.CommandText = "UPDATE [_Notifications] SET [is_read] = '1' WHERE [employee_id] = @empid AND [is_read] = '0'"
                         notifCmd.Parameters.AddWithValue("@empid", recid)
@@ -399,7 +399,7 @@ Partial Public Class DetailForm
             Response.End()
             Finally
                 'close
-                cmd.Close()
+                cn.Close()
             End Try
         End If
 
