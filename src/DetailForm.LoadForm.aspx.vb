@@ -25,7 +25,7 @@ Partial Public Class DetailForm
         Dim clientid As String = ""
         Dim haspicture As Boolean = False
         Dim category As String = ""
-        Dim objcmd As Object, objdata As Object, objReader As Object
+        Dim cn As Object, cmd As Object, objReader As Object
         Dim bFullWidth As Boolean = False
         Dim sAccessDeniedHTML As String = ""
 
@@ -59,14 +59,14 @@ Partial Public Class DetailForm
             Return
         End If
 
-        ' From here on, every early exit must close objcmd, as the branches below do.
-        _Misc.opendb(objcmd, root, projectname)
+        ' From here on, every early exit must close cn, as the branches below do.
+        _Misc.opendb(cn, root, projectname)
 
 
         'CHECK EDIT PROFILE
         If recmode = "editprofile" Then
-            If formtype <> "employee" OrElse CanEditProfile(projectname, recid, objcmd) = False Then
-                objcmd.Close()
+            If formtype <> "employee" OrElse CanEditProfile(projectname, recid, cn) = False Then
+                cn.Close()
                 Response.Clear()
                 Response.Write("Access Denied")
                 Response.End()
@@ -80,8 +80,8 @@ Partial Public Class DetailForm
             Dim strMove_ID As String = ""
             ' A move that GetMoveInfo cannot resolve is denied, the same as a user who may not
             ' manage it.
-            If GetMoveInfo(objcmd, recid, strMove_EmployeeID, strMove_ID) = False OrElse CanManageMove(projectname, strMove_EmployeeID, objcmd) = False Then
-                objcmd.Close()
+            If GetMoveInfo(cn, recid, strMove_EmployeeID, strMove_ID) = False OrElse CanManageMove(projectname, strMove_EmployeeID, cn) = False Then
+                cn.Close()
                 Response.Clear()
                 Response.Write("Access Denied")
                 Response.End()
@@ -101,7 +101,7 @@ Partial Public Class DetailForm
             DetailFormScripts.InnerHtml = "<script>EnableDetailFormCalendars('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "'); HideFieldsForCategory('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "')</script>"
         End If
 
-        GetFieldsArray(objcmd, recid, formtype, recmode, fieldsarray, projectname)
+        GetFieldsArray(cn, recid, formtype, recmode, fieldsarray, projectname)
 
         If formtype = "employee" Then
             sSQL = "SELECT _Floors.FloorName, _SecurityGroups.[Security Group], _Desks.deskname, _Employees.* FROM _Employees LEFT OUTER JOIN _SecurityGroups ON _Employees.SecurityGroup_id = _SecurityGroups.SecurityGroup_id LEFT OUTER JOIN _Floors ON _Employees.Floor_Id = _Floors.floor_id LEFT OUTER JOIN _Desks ON _Employees.Desk_id = _Desks.desk_id"
@@ -125,12 +125,12 @@ Partial Public Class DetailForm
             If recmode <> "new" Then sSQL = sSQL & " WHERE _ServiceRequests.request_Id = @recid"
         End If
 
-        objdata = objcmd.CreateCommand
-        objdata.CommandText = sSQL
+        cmd = cn.CreateCommand
+        cmd.CommandText = sSQL
         If recmode <> "new" Then
-            objdata.Parameters.AddWithValue("@recid", recid)
+            cmd.Parameters.AddWithValue("@recid", recid)
         End If
-        objReader = objdata.ExecuteReader
+        objReader = cmd.ExecuteReader
 
         ' A new record with no row still renders its empty edit fields. Any other mode with no row
         ' shows "Record not found."
@@ -140,13 +140,13 @@ Partial Public Class DetailForm
             If recmode = "live" Then
                 ' Custom HTML is only built in live mode, so a CUSTOM HTML field adds nothing when
                 ' editing.
-                GetCustomHTML(objReader, objcmd, formtype, customhtml, clientid, LCase(category))
+                GetCustomHTML(objReader, cn, formtype, customhtml, clientid, LCase(category))
             End If
         Else
             If recmode <> "new" Then
                 objReader.Close()
-                objdata.Dispose()
-                objcmd.Close()
+                cmd.Dispose()
+                cn.Close()
                 divDetailFormFields.InnerHtml = ("<div style='padding:20px;color:#a8b8c8;'>Record not found.</div>")
                 Exit Sub
             End If
@@ -170,9 +170,9 @@ Partial Public Class DetailForm
                 ElseIf UCase(FieldName) = "CUSTOM HTML" Then
                     html = html & customhtml
                 ElseIf recmode = "live" Then
-                    html = html & GetField_Live(recid, fieldsarray.Item(i), objReader, customhtml, formtype, objcmd, projectname)
+                    html = html & GetField_Live(recid, fieldsarray.Item(i), objReader, customhtml, formtype, cn, projectname)
                 ElseIf recmode = "edit" Or recmode = "editprofile" Or recmode = "new" Then
-                    html = html & GetField_Edit(fieldsarray.Item(i), recid, formtype, recmode, root, projectname, objReader, objcmd)
+                    html = html & GetField_Edit(fieldsarray.Item(i), recid, formtype, recmode, root, projectname, objReader, cn)
                 End If
             End If
         Next
@@ -183,14 +183,14 @@ Partial Public Class DetailForm
             html = html & GetTeamsPresenceSection(objReader, LCase("" & Session(projectname & "_Settings").azurecloud))
         End If
 
-        ShowHideDetailButtons(projectname, recmode, haspicture, bFullWidth, recid, formtype, objReader, objcmd)
+        ShowHideDetailButtons(projectname, recmode, haspicture, bFullWidth, recid, formtype, objReader, cn)
 
         If LCase(formtype) = "booking" Then
             If recmode = "new" Then
                 ' parm4 may be absent from the post, so Nothing becomes "" and no upcoming
                 ' bookings are listed.
                 Dim strDeskID As String = If(Request.Form("parm4"), "")
-                If strDeskID <> "" Then html &= GetUpcomingBookingsForDesk(strDeskID, objcmd, projectname)
+                If strDeskID <> "" Then html &= GetUpcomingBookingsForDesk(strDeskID, cn, projectname)
                 html = html & "<div class=""BookingFormButton"" onclick=""SaveDetailForm('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "','new','booking')"">Book</div>"
             End If
             If recmode <> "live" Then html = html & "<script>EnableBookingFormCalendar('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "')</script>"
@@ -201,8 +201,8 @@ Partial Public Class DetailForm
                 html = html & "<button type=""button"" class=""btn btn-primary RequestMoveSubmit"" onclick=""SaveDetailForm('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(recmode) & "','move')"">Submit</button>"
             End If
             If recmode = "live" AndAlso LCase(Trim(CStr("" & objReader("status")))) = "pending" Then
-                Dim strApproverID As String = GetMoveApproverID(objcmd, CStr("") & objReader("employee_id"))
-                Dim strApprover As String = If(strApproverID = "", "", Trim(_Employee.GetEmpNameFromID(strApproverID, objcmd)))
+                Dim strApproverID As String = GetMoveApproverID(cn, CStr("") & objReader("employee_id"))
+                Dim strApprover As String = If(strApproverID = "", "", Trim(_Employee.GetEmpNameFromID(strApproverID, cn)))
                 ' The value is either HTML-encoded or a fixed literal, so it is inserted without
                 ' further encoding. With no approver found, the move waits on users with Manage
                 ' Moves.
@@ -215,7 +215,7 @@ Partial Public Class DetailForm
 
             ' Approve and Deny appear for any status except "complete". That includes pending and
             ' denied moves.
-            If recmode = "live" AndAlso CanManageMove(projectname, CStr("") & objReader("employee_id"), objcmd) AndAlso LCase(CStr("") & objReader("status")) <> "complete" Then
+            If recmode = "live" AndAlso CanManageMove(projectname, CStr("") & objReader("employee_id"), cn) AndAlso LCase(CStr("") & objReader("status")) <> "complete" Then
                 html = html & "<div style=""text-align:center;padding-top:10px;padding-bottom:20px;"">" &
                                 "<button  type=""button"" class=""btn btn-secondary"" style=""width:110px;""  onclick=""ApproveMove('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "')"">Approve</button>" &
                                 "<button type=""button"" class=""btn btn-secondary"" style=""width:110px;margin-left:5px;""  onclick=""DenyMove('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "')"">Deny</button>" &
@@ -234,22 +234,22 @@ Partial Public Class DetailForm
 
         If recmode = "live" And LCase(formtype) = "employee" Then
             'get assigned booked desks.
-            html = html & DisplayEmpRecurringBookings(recid, objcmd)
+            html = html & DisplayEmpRecurringBookings(recid, cn)
 
             'get assigned assets
-            html = html & DisplayAssignedAssets(recid, objcmd)
+            html = html & DisplayAssignedAssets(recid, cn)
         End If
 
         If recmode = "live" AndAlso ((formtype = "employee") Or (formtype = "desk") Or formtype = "asset") Then
-            html = html & DisplayServiceRequests(recid, formtype, objcmd)
+            html = html & DisplayServiceRequests(recid, formtype, cn)
         End If
 
         ' All markup is assigned in one step at the end. The reader stays open until then because
         ' the section builders above read from it.
         divDetailFormFields.InnerHtml = (html)
         objReader.Close()
-        objdata.Dispose()
-        objcmd.Close()
+        cmd.Dispose()
+        cn.Close()
 
     End Sub
 
