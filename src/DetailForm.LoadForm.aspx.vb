@@ -200,8 +200,8 @@ Partial Public Class DetailForm
             If recmode = "new" Then
                 html = html & "<button type=""button"" class=""btn btn-primary RequestMoveSubmit"" onclick=""SaveDetailForm('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(recmode) & "','move')"">Submit</button>"
             End If
-            If recmode = "live" AndAlso LCase(Trim(CStr("" & objReader("status")))) = "pending" Then
-                Dim strApproverID As String = GetMoveApproverID(cn, CStr("") & objReader("employee_id"))
+            If recmode = "live" AndAlso LCase(Trim("" & objReader("status"))) = "pending" Then
+                Dim strApproverID As String = GetMoveApproverID(cn, "" & objReader("employee_id"))
                 Dim strApprover As String = If(strApproverID = "", "", Trim(_Employee.GetEmpNameFromID(strApproverID, cn)))
                 ' The value is either HTML-encoded or a fixed literal, so it is inserted without
                 ' further encoding. With no approver found, the move waits on users with Manage
@@ -215,7 +215,7 @@ Partial Public Class DetailForm
 
             ' Approve and Deny appear for any status except "complete". That includes pending and
             ' denied moves.
-            If recmode = "live" AndAlso CanManageMove(projectname, CStr("") & objReader("employee_id"), cn) AndAlso LCase(CStr("") & objReader("status")) <> "complete" Then
+            If recmode = "live" AndAlso CanManageMove(projectname, "" & objReader("employee_id"), cn) AndAlso LCase("" & objReader("status")) <> "complete" Then
                 html = html & "<div style=""text-align:center;padding-top:10px;padding-bottom:20px;"">" &
                                 "<button  type=""button"" class=""btn btn-secondary"" style=""width:110px;""  onclick=""ApproveMove('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "')"">Approve</button>" &
                                 "<button type=""button"" class=""btn btn-secondary"" style=""width:110px;margin-left:5px;""  onclick=""DenyMove('" & System.Web.HttpUtility.JavaScriptStringEncode(recid) & "')"">Deny</button>" &
