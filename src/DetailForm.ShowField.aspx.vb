@@ -154,7 +154,7 @@ Partial Public Class DetailForm
 
     Sub GetDetailTabHTML()
         Dim Result = ""
-        Dim opencmd As Object
+        Dim cn As Object
         Dim cmd As Object
         Dim MyReader As Object
         Dim sProjFolder As String
@@ -216,10 +216,10 @@ Partial Public Class DetailForm
 
         If sSQL <> "" Then
             'Open connection.
-            _Misc.opendb(opencmd, sProjFolder, sProjectName)
+            _Misc.opendb(cn, sProjFolder, sProjectName)
             Try
             'SQL Command.
-            cmd = opencmd.CreateCommand
+            cmd = cn.CreateCommand
             cmd.CommandText = sSQL
             cmd.Parameters.AddWithValue("@id", sRecId)
             'myReader
@@ -246,7 +246,7 @@ Partial Public Class DetailForm
             Finally
                 If MyReader IsNot Nothing Then MyReader.Close()
                 If cmd IsNot Nothing Then cmd.Dispose()
-                If opencmd IsNot Nothing Then opencmd.Close()
+                If cn IsNot Nothing Then cn.Close()
             End Try
         End If
 
