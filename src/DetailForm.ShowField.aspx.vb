@@ -157,7 +157,7 @@ Partial Public Class DetailForm
         Dim cn As Object
         Dim cmd As Object
         Dim MyReader As Object
-        Dim sProjFolder As String
+        Dim sRoot As String
         Dim sProjectName As String
         Dim sFormType As String
         Dim sRecId As String
@@ -167,7 +167,7 @@ Partial Public Class DetailForm
         Dim x As Integer
         Dim sDefaultImagePath As String = ""
 
-        sProjFolder = _Misc.GetRoot_FromEngine(Request)
+        sRoot = _Misc.GetRoot_FromEngine(Request)
         sProjectName = Request.Form("projectname")
         sRecId = Request.Form("recid")
         sFormType = Request.Form("formtype")
@@ -175,24 +175,24 @@ Partial Public Class DetailForm
         'get sql
         If sFormType = "asset" Then
             sSQL = "SELECT * FROM _Assets WHERE asset_id = @id"
-            sFileName = sProjFolder & "_engine\system_AssetTab.htm"
+            sFileName = sRoot & "_engine\system_AssetTab.htm"
             sDefaultImagePath = "../_engine/images/qs_asset.png"
-            If File.Exists(sProjFolder & sProjectName & "\images\asset" & sRecId & ".png") Then
+            If File.Exists(sRoot & sProjectName & "\images\asset" & sRecId & ".png") Then
                 sDefaultImagePath = "images/asset" & sRecId & ".png"
             End If
 
         ElseIf sFormType = "employee" Then
             sSQL = "SELECT * FROM _Employees WHERE id = @id"
-            sFileName = sProjFolder & "_engine\system_EmployeeTab.htm"
+            sFileName = sRoot & "_engine\system_EmployeeTab.htm"
             sDefaultImagePath = "../_engine/images/qs_employee.png"
-            If File.Exists(sProjFolder & sProjectName & "\images\" & sRecId & ".jpg") Then
+            If File.Exists(sRoot & sProjectName & "\images\" & sRecId & ".jpg") Then
                 sDefaultImagePath = "images/" & sRecId & ".jpg"
             End If
         ElseIf sFormType = "desk" Then
             sSQL = "SELECT * FROM _Desks WHERE desk_id = @id"
-            sFileName = sProjFolder & "_engine\system_DeskTab.htm"
+            sFileName = sRoot & "_engine\system_DeskTab.htm"
             sDefaultImagePath = "../_engine/images/qs_desk.png"
-            If File.Exists(sProjFolder & sProjectName & "\images\desk" & sRecId & ".png") Then
+            If File.Exists(sRoot & sProjectName & "\images\desk" & sRecId & ".png") Then
                 sDefaultImagePath = "images/desk" & sRecId & ".png"
             End If
         ElseIf sFormType = "booking" Then
@@ -200,7 +200,7 @@ Partial Public Class DetailForm
                 "FROM   _Bookings LEFT OUTER JOIN _Desks ON _Bookings.desk_id = _Desks.desk_id LEFT OUTER JOIN " & _
                 " _Employees ON _Bookings.employee_id = _Employees.Id " & _
                 "WHERE [_Bookings].booking_id = @id"
-            sFileName = sProjFolder & "_engine\system_BookingTab.htm"
+            sFileName = sRoot & "_engine\system_BookingTab.htm"
             sDefaultImagePath = "../_engine/images/qs_booking.png"
         End If
         If sFileName = "" Or sProjectName = "" Or sFormType = "" Or sRecId = "" Then
@@ -216,7 +216,7 @@ Partial Public Class DetailForm
 
         If sSQL <> "" Then
             'Open connection.
-            _Misc.opendb(cn, sProjFolder, sProjectName)
+            _Misc.opendb(cn, sRoot, sProjectName)
             Try
             'SQL Command.
             cmd = cn.CreateCommand
@@ -260,17 +260,17 @@ Partial Public Class DetailForm
 
 
     Sub DeleteEmployees()
-        Dim sProjFolder As String
+        Dim sRoot As String
         Dim sprojname As String
         Dim sIDs As String
         Dim aIDs() As String
         Dim conn
         Dim i As Integer
-        sProjFolder = _Misc.GetRoot_FromEngine(Request)
+        sRoot = _Misc.GetRoot_FromEngine(Request)
         sprojname = Request.Form("projectname")
         sIDs = Request.Form("ids")
 
-        If _Misc.GetLockMsg(sProjFolder, sprojname) <> "" Then
+        If _Misc.GetLockMsg(sRoot, sprojname) <> "" Then
             Exit Sub
         End If
 
@@ -280,11 +280,11 @@ Partial Public Class DetailForm
         aIDs = Split(sIDs, ",")
 
         'delete rq
-        _Misc.opendb(conn, sProjFolder, sprojname)
+        _Misc.opendb(conn, sRoot, sprojname)
 
         For i = 0 To UBound(aIDs) - 1
             If Trim(aIDs(i)) <> "" Then
-                _Employee.DeleteEmp(sProjFolder, sprojname, aIDs(i), conn, Me.Page, True)
+                _Employee.DeleteEmp(sRoot, sprojname, aIDs(i), conn, Me.Page, True)
             End If
         Next
 
@@ -298,7 +298,7 @@ Partial Public Class DetailForm
 
 
     Sub GetEmpValues()
-        Dim ProjFolder As String
+        Dim sRoot As String
         Dim sProjName As String
         Dim sSQL As String
         Dim sId As String
@@ -315,12 +315,12 @@ Partial Public Class DetailForm
         Dim sLongitude As String = ""
         Dim sError As String = ""
 
-        ProjFolder = _Misc.GetRoot_FromEngine(Request)
+        sRoot = _Misc.GetRoot_FromEngine(Request)
         sProjName = Request.Form("projectname")
         sId = Request.Form("id")
 
         'get employee data.
-        _Misc.opendb(conn, ProjFolder, sProjName)
+        _Misc.opendb(conn, sRoot, sProjName)
         sSQL = "Select _Employees.*, _Floors.FloorURL From _Employees LEFT OUTER Join _Floors On _Employees.Floor_Id = _Floors.floor_id WHERE [id] = @id"
 
         cmd = conn.CreateCommand
@@ -356,7 +356,7 @@ Partial Public Class DetailForm
         Dim sFloorID As String = ""
         Dim sFloorURL As String = ""
         Dim strsql As String
-        Dim ProjFolder As String
+        Dim sRoot As String
         Dim sprojname As String
         Dim conn As Object
         Dim cmd As Object
@@ -368,11 +368,11 @@ Partial Public Class DetailForm
         Dim sLatitude As String = ""
         Dim sLongitude As String = ""
         Dim sError As String = ""
-        ProjFolder = _Misc.GetRoot_FromEngine(Request)
+        sRoot = _Misc.GetRoot_FromEngine(Request)
         sprojname = Request.Form("projectname")
         sassetid = Request.Form("assetid")
 
-        _Misc.opendb(conn, ProjFolder, sprojname)
+        _Misc.opendb(conn, sRoot, sprojname)
         strsql = "Select _Assets.*, _Floors.FloorURL From _Assets LEFT OUTER Join _Floors On _Assets.Floor_Id = _Floors.floor_id WHERE [asset_id] = @id"
         cmd = conn.CreateCommand
         cmd.Parameters.AddWithValue("@id", sassetid)
