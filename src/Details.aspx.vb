@@ -38,7 +38,7 @@ Partial Public Class DetailForm
 
     Public Sub GetPopupEmpList_JSON()
         Dim MyCommand, MyReader, MyConn As Object
-        Dim SQLstring, MySQL, sOutput As String
+        Dim SQLstring, sConcat, sOutput As String
         Dim sFormType As String
         Dim sRecID As String
         Dim isadmin As Boolean
@@ -51,8 +51,8 @@ Partial Public Class DetailForm
 
         _Misc.opendb(MyConn, sRoot, sProjectName)
 
-        MySQL = _Misc.StrConcatOp(MyConn)
-        SQLstring = "select id, username, firstname " & MySQL & " ' ' " & MySQL & " lastname as employee from [_employees]"
+        sConcat = _Misc.StrConcatOp(MyConn)
+        SQLstring = "select id, username, firstname " & sConcat & " ' ' " & sConcat & " lastname as employee from [_employees]"
 
         isadmin = (sFormType = "empsupervisor")
         sRecID = Trim(If(Request.QueryString("recid"), ""))
