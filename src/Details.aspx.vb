@@ -137,7 +137,7 @@ Partial Public Class DetailForm
         Dim dtStart As DateTime
         Dim dtEnd As DateTime
 
-        Dim MyReader, MyConn, MySQL As Object
+        Dim MyReader, MyConn, cmd As Object
         Dim s As New System.Web.Script.Serialization.JavaScriptSerializer
         Dim arrParms = New Object(6) {}
         Dim sWarningMessage As String = ""
@@ -159,11 +159,11 @@ Partial Public Class DetailForm
             "_Bookings.Recurrence, _Desks.floor_id " & _
             "FROM  _Bookings INNER JOIN _Desks ON _Bookings.desk_id = _Desks.desk_id " & _
             "where _Bookings.booking_id = @bookingid"
-        MySQL = MyConn.CreateCommand
-        MySQL.CommandText = sSQL
-        MySQL.Parameters.AddWithValue("@bookingid", sBookingID)
+        cmd = MyConn.CreateCommand
+        cmd.CommandText = sSQL
+        cmd.Parameters.AddWithValue("@bookingid", sBookingID)
         Try
-            MyReader = MySQL.ExecuteReader
+            MyReader = cmd.ExecuteReader
 
             If MyReader.Read = True Then
                 ' load selected values into strings
@@ -180,7 +180,7 @@ Partial Public Class DetailForm
 
         Finally
             If MyReader IsNot Nothing Then MyReader.Close()
-            MySQL.Dispose()
+            cmd.Dispose()
             MyConn.Close()
         End Try
 
