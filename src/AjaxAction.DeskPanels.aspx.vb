@@ -23,8 +23,8 @@ Partial Public Class AjaxAction
 	''' </summary>
 	Public Function GetPanels_Desk(ByVal sProjectName As String, ByVal sRootPath As String, ByVal cn As Object, ByVal sFloorID As String, ByVal iFloorScale As Double, ByVal NoCache As String) As String
 
-		Dim sb As New StringBuilder, cmd As Object, rs As Object, sSQL As String, sDeskID As String = "", sKey As String, sTeamID As String
-		Dim rs2 As Object, cmd2 As Object, sStyle As String
+		Dim sb As New StringBuilder, cmd As Object, rs As Object, sSQL As String, sDeskID As String = "", sDeskName As String, sTeamID As String
+		Dim rs2 As Object, cmd2 As Object, sClass As String
 		Dim sEmpIDArray As New ArrayList
 		Dim sEmpDeskIDArray As New ArrayList
 		Dim bCanBook As Boolean = True
@@ -42,8 +42,8 @@ Partial Public Class AjaxAction
 		Dim sDeskInfo As String
 		Dim bHasDeskPhoto As Boolean = False
 		Dim sPhotoPath As String
-		Dim sTitleField As String = ""
-		Dim sProfiles As New List(Of String)
+		Dim sPanelStyle As String = ""
+		Dim sRequestRecIDs As New List(Of String)
 		Dim sTotalRequests As Integer
 		Dim sDeptsCanBook As String
 		Dim sDeskIcon As String = "desk.svg"
@@ -73,7 +73,7 @@ Partial Public Class AjaxAction
 		Call GetPanel_IDList(sProjectName, cn, sFloorID, sPanelIDArray, sDeptsCanBookArray, "desk")
 
 		Call GetEmpIDArray(cn, sFloorID, sEmpIDArray, sEmpDeskIDArray)
-		Call GetRequestRecIDs(cn, sProfiles)
+		Call GetRequestRecIDs(cn, sRequestRecIDs)
 
 		Dim bookingByDesk As New Dictionary(Of String, Integer)
 		Try
@@ -109,7 +109,7 @@ Partial Public Class AjaxAction
 				End If
 			Next
 
-			sKey = "" & rs.Item("deskname")
+			sDeskName = "" & rs.Item("deskname")
 			sDeskID = "" & rs.Item("desk_id")
 			sDeptsCanBook = "" & rs.item("depts_can_book")
 			' A desk missing from sPanelIDArray gets no hotdesking styling and an empty team id.
@@ -122,7 +122,7 @@ Partial Public Class AjaxAction
 				sTeamID = sDeptsCanBookArray(nPos)
 			End If
 
-			Call GetPanelStyles("deskpanel", sDataPanelFields, sStyle, sTitleField, rs, bHasHotdesking, sDeskID, sTeamID, iFloorScale, bHasDeskPhoto)
+			Call GetPanelStyles("deskpanel", sDataPanelFields, sClass, sPanelStyle, rs, bHasHotdesking, sDeskID, sTeamID, iFloorScale, bHasDeskPhoto)
 			If bHasDeskPhoto = True Then
 				' A desk photo must be stored as desk<desk_id>.png in the project images folder;
 				' otherwise the engine icon is used. NoCache is appended inside the quoted src.
@@ -139,7 +139,7 @@ Partial Public Class AjaxAction
 			' read is shown.
 			nPos = sEmpDeskIDArray.IndexOf(sDeskID)
 			If nPos > -1 Then
-				sStyle = sStyle & " deskassigned"
+				sClass = sClass & " deskassigned"
 				sEmpID = sEmpIDArray(nPos)
 			End If
 			sDeskInfo = ""
@@ -202,7 +202,7 @@ Partial Public Class AjaxAction
 			' 5.2.7 
 			'  how many requests for this desk are there?
 			'  create a div with the request string
-			Dim requestArray As List(Of String) = sProfiles
+			Dim requestArray As List(Of String) = sRequestRecIDs
 			' Counts the request entries for this desk ("desk_" and its id). A non-zero count
 			' appears as req only for users who may manage service requests.
 			sTotalRequests = requestArray.Where(Function(str)
@@ -217,8 +217,8 @@ Partial Public Class AjaxAction
 				sb.Append(" req='" & sTotalRequests & "'")
 			End If
 
-			sb.Append(" name ='" & HttpUtility.HtmlAttributeEncode(sKey) & "'")
-			sb.Append(" style='" & HttpUtility.HtmlAttributeEncode(sTitleField) & "'")
+			sb.Append(" name ='" & HttpUtility.HtmlAttributeEncode(sDeskName) & "'")
+			sb.Append(" style='" & HttpUtility.HtmlAttributeEncode(sPanelStyle) & "'")
 			If sEmpID <> "" Then sb.Append(" empid='" & HttpUtility.HtmlAttributeEncode(sEmpID) & "'")
 			sb.Append(" canbook='" & bCanBook.ToString.ToLower & "'")
 
@@ -234,8 +234,8 @@ Partial Public Class AjaxAction
 				sb.Append(" data-futurebookings='" & iBookingCount & "'")
 			End If
 
-			sb.Append(" class=" & Chr(34) & HttpUtility.HtmlAttributeEncode(sStyle) & Chr(34))
-			sb.Append(" title='" & HttpUtility.HtmlAttributeEncode(sKey) & "'")
+			sb.Append(" class=" & Chr(34) & HttpUtility.HtmlAttributeEncode(sClass) & Chr(34))
+			sb.Append(" title='" & HttpUtility.HtmlAttributeEncode(sDeskName) & "'")
 			If "" & rs.Item("CustomClickURL") <> "" Then sb.Append(" customclickurl=""" & HttpUtility.HtmlAttributeEncode("" & rs.Item("CustomClickURL")) & """")
 			sb.Append(">")
 			If bHasDeskPhoto = True Then sb.Append("<img " & sDeskPhoto & " " & sExtraPhotoCSS & " />")
