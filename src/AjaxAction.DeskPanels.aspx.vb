@@ -202,10 +202,9 @@ Partial Public Class AjaxAction
 			' 5.2.7 
 			'  how many requests for this desk are there?
 			'  create a div with the request string
-			Dim requestArray As List(Of String) = sRequestRecIDs
 			' Counts the request entries for this desk ("desk_" and its id). A non-zero count
 			' appears as req only for users who may manage service requests.
-			sTotalRequests = requestArray.Where(Function(str)
+			sTotalRequests = sRequestRecIDs.Where(Function(str)
 													Return String.Equals(str, "desk_" & sDeskID, StringComparison.OrdinalIgnoreCase)
 												End Function).Count()
 			' End of 5.2.7
