@@ -102,7 +102,7 @@ Partial Public Class AjaxAction
 
 			' The field lists are parallel and indexed by i. Values and formatting are overwritten
 			' for every desk row, and "picture" is skipped because it is not read as a column.
-			For i = 0 To sPanelFields.Count - 1 '14.0.3
+			For i = 0 To sPanelFields.Count - 1
 				If LCase(sPanelFields(i)) <> "picture" Then
 					sPanelFieldValues(i) = DecodeStoredPanelValue("" & rs.Item(sPanelFields(i)))
 					sPanelFieldFormatting(i) = "canedit"
@@ -146,9 +146,8 @@ Partial Public Class AjaxAction
 			If sEmpID <> "" Then
 				' An assigned desk always shows the icon, even if a photo file exists.
 				If bHasDeskPhoto = True Then sDeskPhoto = "src=" & Chr(34) & "../_engine/images/" & sDeskIcon & NoCache & Chr(34)
-				For i = 0 To sPanelFields.Count - 1 '11.0.0
+				For i = 0 To sPanelFields.Count - 1
 					If LCase(sPanelFields(i)) <> "picture" Then
-						' 5.2.7
 						Dim labelHtml As String = ""
 
 						' A label is shown only when the location flag at the same index is set. A
@@ -158,7 +157,6 @@ Partial Public Class AjaxAction
 						End If
 
 						sDeskInfo = sDeskInfo & "<span f='" & HttpUtility.HtmlAttributeEncode(sPanelFields(i)) & "' class='" & HttpUtility.HtmlAttributeEncode(sPanelFieldFormatting(i)) & "'>" & labelHtml & HttpUtility.HtmlEncode(sPanelFieldValues(i)) & "</span>" & If(bShowPanelLabels = True, "<br>", " ")
-						' End of 5.2.7
 					End If
 				Next
 				' A desk with an assigned employee is never bookable, whatever the user's
@@ -186,7 +184,7 @@ Partial Public Class AjaxAction
 
 				End If
 
-				For assignPanelCount = 0 To sPanelFields.Count - 1 '11.0.0
+				For assignPanelCount = 0 To sPanelFields.Count - 1
 					If LCase(sPanelFields(assignPanelCount)) <> "picture" Then
 						Dim labelHtml As String = ""
 
@@ -199,7 +197,6 @@ Partial Public Class AjaxAction
 				Next
 			End If
 
-			' 5.2.7 
 			'  how many requests for this desk are there?
 			'  create a div with the request string
 			' Counts the request entries for this desk ("desk_" and its id). A non-zero count
@@ -207,7 +204,6 @@ Partial Public Class AjaxAction
 			sTotalRequests = sRequestRecIDs.Where(Function(str)
 													Return String.Equals(str, "desk_" & sDeskID, StringComparison.OrdinalIgnoreCase)
 												End Function).Count()
-			' End of 5.2.7
 
 			sb.Append("<div")
 			sb.Append(" id ='" & HttpUtility.HtmlAttributeEncode(sDeskID) & "'")
