@@ -10,21 +10,21 @@ Partial Public Class AjaxAction
         Dim sSQL As String
         Dim cmd, rsPanels
         Dim sTemplate As System.Text.StringBuilder = New System.Text.StringBuilder
-        Dim sStyle As String
+        Dim sLayerClass As String
         Dim sIDList As New List(Of String)
         Dim sClassList As New List(Of String)
 
         Dim sPanelFields As New ArrayList
         Dim sPanelFieldValues As New ArrayList
         Dim sFieldClasses As New ArrayList
-        Dim sDelimitedList As Boolean = False
-        Dim sFriendlyFieldNames As New ArrayList
+        Dim bStack As Boolean = False
+        Dim sShowLabels As New ArrayList
 
-        Dim sPanelReturnedID As String
+        Dim sAssetID As String
         Dim sPanelPositionInIDList As Integer
-        Dim sPanelRects As Boolean
+        Dim bInLayer As Boolean
 
-        Dim sContent As New ArrayList
+        Dim sPanelClassFields As New ArrayList
         Dim sClass As String = ""
         Dim sAttributes As String = ""
 
@@ -37,15 +37,15 @@ Partial Public Class AjaxAction
 
         Dim sRequestRecIDs As New List(Of String)
 
-        _Asset.GetPanelThemeFields("", "asset", sRootPath, sProjectName, sPanelFields, sPanelFieldValues, sFieldClasses, cn, Page, sFriendlyFieldNames, sDelimitedList)
+        _Asset.GetPanelThemeFields("", "asset", sRootPath, sProjectName, sPanelFields, sPanelFieldValues, sFieldClasses, cn, Page, sShowLabels, bStack)
 
         ' Only an exact lowercase "picture" entry turns on pictures.
         If sPanelFields.IndexOf("picture") > -1 Then bHasPicture = True
 
 
-        sTemplate.Append(_Asset.GetPanelTemplate("assetpanel", sPanelFields, cn, "desk.svg", sFriendlyFieldNames, sDelimitedList))
+        sTemplate.Append(_Asset.GetPanelTemplate("assetpanel", sPanelFields, cn, "desk.svg", sShowLabels, bStack))
 
-        sContent = _Asset.GetPanelClassFields("asset", cn)
+        sPanelClassFields = _Asset.GetPanelClassFields("asset", cn)
 
         GetPanel_IDList(sProjectName, cn, sFloorID, sIDList, sClassList, "asset")
         GetRequestRecIDs(cn, sRequestRecIDs)
@@ -71,20 +71,20 @@ Partial Public Class AjaxAction
 
             Next
 
-            sPanelReturnedID = "" & rsPanels.Item("asset_id")
+            sAssetID = "" & rsPanels.Item("asset_id")
             ' sIDList and sClassList are filled in step, so the same index gives the layer class
             ' for this asset.
-            sPanelPositionInIDList = sIDList.IndexOf(sPanelReturnedID)
+            sPanelPositionInIDList = sIDList.IndexOf(sAssetID)
 
             If sPanelPositionInIDList = -1 Then
-                sPanelRects = False
-                sStyle = ""
+                bInLayer = False
+                sLayerClass = ""
             Else
-                sPanelRects = True
-                sStyle = sClassList(sPanelPositionInIDList)
+                bInLayer = True
+                sLayerClass = sClassList(sPanelPositionInIDList)
             End If
 
-            GetPanelStyles("assetpanel", sContent, sClass, sPanelStyle, rsPanels, sPanelRects, sPanelReturnedID, sStyle, iFloorScale, bHasPicture)
+            GetPanelStyles("assetpanel", sPanelClassFields, sClass, sPanelStyle, rsPanels, bInLayer, sAssetID, sLayerClass, iFloorScale, bHasPicture)
 
             sAttributes = ""
             If bHasPicture Then
@@ -97,10 +97,10 @@ Partial Public Class AjaxAction
             End If
 
             ' Check if the asset has service requests
-            Dim requests = sRequestRecIDs.Where(Function(requestrec) requestrec = sPanelReturnedID).Count
+            Dim requests = sRequestRecIDs.Where(Function(requestrec) requestrec = sAssetID).Count
 
             sTemplate.Append("<div")
-            sTemplate.Append(" id ='" & sPanelReturnedID & "'")
+            sTemplate.Append(" id ='" & sAssetID & "'")
             sTemplate.Append(" style='" & sPanelStyle & "'")
             ' The req attribute is only written for users whose session permissions allow managing
             ' service requests.
@@ -122,15 +122,15 @@ Partial Public Class AjaxAction
                     Dim sLabel As String = ""
                     ' The friendly-name list may be shorter than the field list. Fields past its
                     ' end get no label.
-                    If Index < sFriendlyFieldNames.Count Then
-                        If CBool(sFriendlyFieldNames(Index)) Then
+                    If Index < sShowLabels.Count Then
+                        If CBool(sShowLabels(Index)) Then
                             sLabel = "<span class=""ThemeFieldLabel"">" & HtmlEncode(sPanelFields(Index)) & ":</span> "
                         End If
                     End If
                     sTemplate.Append("<span f='" & HtmlAttributeEncode(sPanelFields(Index)) & "' class='" & HtmlAttributeEncode(CStr(sFieldClasses(Index))) & "'>" & sLabel & HtmlEncode(sPanelFieldValues(Index)) & "</span>")
                     ' Delimited lists put each field on its own line. Otherwise fields are
                     ' separated by a space.
-                    If sDelimitedList Then
+                    If bStack Then
                         sTemplate.Append("<br>")
                     Else
                         sTemplate.Append(" ")
