@@ -90,7 +90,7 @@ Partial Public Class AjaxAction
             If bHasPicture Then
                 ' For example, asset_id 42 gives asset42.png, checked under the project's images
                 ' folder and served with noCache appended to the src.
-                sImage = "asset" & "" & rsPanels.item("asset_id") & ".png"
+                sImage = "asset" & rsPanels.item("asset_id") & ".png"
                 If System.IO.File.Exists(sRootPath & sProjectName & "\images\" & sImage) Then
                     sAttributes = "src=""images/" & sImage & noCache & """"
                 End If
@@ -109,7 +109,7 @@ Partial Public Class AjaxAction
             End If
             sTemplate.Append(" class=""" & sClass & """")
 
-            If "" & rsPanels("CustomClickURL") & "" <> "" Then sTemplate.Append(" customclickurl=""" & HtmlAttributeEncode("" & rsPanels("CustomClickURL") & "") & """")
+            If "" & rsPanels("CustomClickURL") <> "" Then sTemplate.Append(" customclickurl=""" & HtmlAttributeEncode("" & rsPanels("CustomClickURL")) & """")
 
             sTemplate.Append(">")
 
