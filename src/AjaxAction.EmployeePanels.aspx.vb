@@ -31,30 +31,30 @@ Partial Class AjaxAction
         Dim sDeskInfo As String
         Dim sPanelFields As ArrayList
         Dim sValueFields As ArrayList
-        Dim sDisplayFields As ArrayList
-        Dim sFormatFields As ArrayList
-        Dim bPictureVisible As Boolean = False
+        Dim sFieldClasses As ArrayList
+        Dim sShowLabels As ArrayList
+        Dim bStack As Boolean = False
         Dim sStyle As String = ""
         Dim sPanelClassFields As ArrayList
         Dim sPanelIDs As List(Of String)
         Dim sPanelClasses As List(Of String)
-        Dim sSpecificPanelClasses As String = ""
+        Dim sPhotoSrc As String = ""
         Dim bHasPicture As Boolean
 
         sPanelFields = New ArrayList
         sValueFields = New ArrayList
-        sDisplayFields = New ArrayList
-        sFormatFields = New ArrayList
+        sFieldClasses = New ArrayList
+        sShowLabels = New ArrayList
 
         Dim sSRList As New List(Of String)
 
-        _Asset.GetPanelThemeFields("", "employee", sRootPath, sProjectName, sPanelFields, sValueFields, sDisplayFields, cn, Me.Page, sFormatFields, bPictureVisible)
+        _Asset.GetPanelThemeFields("", "employee", sRootPath, sProjectName, sPanelFields, sValueFields, sFieldClasses, cn, Me.Page, sShowLabels, bStack)
 
         If sPanelFields.IndexOf("picture") > -1 Then
             bHasPicture = True
         End If
 
-        sb.Append(_Asset.GetPanelTemplate("employeepanel", sPanelFields, cn, "desk.svg", sFormatFields, bPictureVisible))
+        sb.Append(_Asset.GetPanelTemplate("employeepanel", sPanelFields, cn, "desk.svg", sShowLabels, bStack))
 
         sPanelClassFields = _Asset.GetPanelClassFields("employee", cn)
 
@@ -89,12 +89,12 @@ Partial Class AjaxAction
                     ' least as long as sPanelFields. Picture slots are left untouched.
                     sValueFields(i) = DecodeStoredPanelValue("" & rs.Item(sPanelFields(i)))
                     ' Every shown field is editable except desk_id and deskname.
-                    sDisplayFields(i) = "canedit"
+                    sFieldClasses(i) = "canedit"
                     If LCase(sPanelFields(i)) = "desk_id" Then
-                        sDisplayFields(i) = ""
+                        sFieldClasses(i) = ""
                     End If
                     If LCase(sPanelFields(i)) = "deskname" Then
-                        sDisplayFields(i) = ""
+                        sFieldClasses(i) = ""
                     End If
                 End If
             Next
@@ -124,13 +124,13 @@ Partial Class AjaxAction
             GetPanelStyles("employeepanel", sPanelClassFields, sClass, sStyle, rs, bFoundClass, sID, sFoundClass, iFloorScale, bHasPicture)
 
             Dim sPic As String
-            sSpecificPanelClasses = ""
+            sPhotoSrc = ""
             If bHasPicture Then
                 ' The photo file is named after the employee id. The img tag is written only if
                 ' that file exists, with NoCache appended after the file name.
                 sPic = "" & rs.item("id") & ".jpg"
                 If File.Exists(sRootPath & sProjectName & "\images\" & sPic) Then
-                    sSpecificPanelClasses = "src=" & Chr(34) & "images/" & sPic & NoCache & Chr(34)
+                    sPhotoSrc = "src=" & Chr(34) & "images/" & sPic & NoCache & Chr(34)
                 End If
             End If
 
@@ -159,22 +159,22 @@ Partial Class AjaxAction
             End If
             sb.Append(">")
 
-            If bHasPicture And sSpecificPanelClasses <> "" Then
-                sb.Append("<img " & sSpecificPanelClasses & " " & sPicStyle & " />")
+            If bHasPicture And sPhotoSrc <> "" Then
+                sb.Append("<img " & sPhotoSrc & " " & sPicStyle & " />")
             End If
             For i = 0 To sPanelFields.Count - 1
                 If LCase(sPanelFields(i)) <> "picture" Then
                     Dim sLabel As String = ""
-                    ' The bounds check lets sFormatFields be shorter than sPanelFields; fields
+                    ' The bounds check lets sShowLabels be shorter than sPanelFields; fields
                     ' beyond it get no label.
-                    If i < sFormatFields.Count AndAlso sFormatFields(i) Then
+                    If i < sShowLabels.Count AndAlso sShowLabels(i) Then
                         sLabel = "<span class=""ThemeFieldLabel"">" & HtmlEncode(sPanelFields(i)) & ":</span> "
                     End If
 
-                    sb.Append("<span f='" & HtmlAttributeEncode(sPanelFields(i)) & "' class='" & HtmlAttributeEncode(sDisplayFields(i)) & "'>" & sLabel & HtmlEncode(sValueFields(i)) & "</span>")
-                    ' When pictures are visible, fields stack one per line; otherwise they run
+                    sb.Append("<span f='" & HtmlAttributeEncode(sPanelFields(i)) & "' class='" & HtmlAttributeEncode(sFieldClasses(i)) & "'>" & sLabel & HtmlEncode(sValueFields(i)) & "</span>")
+                    ' When the theme's stack flag is set, fields go one per line; otherwise they run
                     ' inline, space-separated.
-                    If bPictureVisible Then
+                    If bStack Then
                         sb.Append("<br>")
                     Else
                         sb.Append(" ")
