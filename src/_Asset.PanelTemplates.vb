@@ -44,10 +44,10 @@ Partial Module _Asset
         Dim i As Integer
         Dim sThemeFile As String = ""
         Dim sTheme As String
-        Dim sPanelList As String = ""
+        Dim sEmpPanelLine As String = ""
         Dim sFRPList As String = ""
-        Dim sAPList As String = ""
-        Dim sAssetPanelFields As String = ""
+        Dim sAssetPanelLine As String = ""
+        Dim sDeskPanelLine As String = ""
         Dim bThisPanelField As Boolean = False
         Dim sTable As String = ""
 
@@ -69,40 +69,38 @@ Partial Module _Asset
 
         If sThemeFile <> "" Then
             ' Open template file
-            Dim rs As New System.IO.StreamReader(sThemeFile)
-            rs.ReadLine()
-            sPanelList = rs.ReadLine()
-            sAPList = rs.ReadLine()
-            ' Despite its name, this variable holds the fourth line, which is the "deskpanel="
-            ' entry.
-            sAssetPanelFields = rs.ReadLine()
+            Dim sr As New System.IO.StreamReader(sThemeFile)
+            sr.ReadLine()
+            sEmpPanelLine = sr.ReadLine()
+            sAssetPanelLine = sr.ReadLine()
+            sDeskPanelLine = sr.ReadLine()
             ' Disregard Ad Panel fields line
-            rs.ReadLine()
+            sr.ReadLine()
 
-            rs.Close()
+            sr.Close()
         End If
 
         If sListType = "employee" Then
-            If LCase(Left(sPanelList, 14)) = "employeepanel=" Then
+            If LCase(Left(sEmpPanelLine, 14)) = "employeepanel=" Then
                 ' The list is lowercased here, so field names passed on are lowercase. Field names
                 ' from the defaults below keep their own case.
-                sFRPList = Trim(LCase(sPanelList).Substring(14))
+                sFRPList = Trim(LCase(sEmpPanelLine).Substring(14))
             End If
 
             If sFRPList = "" Then sFRPList = "picture,firstname,lastname"
             sTable = "_Employees"
 
         ElseIf sListType = "asset" Then
-            If LCase(Left(sAPList, 11)) = "assetpanel=" Then
-                sFRPList = Trim(LCase(sAPList).Substring(11))
+            If LCase(Left(sAssetPanelLine, 11)) = "assetpanel=" Then
+                sFRPList = Trim(LCase(sAssetPanelLine).Substring(11))
             End If
 
             If sFRPList = "" Then sFRPList = "picture,name"
             sTable = "_Assets"
 
         ElseIf sListType = "desk" Then
-            If LCase(Left(sAssetPanelFields, 10)) = "deskpanel=" Then
-                sFRPList = Trim(LCase(sAssetPanelFields).Substring(10))
+            If LCase(Left(sDeskPanelLine, 10)) = "deskpanel=" Then
+                sFRPList = Trim(LCase(sDeskPanelLine).Substring(10))
             End If
 
             If sFRPList = "" Then sFRPList = "picture,deskname"
