@@ -321,15 +321,15 @@ Public Class Tools_Theme
         If File.Exists(sRoot & sProjectName & "\" & sOldThemeName & ".css") = True Then File.Delete(sRoot & sProjectName & "\" & sOldThemeName & ".css")
 
         'Create theme file
-        Dim swFlow As New StreamWriter(sRoot & sProjectName & "\" & sNewThemeName & ".css", False, System.Text.Encoding.UTF8)
-        swFlow.WriteLine("/*")
-        swFlow.WriteLine("employeepanel=" & sPanelFields_employeepanel)
-        swFlow.WriteLine("assetpanel=" & sPanelFields_assetpanel)
-        swFlow.WriteLine("deskpanel=" & sPanelFields_deskpanel)
-        swFlow.WriteLine("*/")
-        swFlow.WriteLine("")
-        swFlow.Write(sStyles)
-        swFlow.Close()
+        Dim sw As New StreamWriter(sRoot & sProjectName & "\" & sNewThemeName & ".css", False, System.Text.Encoding.UTF8)
+        sw.WriteLine("/*")
+        sw.WriteLine("employeepanel=" & sPanelFields_employeepanel)
+        sw.WriteLine("assetpanel=" & sPanelFields_assetpanel)
+        sw.WriteLine("deskpanel=" & sPanelFields_deskpanel)
+        sw.WriteLine("*/")
+        sw.WriteLine("")
+        sw.Write(sStyles)
+        sw.Close()
 
     End Sub
 
