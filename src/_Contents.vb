@@ -153,7 +153,7 @@ Module _Contents
         ' This function removes the pages that are hidden
         ' for the security group from the tree.
         Dim d As Dictionary(Of String, Object)
-        Dim SecLevels As String
+        Dim sHiddenPages As String
         Dim cmd, dr As Object
         Dim prm As Object
         Dim Filter As String
@@ -163,7 +163,7 @@ Module _Contents
         d = serializer.Deserialize(Of Dictionary(Of String, Object))(sJson)
 
         ' Get the hidden pages for this security group
-        SecLevels = ""
+        sHiddenPages = ""
         '**************************************************
         ' Look for the SecurityGroup
         '**************************************************
@@ -176,7 +176,7 @@ Module _Contents
         cmd.Parameters.Add(prm)
         dr = cmd.ExecuteReader()
         If dr.Read() = True Then
-            SecLevels = "" & dr.Item("Hidden Pages")
+            sHiddenPages = "" & dr.Item("Hidden Pages")
         Else
             ' The first reader is closed before the second command runs on the same connection.
             dr.Close()
@@ -190,7 +190,7 @@ Module _Contents
             cmd.CommandText = Filter
             dr = cmd.ExecuteReader()
             If dr.Read() = True Then
-                SecLevels = "" & dr.Item("Hidden Pages")
+                sHiddenPages = "" & dr.Item("Hidden Pages")
             End If
         End If
         dr.Close()
@@ -198,7 +198,7 @@ Module _Contents
 
         ' Entries are not trimmed. For example, "floor_2,list_5" gives {"floor_2","list_5"}, but
         ' "floor_2, list_5" would never match list_5.
-        HiddenArray = SecLevels.Split(","c)
+        HiddenArray = sHiddenPages.Split(","c)
         ' Go through all of the FOLDERS and the CONTENTS
         ' and remove all of the hidden pages
         If d.TryGetValue("children", "") Then
