@@ -180,11 +180,11 @@ Public Class default_project
 
         strScript = strScript & "appliedlayers=""" & String.Join(",", _Misc.GetProjectLayers(sProjectName, cn, Page)) & """;"
 
-        Dim LoginMode As String = LCase("" & Session(sProjectName & "_username"))
+        Dim sUsername As String = LCase("" & Session(sProjectName & "_username"))
 
         ' The login prompt appears only for restricted projects when the user is public or not yet
         ' named. Every other case goes straight to ProjectStartup.
-        If LCase(Session(sProjectName & "_Settings").Restricted) = "true" AndAlso (LoginMode = "public" OrElse LoginMode = "") Then
+        If LCase(Session(sProjectName & "_Settings").Restricted) = "true" AndAlso (sUsername = "public" OrElse sUsername = "") Then
             'only allow login if public login, or not yet logged in
             strScript = strScript & "ShowLogin();"
         Else
