@@ -35,8 +35,8 @@ Public Class default_project
             ' If(..., "") turns a missing state into an empty string before StartsWith is called.
             If If(Request.Form("state"), "").StartsWith("sso|") Then
                 ' The state is "sso|<project>|<nonce>": its second field is the project name.
-                Dim requests As String = Request.Form("state").Split("|"c)(1)
-                _SSO.SSO_HandleCallback(Me.Page, requests, sRootPath)
+                Dim sStateProject As String = Request.Form("state").Split("|"c)(1)
+                _SSO.SSO_HandleCallback(Me.Page, sStateProject, sRootPath)
                 Exit Sub
             End If
 
