@@ -103,15 +103,15 @@ Public Class default_project
             Me.spanKeyPrompt.InnerHtml = _Startup.GetKeyPrompt(sRootPath, Application)
         End If
 
-        '2.02c - Allow override project.js if it exists
+        'Allow override project.js if it exists
         If System.IO.File.Exists(sRootPath & sProjectName & "\project.js") Then
             Me.Header.Controls.AddAt(Me.Header.Controls.Count, New LiteralControl("<script src=""project.js""></script>"))
         End If
 
         'theming...
-        '2.15 - Add checks to see if Theme CSS files are in the project folder or the engine folder (4008)
+        'Add checks to see if Theme CSS files are in the project folder or the engine folder
         'So a customer can add their own theme css file to their project folder and Obbelia will us the file in the project folder.
-        '2.20 - New Variable ThemeCSSFile used for all themes - Floors.aspx - standard. Any new theme css file should just apply to FLoors.aspx (or engine has the more generic file). Don't apply to default.aspx so don't repeat having to add all the same classes over and over.
+        'New Variable ThemeCSSFile used for all themes - Floors.aspx - standard. Any new theme css file should just apply to FLoors.aspx (or engine has the more generic file). Don't apply to default.aspx so don't repeat having to add all the same classes over and over.
 
         regulartheme = Session(sProjectName & "_Settings").theme
         If regulartheme = "" Then regulartheme = "standard"
