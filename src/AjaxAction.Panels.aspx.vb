@@ -178,8 +178,8 @@ Partial Public Class AjaxAction
         sHTML = sHTML & GetPanels_Employee(sProjectName, sRootPath, cn, sFloorID, dFloorScale, sNoCache)
         sHTML = sHTML & GetPanels_Asset(sProjectName, sRootPath, cn, sFloorID, dFloorScale, sNoCache)
 
-        Dim verString As String = "<span id='spanPanels_" & System.Web.HttpUtility.HtmlAttributeEncode(sFloorID) & "' canrequestmove='" & LCase(Session(sProjectName & "_Permissions").Request_Move) & "' canrequestservice='" & LCase(Session(sProjectName & "_Permissions").Request_Service) & "'>"
-        sHTML = verString & sHTML & "</span>"
+        Dim sPanelsOpenTag As String = "<span id='spanPanels_" & System.Web.HttpUtility.HtmlAttributeEncode(sFloorID) & "' canrequestmove='" & LCase(Session(sProjectName & "_Permissions").Request_Move) & "' canrequestservice='" & LCase(Session(sProjectName & "_Permissions").Request_Service) & "'>"
+        sHTML = sPanelsOpenTag & sHTML & "</span>"
 
         Return sHTML
     End Function
