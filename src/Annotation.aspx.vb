@@ -83,7 +83,7 @@ Public Class Annotation
 
     Sub SaveAnnotationImage()
 
-        Dim img, floorid, flayerid, settingsList, settingsListPath As String
+        Dim img, floorid, flayerid, sSnapshotJson, sSnapshotPath As String
         Dim root = _Misc.GetRoot_FromEngine(Request)
         Dim projectname = Request.Form("projectname")
 
@@ -113,12 +113,12 @@ Public Class Annotation
             ms.Close()
         End Using
 
-        settingsList = Request.Form("snapshotjson") & ""
-        settingsListPath = root & projectname & "\images\layer_" & flayerid & "_" & floorid & ".json"
+        sSnapshotJson = Request.Form("snapshotjson") & ""
+        sSnapshotPath = root & projectname & "\images\layer_" & flayerid & "_" & floorid & ".json"
 
         Try
-            If settingsList <> "" Then
-                System.IO.File.WriteAllText(settingsListPath, settingsList)
+            If sSnapshotJson <> "" Then
+                System.IO.File.WriteAllText(sSnapshotPath, sSnapshotJson)
             End If
         Catch ex As Exception
 
