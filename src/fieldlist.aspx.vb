@@ -55,7 +55,7 @@ Public Class FieldList
             sFieldType = LCase(Fields(i)(1))
 
             Dim sEnabled As String
-            Dim ReadOnly_Into_Field As String = ""
+            Dim sHideStyle As String = ""
             Dim DisabledField As String
             Dim systemfield_for_javascript As String
             Dim hidden_categories As String
@@ -73,9 +73,9 @@ Public Class FieldList
 
             'hide the template
             If sFieldName = "-template-" Then
-                ReadOnly_Into_Field = "style=""display:none"""
+                sHideStyle = "style=""display:none"""
             Else
-                ReadOnly_Into_Field = ""
+                sHideStyle = ""
             End If
 
             hidden_categories = " hidecategories=""" & Fields(i)(4) & """ "
@@ -84,7 +84,7 @@ Public Class FieldList
             'don't display hidden system fields
             If _Asset.IsHiddenSystemField(sFieldName, sFormType) = False Then
 
-                sHTML = sHTML & "<div id=""field" & i & """ class=""fieldproprow"" fieldname=""" & sFieldName & """ fieldtype=""" & sFieldType & """ " & ReadOnly_Into_Field & systemfield_for_javascript & hidden_categories & " onclick=""FieldRowClicked(this)"">"
+                sHTML = sHTML & "<div id=""field" & i & """ class=""fieldproprow"" fieldname=""" & sFieldName & """ fieldtype=""" & sFieldType & """ " & sHideStyle & systemfield_for_javascript & hidden_categories & " onclick=""FieldRowClicked(this)"">"
                 sHTML = sHTML & "<table><tr>"
                 sHTML = sHTML & "<td style=""width:20px""><img class=""propicon flddatatype"" src=""../_engine/images/field_type" & sFieldType & ".png"" /></td>"
                 sHTML = sHTML & "<td>"
@@ -241,11 +241,11 @@ Public Class FieldList
     Public Function GetFieldStyle(value As Boolean) As String
 
         Dim sHTML As String
-        Dim ReadOnly_Into_Field As String
+        Dim sHideStyle As String
 
-        If value = False Then ReadOnly_Into_Field = " style=""display:none"" " Else ReadOnly_Into_Field = ""
+        If value = False Then sHideStyle = " style=""display:none"" " Else sHideStyle = ""
 
-        sHTML = ReadOnly_Into_Field
+        sHTML = sHideStyle
 
         Return sHTML
 
@@ -254,13 +254,13 @@ Public Class FieldList
     Public Function GetFieldStyle_Hidden(Categories As String) As String
 
         Dim sHTML As String
-        Dim ReadOnly_Into_Field As String
+        Dim sHideStyle As String
         Dim arrCategories() As String
 
         arrCategories = Categories.ToLower.Split(",")
-        If Array.IndexOf(arrCategories, "-blank-") = -1 Then ReadOnly_Into_Field = " style=""display:none"" " Else ReadOnly_Into_Field = ""
+        If Array.IndexOf(arrCategories, "-blank-") = -1 Then sHideStyle = " style=""display:none"" " Else sHideStyle = ""
 
-        sHTML = ReadOnly_Into_Field
+        sHTML = sHideStyle
 
         Return sHTML
 
@@ -269,11 +269,11 @@ Public Class FieldList
     Public Function GetFieldStyle_Default(sDefaultValue As String) As String
 
         Dim sHTML As String
-        Dim ReadOnly_Into_Field As String
+        Dim sHideStyle As String
 
-        If sDefaultValue = "" Then ReadOnly_Into_Field = " style=""display:none"" " Else ReadOnly_Into_Field = ""
+        If sDefaultValue = "" Then sHideStyle = " style=""display:none"" " Else sHideStyle = ""
 
-        sHTML = ReadOnly_Into_Field
+        sHTML = sHideStyle
 
         Return sHTML
 
