@@ -56,7 +56,7 @@ Public Class FieldList
 
             Dim sEnabled As String
             Dim sHideStyle As String = ""
-            Dim DisabledField As String
+            Dim sNameChangeAttrs As String
             Dim systemfield_for_javascript As String
             Dim hidden_categories As String
 
@@ -64,11 +64,11 @@ Public Class FieldList
             If CBool(Fields(i)(10)) = True Then
                 sEnabled = "disabled"
                 systemfield_for_javascript = " systemfield=""true"" "
-                DisabledField = ""
+                sNameChangeAttrs = ""
             Else
                 sEnabled = ""
                 systemfield_for_javascript = ""
-                DisabledField = " onkeyup=""fieldname_Changed(this)"" onchange=""fieldname_Changed(this)"" "
+                sNameChangeAttrs = " onkeyup=""fieldname_Changed(this)"" onchange=""fieldname_Changed(this)"" "
             End If
 
             'hide the template
@@ -88,7 +88,7 @@ Public Class FieldList
                 sHTML = sHTML & "<table><tr>"
                 sHTML = sHTML & "<td style=""width:20px""><img class=""propicon flddatatype"" src=""../_engine/images/field_type" & sFieldType & ".png"" /></td>"
                 sHTML = sHTML & "<td>"
-                sHTML = sHTML & "<input type=""text"" value=""" & sFieldName & """ class=""fieldtextbox nodrag"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"" " & sEnabled & DisabledField & " /></td>"
+                sHTML = sHTML & "<input type=""text"" value=""" & sFieldName & """ class=""fieldtextbox nodrag"" autocomplete=""off"" autocorrect=""off"" autocapitalize=""off"" spellcheck=""false"" " & sEnabled & sNameChangeAttrs & " /></td>"
                 sHTML = sHTML & "<td align=""right"" style=""white-space: nowrap;"">"
                 If sFieldName = "-template-" Then sHTML = sHTML & GetAddTypeList()
 
