@@ -183,8 +183,8 @@ Partial Public Class DetailForm
         Dim rsX2 As Object
 
         Dim sBooking_id As String
-        Dim sAssetLabel As String
-        Dim sAssetID As String
+        Dim sRecurText As String
+        Dim sDeskName As String
         Dim sClick As String
 
         ' Display any current recurring bookings
@@ -199,7 +199,7 @@ Partial Public Class DetailForm
         Do While rsX2.Read()
 
             sBooking_id = "" & rsX2.item("booking_id")
-            sAssetID = "" & rsX2.item("deskname")
+            sDeskName = "" & rsX2.item("deskname")
 
             Dim sRecurType As String = "" & rsX2.item("recurrence_type")
             Dim sRecurStart As String = "" & rsX2.item("recurrence_start")
@@ -216,14 +216,14 @@ Partial Public Class DetailForm
                 sDateRangeLabel += ")</span>"
             End If
 
-            sAssetLabel = _Asset.FormatRecurrenceText(sRecurDays, sRecurType) + sDateRangeLabel + "<img src=""../_engine/images/recurrence.png"" style=""width:14px;height:14px;float:right""/>"
+            sRecurText = _Asset.FormatRecurrenceText(sRecurDays, sRecurType) + sDateRangeLabel + "<img src=""../_engine/images/recurrence.png"" style=""width:14px;height:14px;float:right""/>"
 
             ' Clicking navigates by hash to "booking_" plus the booking id.
             sClick = "sethash('booking_" & JsArg(sBooking_id) & "');"
 
             sHTML += "<div class=""fieldrow"">"
-            sHTML += "<div class=""label"">" + HttpUtility.HtmlEncode(sAssetID) + "</div>"
-            sHTML += "<a href=""javascript:void(0)"" class=""fldValue"" onclick=""" & sClick & """>" + sAssetLabel + "</a>"
+            sHTML += "<div class=""label"">" + HttpUtility.HtmlEncode(sDeskName) + "</div>"
+            sHTML += "<a href=""javascript:void(0)"" class=""fldValue"" onclick=""" & sClick & """>" + sRecurText + "</a>"
             sHTML += "</div>"
 
         Loop
