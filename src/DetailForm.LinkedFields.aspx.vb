@@ -59,10 +59,10 @@ Partial Public Class DetailForm
 
         jsonStr = _Contents.GetContentsJSON(cn)
         If jsonStr <> "" Then
-            Dim blah = serializer.Deserialize(Of Dictionary(Of String, Object))(jsonStr)
+            Dim oContents = serializer.Deserialize(Of Dictionary(Of String, Object))(jsonStr)
             Dim item As Object = ""
-            If blah.TryGetValue("children", item) Then
-                GetBranchFloorList_children(blah.Item("children"), sHTML, cn, sBranchID)
+            If oContents.TryGetValue("children", item) Then
+                GetBranchFloorList_children(oContents.Item("children"), sHTML, cn, sBranchID)
             End If
         End If
         Return sHTML
