@@ -818,9 +818,9 @@ Public Class Tools_SpaceAnalytics
 
             ' MaxJsonLength is raised because the serializer's default limit throws on large
             ' ranges.
-            Dim littxt As String = New System.Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}.Serialize(data)
+            Dim sDataJson As String = New System.Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}.Serialize(data)
             ' HTML-encoded so any markup-like text in the JSON stays text inside the textarea.
-            litAnalyticsData.Text = "<textarea id='saDataJson' style='display:none;'>" & Web.HttpUtility.HtmlEncode(littxt) & "</textarea>"
+            litAnalyticsData.Text = "<textarea id='saDataJson' style='display:none;'>" & Web.HttpUtility.HtmlEncode(sDataJson) & "</textarea>"
 
         Catch ex As Exception
             ' Only the KPI strip shows the error. The toolbar set earlier stays in place.
