@@ -233,7 +233,7 @@ Partial Module _Misc
 
         Dim bWriteToActivityLog As Boolean = False
 
-        Dim sMyDescription As String, sRoot As String
+        Dim sSendError As String, sRoot As String
         Dim sMsgBody As String = ""
         Dim sMsgSubject As String = ""
         Dim sAllActivityEvents As String = ""
@@ -315,12 +315,12 @@ Partial Module _Misc
                     sMsgBody = Replace(sMsgBody, "[description]", sDesc, 1, -1, CompareMethod.Text)
                     sMsgSubject = "Obbelia " & sAction
                 End If
-                sMyDescription = SendEmailViaProvider(sEmailAddr, session(sProjectName & "_Settings").smtpfromemail, sMsgSubject, sMsgBody, session(sProjectName & "_Settings"))
+                sSendError = SendEmailViaProvider(sEmailAddr, session(sProjectName & "_Settings").smtpfromemail, sMsgSubject, sMsgBody, session(sProjectName & "_Settings"))
 
                 ' A non-empty result from the send is logged as a separate "Email" row.
-                If sMyDescription <> "" Then
+                If sSendError <> "" Then
                     sAction = "Email"
-                    sDesc = sMyDescription
+                    sDesc = sSendError
                     sSQL = "INSERT INTO [_ActivityLog] ([time],[user],[IP Address],[action],[description]) VALUES (@time, @username, @ipaddress, @action, @desc)"
 
                     cmd = cn.CreateCommand
