@@ -93,7 +93,7 @@ Partial Module _Import2
                                 ' A 200 response without a body object, or a body without an id,
                                 ' records "" (no manager).
                                 chunk(idx)("manager") = If(respBody IsNot Nothing,
-                                    CType(CType(respBody.Value(Of String)("id") & "", String), JToken),
+                                    CType(respBody.Value(Of String)("id") & "", JToken),
                                     CType("", JToken))
                             ElseIf respStatus = 404 Then
                                 chunk(idx)("manager") = ""
