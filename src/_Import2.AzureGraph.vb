@@ -28,7 +28,7 @@ Partial Module _Import2
                 ' Every user is marked "~keep" before any lookup. Users that are skipped, fail, or
                 ' stay throttled keep this marker. A known manager is an id, and "no manager" is
                 ' "".
-                user("manager") = "~keep"
+                user("manager") = _Employee.SUPERVISOR_KEEP
                 ' Users with a missing or empty id are never queried and stay "~keep".
                 If (user.Value(Of String)("id") & "") <> "" Then pending.Add(user)
             End If
