@@ -394,7 +394,7 @@ Partial Module _Misc
         Dim destHeight As Integer = CInt(Fix(sourceHeight * nPercent))
 
         Dim b As New Bitmap(destWidth, destHeight)
-        Dim g As Graphics = Graphics.FromImage(CType(b, Image))
+        Dim g As Graphics = Graphics.FromImage(b)
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
 
 
@@ -402,7 +402,7 @@ Partial Module _Misc
         g.Dispose()
 
         ' The caller owns the returned Bitmap, and the source image is not disposed here.
-        Return CType(b, Bitmap)
+        Return b
     End Function
 
     ''' <summary>
