@@ -300,8 +300,7 @@ Partial Public Class AjaxAction
         ' not valid base64 throws from FromBase64String.
         Dim decoded_char As Char() = New Char(charCount - 1) {}
         utf8Decode.GetChars(todecode_byte, 0, todecode_byte.Length, decoded_char, 0)
-        Dim result As New [String](decoded_char)
-        Return result
+        Return New String(decoded_char)
     End Function
 
     Sub Logout()
