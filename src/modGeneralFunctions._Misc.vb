@@ -182,8 +182,7 @@ Partial Module _Misc
             Try
                 ' An unknown or malformed id throws here and falls through to the server's local
                 ' zone.
-                Dim tz As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(sTimeZoneString)
-                Return tz
+                Return TimeZoneInfo.FindSystemTimeZoneById(sTimeZoneString)
             Catch
             End Try
         End If
