@@ -55,8 +55,7 @@ Partial Module _Asset
             sICalFile = sEmpID & ".ics"
         Else
             'All bookings inc those for unknown users
-            Dim sPropValue As String = GetCompanyiCalFile(cn)
-            sICalFile = sPropValue
+            sICalFile = GetCompanyiCalFile(cn)
 
             sCalendarName = sProjectName
 
