@@ -309,14 +309,12 @@ Module _RecycleBin
                 Case "employee"
                     ' The parent goes in first so the bookings and moves restored next can
                     ' reference it.
-                    InsertRecordFromSnapshot(cn, "_Employees", record, sError, "id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Employees", "id", GetDictValue(record, "id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Employees", record, sError, "id") Then Return sError
                     RestoreCascadeList(cn, "_Bookings", cascade, "bookings", sError, "booking_id")
                     RestoreCascadeList(cn, "_Moves", cascade, "moves", sError, "move_id")
 
                 Case "desk"
-                    InsertRecordFromSnapshot(cn, "_Desks", record, sError, "desk_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Desks", "desk_id", GetDictValue(record, "desk_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Desks", record, sError, "desk_id") Then Return sError
                     RestoreCascadeList(cn, "_Bookings", cascade, "bookings", sError, "booking_id")
                     ' Re-assign employees to the desk
                     If cascade IsNot Nothing AndAlso cascade.ContainsKey("assigned_employees") Then
@@ -341,12 +339,10 @@ Module _RecycleBin
                     End If
 
                 Case "asset"
-                    InsertRecordFromSnapshot(cn, "_Assets", record, sError, "asset_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Assets", "asset_id", GetDictValue(record, "asset_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Assets", record, sError, "asset_id") Then Return sError
 
                 Case "floor"
-                    InsertRecordFromSnapshot(cn, "_Floors", record, sError, "floor_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Floors", "floor_id", GetDictValue(record, "floor_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Floors", record, sError, "floor_id") Then Return sError
                     ' Restore children
                     RestoreFloorChildren(cn, cascade, "employees_on_floor", "_Employees", "id")
                     RestoreFloorChildren(cn, cascade, "desks_on_floor", "_Desks", "desk_id")
@@ -368,24 +364,19 @@ Module _RecycleBin
                     If sConflict <> "" Then
                         Return "Cannot restore booking — " & sConflict
                     End If
-                    InsertRecordFromSnapshot(cn, "_Bookings", record, sError, "booking_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Bookings", "booking_id", GetDictValue(record, "booking_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Bookings", record, sError, "booking_id") Then Return sError
 
                 Case "move"
-                    InsertRecordFromSnapshot(cn, "_Moves", record, sError, "move_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Moves", "move_id", GetDictValue(record, "move_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Moves", record, sError, "move_id") Then Return sError
 
                 Case "request"
-                    InsertRecordFromSnapshot(cn, "_ServiceRequests", record, sError, "request_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_ServiceRequests", "request_id", GetDictValue(record, "request_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_ServiceRequests", record, sError, "request_id") Then Return sError
 
                 Case "securitygroup"
-                    InsertRecordFromSnapshot(cn, "_SecurityGroups", record, sError, "SecurityGroup_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_SecurityGroups", "SecurityGroup_id", GetDictValue(record, "SecurityGroup_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_SecurityGroups", record, sError, "SecurityGroup_id") Then Return sError
 
                 Case "report"
-                    InsertRecordFromSnapshot(cn, "_Reports", record, sError, "id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Reports", "id", GetDictValue(record, "id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Reports", record, sError, "id") Then Return sError
                     Dim sKey As String
                     ' Reports of type "list" use a list_ key. All other reports use report_.
                     If LCase(GetDictValue(record, "type") & "") = "list" Then
@@ -396,8 +387,7 @@ Module _RecycleBin
                     RestoreContentsNode(cn, sKey)
 
                 Case "layer"
-                    InsertRecordFromSnapshot(cn, "_Layers", record, sError, "layer_id")
-                    If sError <> "" AndAlso Not RecordExists(cn, "_Layers", "layer_id", GetDictValue(record, "layer_id")) Then Return sError
+                    If Not RestoreMainRecord(cn, "_Layers", record, sError, "layer_id") Then Return sError
 
             End Select
 
@@ -510,6 +500,12 @@ Module _RecycleBin
     End Sub
 
     ''' <summary>Checks whether a record with the given ID exists.</summary>
+    ''' <summary>Inserts the item's own record; False when that failed and the record is not in the table.</summary>
+    Private Function RestoreMainRecord(cn As Object, sTable As String, record As Dictionary(Of String, Object), ByRef sError As String, sIdColumn As String) As Boolean
+        InsertRecordFromSnapshot(cn, sTable, record, sError, sIdColumn)
+        Return sError = "" OrElse RecordExists(cn, sTable, sIdColumn, GetDictValue(record, sIdColumn))
+    End Function
+
     Public Function RecordExists(cn As Object, sTable As String, sIdColumn As String, sId As String) As Boolean
         Dim cmd = cn.CreateCommand()
         cmd.CommandText = "SELECT COUNT(*) FROM [" & sTable & "] WHERE [" & sIdColumn & "] = @id"
