@@ -264,8 +264,7 @@ Partial Module _Import2
                         iImageColumn = sFields.IndexOf(sArray(iArray))
                         If iImageColumn > -1 Then sKey = sList(iImageColumn)
 
-                        sKey = JsonConvert.ToString(sKey & "")
-                        sKey = sKey.Substring(1, sKey.Length - 2)
+                        sKey = JsonEscape(sKey)
 
                         'json does not allow for the use of the pipe character "|".'
                         sKey = sKey.Replace("|", "?")
@@ -277,7 +276,7 @@ Partial Module _Import2
                     ' Distinguished name of the record, escaped for json.
                     Dim sDnValue As String = ""
                     If sFields.IndexOf("distinguishedname") > -1 Then sDnValue = sList(sFields.IndexOf("distinguishedname")) & ""
-                    sDnValue = JsonConvert.ToString(sDnValue) : sDnValue = sDnValue.Substring(1, sDnValue.Length - 2).Replace("|", "?")
+                    sDnValue = JsonEscape(sDnValue).Replace("|", "?")
                     sb.Append("""sys_dn"":""" & sDnValue & """,")
                 End If
 

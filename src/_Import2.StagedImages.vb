@@ -65,6 +65,7 @@ Partial Module _Import2
         End If
     End Sub
 
+    ''' <summary>Escapes a value (Nothing as "") for placing between literal quotes in the import JSON.</summary>
     Private Function JsonEscape(s As String) As String
         Dim sQuoted As String = JsonConvert.ToString("" & s)
         Return sQuoted.Substring(1, sQuoted.Length - 2)

@@ -204,7 +204,7 @@ Partial Module _Import2
                             field = aMap(x)
                             field = field.Replace("\", "\\")
                             For iImage = 0 To imagenames.Count - 1
-                                field = field.Replace("[" & imagenames(iImage) & "]", JsonEscapeImportValue(line_fields(imagefields(iImage)) & ""))
+                                field = field.Replace("[" & imagenames(iImage) & "]", JsonEscape(line_fields(imagefields(iImage))))
                             Next
                             line.Append("""" & aData(x) & """:""" & field & """,")
                         End If
@@ -435,12 +435,6 @@ Partial Module _Import2
 
         Return aConflicts
 
-    End Function
-
-    Private Function JsonEscapeImportValue(sValue As String) As String
-        'Escape a value for placing between literal quotes in the import JSON:
-        Dim sQuoted As String = JsonConvert.ToString(sValue)
-        Return sQuoted.Substring(1, sQuoted.Length - 2)
     End Function
 
     Private Sub AddImportDeskName(names As List(Of String), sName As String)
