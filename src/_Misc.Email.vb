@@ -104,21 +104,8 @@ Partial Module _Misc
 
         Dim sUserName As String = "API:admin"
 
-        ' Get the currently configured timezone
-        Dim timeZone As TimeZoneInfo = TimeZoneInfo.Local
-        Try
-            Dim sTimeZone As String = ""
-            Dim tzCmd = cn.CreateCommand
-            tzCmd.CommandText = "SELECT [value] FROM [_Properties] WHERE [property] = 'timezone'"
-            Dim result = tzCmd.ExecuteScalar
-            tzCmd.Dispose()
-            If Not result Is Nothing AndAlso Not TypeOf result Is DBNull Then
-                sTimeZone = Trim("" & result)
-            End If
-            If sTimeZone <> "" Then
-                timeZone = TimeZoneInfo.FindSystemTimeZoneById(sTimeZone)
-            End If
-        Catch : End Try
+        ' The configured timezone, or the server's when none is set or it is unknown
+        Dim timeZone As TimeZoneInfo = SyncScheduler.GetSyncTimeZone(cn)
 
         Dim sID As String = GetUniqueID()
 
