@@ -64,7 +64,7 @@ Partial Public Class AjaxAction
                 cmd.Dispose()
                 dbc.Close()
 
-                If sId.IndexOfAny(Path.GetInvalidFileNameChars()) = -1 AndAlso sId.IndexOf("\"c) = -1 AndAlso File.Exists(root & sProject & "\images\asset" & sId & ".png") Then
+                If IsInImagesFolder(root, sProject, root & sProject & "\images\asset" & sId & ".png") AndAlso File.Exists(root & sProject & "\images\asset" & sId & ".png") Then
                     File.Delete(root & sProject & "\images\asset" & sId & ".png")
                 End If
 

@@ -398,7 +398,7 @@ Partial Public Class AjaxAction
         Dim sProjectName As String = Request.QueryString("projectname")
         Dim sZipName As String
 
-        If sProjectName <> "" AndAlso sProjectName.IndexOfAny(IO.Path.GetInvalidFileNameChars()) < 0 AndAlso sProjectName.IndexOf("\"c) < 0 AndAlso sProjectName <> "." AndAlso sProjectName <> ".." Then
+        If sProjectName <> "" AndAlso IsPlainName(sProjectName) Then
 
             sZipName = sProjectName & ".sm5.zip"
 

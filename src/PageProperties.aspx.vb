@@ -635,13 +635,8 @@ Public Class PageProperties
             sIconFile = Mid(sIconFile, 8)
         End If
 
-        Dim sImagesDir As String = Path.GetFullPath(sRootPath & sProjectName & "\images\")
-        Dim sIconPath As String = Path.GetFullPath(sImagesDir & sIconFile)
-        Dim bInProject As Boolean = String.Equals(Path.GetFullPath(sRootPath & sProjectName & "\..\"), Path.GetFullPath(sRootPath), StringComparison.OrdinalIgnoreCase)
-        Dim bInImages As Boolean = String.Equals(Path.GetDirectoryName(sIconPath), sImagesDir.TrimEnd("\"c, "/"c), StringComparison.OrdinalIgnoreCase)
-
-        If bInProject AndAlso bInImages AndAlso System.IO.File.Exists(sIconPath) Then
-            System.IO.File.Delete(sIconPath)
+        If IsInImagesFolder(sRootPath, sProjectName, sRootPath & sProjectName & "\images\" & sIconFile) AndAlso System.IO.File.Exists(sRootPath & sProjectName & "\images\" & sIconFile) Then
+            System.IO.File.Delete(sRootPath & sProjectName & "\images\" & sIconFile)
         End If
 
     End Sub

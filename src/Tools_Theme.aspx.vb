@@ -351,11 +351,6 @@ Public Class Tools_Theme
 
     End Sub
 
-    Private Function IsPlainName(s As String) As Boolean
-        If s Is Nothing Then Return True
-        Return s <> "." AndAlso s <> ".." AndAlso s.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 AndAlso s.IndexOf("\"c) < 0
-    End Function
-
     Public Sub LoadSettingsThemeList()
 
         Dim sTheme As String

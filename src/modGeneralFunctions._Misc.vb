@@ -5,6 +5,25 @@ Imports System.Text.RegularExpressions
 Partial Module _Misc
 
     ''' <summary>
+    ''' True when s (a name from a request) is a single file or folder name: not "." or "..", and no
+    ''' path separator. "\" is refused as well, because Mono's invalid characters leave it out while
+    ''' MONO_IOMAP treats it as a separator. Nothing counts as plain.
+    ''' </summary>
+    Public Function IsPlainName(s As String) As Boolean
+        If s Is Nothing Then Return True
+        Return s <> "." AndAlso s <> ".." AndAlso s.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 AndAlso s.IndexOf("\"c) < 0
+    End Function
+
+    ''' <summary>True when sPath lies directly in the project's images folder, and that folder below sRoot.</summary>
+    Public Function IsInImagesFolder(sRoot As String, sProjectName As String, sPath As String) As Boolean
+        Dim sRootFull As String = Path.GetFullPath(sRoot)
+        Dim sImagesFull As String = Path.GetFullPath(sRoot & sProjectName & "\images")
+        Dim sDirFull As String = Path.GetDirectoryName(Path.GetFullPath(sPath))
+        Return sImagesFull.StartsWith(sRootFull, StringComparison.OrdinalIgnoreCase) AndAlso
+            String.Equals(sDirFull, sImagesFull, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
     ''' The destination is created only when the source folder holds at least one file. Subfolders
     ''' still create their own target below.
     ''' </summary>
