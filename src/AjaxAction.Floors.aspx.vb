@@ -22,8 +22,7 @@ Partial Public Class AjaxAction
             Dim sText As String = "" & drProjects("floorname")
             sText = sText.Replace("""", "&quot;")
 
-            Dim sFloorURL As String = "" & drProjects("floorURL")
-            sFloorURL = sFloorURL.Replace("&", "&amp;").Replace("""", "&quot;").Replace("<", "&lt;")
+            Dim sFloorURL As String = HttpUtility.HtmlAttributeEncode("" & drProjects("floorURL"))
             Dim sPanelTheme As String = "" & drProjects("PanelTheme")
 
             Dim nFloorScale As Double = 1
@@ -148,7 +147,7 @@ Partial Public Class AjaxAction
                 img = _Misc.ResizeImage(img, newsize)
                 img.Save(sNewFilePath, System.Drawing.Imaging.ImageFormat.Jpeg)
                 img.Dispose()
-                If Not imgLarge Is img Then imgLarge.Dispose()
+                imgLarge.Dispose()
 
                 ms.Close()
             End Using
