@@ -10,13 +10,7 @@ Partial Module _Misc
             ' Adding a column that already exists throws, and the Catch absorbs it, so this can
             ' run on every start without checking the schema first.
             Dim sql = AlterAddColumnSQL(cn, "_Layers", "opacity", "REAL DEFAULT 1.0", "FLOAT DEFAULT 1.0")
-            Dim cmd = cn.CreateCommand()
-            Try
-                cmd.CommandText = sql
-                cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            ExecuteStatement(cn, sql)
         Catch ex As Exception
             ' Column already exists — expected on subsequent runs
         End Try
@@ -26,13 +20,7 @@ Partial Module _Misc
     Public Sub EnsureLayerScopeColumns(cn As Object)
         Try
             Dim sql = AlterAddColumnSQL(cn, "_Layers", "scope", "TEXT DEFAULT 'global'", "NVARCHAR(20) DEFAULT 'global'")
-            Dim cmd = cn.CreateCommand()
-            Try
-                cmd.CommandText = sql
-                cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            ExecuteStatement(cn, sql)
         Catch ex As Exception
             ' Column already exists — expected on subsequent runs
         End Try
@@ -40,13 +28,7 @@ Partial Module _Misc
         ' being added.
         Try
             Dim sql = AlterAddColumnSQL(cn, "_Layers", "floor_id", "TEXT", "NVARCHAR(255)")
-            Dim cmd = cn.CreateCommand()
-            Try
-                cmd.CommandText = sql
-                cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            ExecuteStatement(cn, sql)
         Catch ex As Exception
             ' Column already exists — expected on subsequent runs
         End Try

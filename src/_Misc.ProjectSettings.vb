@@ -350,13 +350,7 @@ Partial Module _Misc
             ' Every error here is swallowed and not logged.
             Try
                 Dim sSQL As String = AlterAddColumnSQL(cn, "_SecurityGroups", sColumn, "TEXT", "NVARCHAR(MAX)")
-                Dim cmd = cn.CreateCommand
-                Try
-                    cmd.CommandText = sSQL
-                    cmd.ExecuteNonQuery()
-                Finally
-                    cmd.Dispose()
-                End Try
+                ExecuteStatement(cn, sSQL)
             Catch ex As Exception
                 ' Column already exists - ignore error
             End Try
@@ -370,13 +364,7 @@ Partial Module _Misc
         For Each sColumn As String In columns
             Try
                 Dim sSQL As String = AlterAddColumnSQL(cn, "_Bookings", sColumn, "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
-                Dim cmd = cn.CreateCommand
-                Try
-                    cmd.CommandText = sSQL
-                    cmd.ExecuteNonQuery()
-                Finally
-                    cmd.Dispose()
-                End Try
+                ExecuteStatement(cn, sSQL)
             Catch ex As Exception
                 ' Column already exists - ignore error
             End Try
@@ -387,13 +375,7 @@ Partial Module _Misc
         ' Add namingrules column to _Floors table if not already present
         Try
             Dim sSQL As String = AlterAddColumnSQL(cn, "_Floors", "namingrules", "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
-            Dim cmd = cn.CreateCommand
-            Try
-                cmd.CommandText = sSQL
-                cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            ExecuteStatement(cn, sSQL)
         Catch ex As Exception
             ' Column already exists - ignore error
         End Try
@@ -403,13 +385,7 @@ Partial Module _Misc
         ' Add employee_name column to _Bookings table if not already present
         Try
             Dim sSQL As String = AlterAddColumnSQL(cn, "_Bookings", "employee_name", "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
-            Dim cmd = cn.CreateCommand
-            Try
-                cmd.CommandText = sSQL
-                cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            ExecuteStatement(cn, sSQL)
         Catch ex As Exception
             ' Column already exists - ignore error
         End Try

@@ -202,13 +202,7 @@ Partial Module _Misc
             ' error is ignored so the other column is still attempted.
             Try
                 Dim sSQL As String = AlterAddColumnSQL(cn, "_Employees", sColumn, "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
-                Dim cmd = cn.CreateCommand
-                Try
-                    cmd.CommandText = sSQL
-                    cmd.ExecuteNonQuery()
-                Finally
-                    cmd.Dispose()
-                End Try
+                ExecuteStatement(cn, sSQL)
             Catch ex As Exception
             End Try
         Next
@@ -222,13 +216,7 @@ Partial Module _Misc
         ' repeated calls harmless.
         Try
             Dim sSQL As String = AlterAddColumnSQL(cn, "_Employees", "sys_presence", "TEXT DEFAULT ''", "NVARCHAR(MAX) DEFAULT ''")
-            Dim cmd = cn.CreateCommand
-            Try
-                cmd.CommandText = sSQL
-                cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            ExecuteStatement(cn, sSQL)
         Catch ex As Exception
         End Try
     End Sub

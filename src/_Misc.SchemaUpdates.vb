@@ -59,16 +59,10 @@ Partial Module _Misc
     Public Sub EnsureSuppressNotificationsColumn(cn As Object)
         ' Add sys_suppressnotifications column to _Employees (SQLite uses TEXT, SQL Server uses NVARCHAR)
         Try
-            Dim cmd = cn.CreateCommand
-            Try
-                ' ALTER fails once the column exists, and the empty Catch lets repeated calls pass.
-                cmd.CommandText = AlterAddColumnSQL(cn, "_Employees", "sys_suppressnotifications", _
-                    "TEXT DEFAULT ''", _
-                    "NVARCHAR(MAX) DEFAULT ''")
-                cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            ' ALTER fails once the column exists, and the empty Catch lets repeated calls pass.
+            ExecuteStatement(cn, AlterAddColumnSQL(cn, "_Employees", "sys_suppressnotifications", _
+                "TEXT DEFAULT ''", _
+                "NVARCHAR(MAX) DEFAULT ''"))
         Catch
         End Try
 

@@ -230,6 +230,17 @@ Partial Module _Misc
 		End If
 	End Function
 
+	''' <summary>Runs one statement that returns no rows; its command is disposed also when the statement throws.</summary>
+	Public Sub ExecuteStatement(cn As Object, sSQL As String)
+		Dim cmd = cn.CreateCommand()
+		Try
+			cmd.CommandText = sSQL
+			cmd.ExecuteNonQuery()
+		Finally
+			cmd.Dispose()
+		End Try
+	End Sub
+
 	''' <summary>
 	''' SQL Server does not accept the COLUMN keyword here.
 	''' </summary>

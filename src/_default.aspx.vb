@@ -116,14 +116,7 @@ Partial Public Class _default
                 'add field
 
                 Dim strsql As String = _Misc.AlterAddColumnSQL(cn, "_SecurityGroups", bookingField, "TEXT", "NVARCHAR(MAX)")
-                Dim cmd = cn.CreateCommand
-                Try
-                    cmd.CommandText = strsql
-                    cmd.ExecuteNonQuery()
-                Finally
-                    cmd.Dispose()
-                End Try
-                cmd = Nothing
+                _Misc.ExecuteStatement(cn, strsql)
 
             Catch ex As Exception
             End Try
