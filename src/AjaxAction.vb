@@ -90,6 +90,7 @@ Partial Public Class AjaxAction
 
         sRoot = _Misc.GetRoot_FromEngine(Request)
         sProjectName = Request.Form("projectname")
+        If Not RequireManagePermission(sProjectName) Then Exit Sub
         sMapid = Request.Form("mapid")
         ' Unvalidated skips ASP.NET request validation, so JSON holding characters like "<" does
         ' not throw before it is parsed.

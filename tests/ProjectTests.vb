@@ -255,6 +255,12 @@ Public Class ProjectTests
         Dim markers = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Dictionary(Of String, Object)))(Act(s, sProject, "getmapmarkers", "mapid", sMap))
         Assert.Equal({"employee:e1:Bob", "booking:b1:Bob", "desk:d1:Desk M", "asset:a1:Van"}, markers.Select(Function(m) m("markertype") & ":" & m("recid") & ":" & m("firstname")).ToArray())
         Assert.Equal(48.6, CDbl(markers(1)("lat")))
+        ' Staff have no manage permission: their markers are refused and nothing moves.
+        Sql(sProject, "INSERT INTO [_Employees] ([id],[firstname],[username],[password],[SecurityGroup_id]) VALUES ('e2','Sam','sam','','staff')")
+        Dim oStaff As New Site()
+        oStaff.SignIn(sProject, "sam", "")
+        Assert.Equal("Error: Unauthorized", Act(oStaff, sProject, "savemapmarkers", "mapid", sMap, "jsonMarkers", sMarkers.Replace("48.6", "10.1")))
+        Assert.Equal("48.6", "" & Sql(sProject, "SELECT [latitude] FROM [_Desks] WHERE [desk_id] = 'd1'"))
         Act(s, sProject, "deletemarker", "markertype", "asset", "markerid", "a1", "deletefromdb", "true")
         Act(s, sProject, "addbranch", "branchid", "br1", "branchname", "Downtown", "floorid", sMap)
         Act(s, sProject, "checkbranchrecord", "branchid", "br2", "branchname", "Uptown")
