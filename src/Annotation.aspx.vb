@@ -68,9 +68,10 @@ Public Class Annotation
 
         dbRead.Close()
         dbCommand.Dispose()
+        db.Close()
 
         htmlStr = "<script>"
-        htmlStr += "LoadAnnotationImage('" & flayerid & "','" & floorid & "','" & iw & "','" & ih & "','" & floorURL & "')"
+        htmlStr += "LoadAnnotationImage('" & HttpUtility.JavaScriptStringEncode(flayerid) & "','" & HttpUtility.JavaScriptStringEncode(floorid) & "','" & iw & "','" & ih & "','" & floorURL & "')"
         htmlStr += "</script>"
 
         annotationscript.InnerHtml = htmlStr
