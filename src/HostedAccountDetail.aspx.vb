@@ -35,9 +35,8 @@ Public Class HostedAccountDetail1
 
         HostedAccountDetail.Attributes("accountid") = strUserId
 
-        If (Not IsNothing(Me.Page.Request.Cookies("obbelia_hostedaccountname"))) Then
-            strHostedAccountID = Me.Page.Request.Cookies("obbelia_hostedaccountname").Value
-        End If
+        ' The account id that the manage page validated from the account's token cookie.
+        strHostedAccountID = "" & Session("hostedaccountid")
 
         If LCase(strHostedAccountID) <> "admin" Then
             divHostedProfileAdminFields.Visible = False

@@ -297,6 +297,12 @@ Public Class HostedTests
         Dim a = Admin()
         Assert.Contains("ShowHostedAccountDetail('" & sID & "')", a.Post(Manage, "action", "showhostedaccounts"))
         Assert.Contains("value=""" & sEmail & """", a.Post("_engine/HostedAccountDetail.aspx", "action", "gethostedaccountdetails", "parm1", sID))
+        ' The admin account's name in a cookie, without its token, is no admin.
+        Dim spoof As New Site()
+        spoof.Cookies.Add(New Uri(Site.BaseUrl), New Cookie("obbelia_hostedaccountname", "admin"))
+        Dim sDetail = spoof.Post("_engine/HostedAccountDetail.aspx", "action", "gethostedaccountdetails", "parm1", sID)
+        Assert.DoesNotContain("divHostedProfileAdminFields", sDetail)
+        Assert.DoesNotContain("divDeleteHostedAccountLink", sDetail)
         ' The trial runs 30 days from its start: moved back 40 days, the account has expired.
         Assert.Equal("", a.Post(Manage, "action", "savehostedaccountdetails", "accountid", sID, "accountname", sEmail, "fullname", "Ann B", "company", "Acme",
                                 "payment", "", "code", "", "edition", "Enterprise Edition", "trialstart", Now.AddDays(-40).ToString("yyyy-MM-dd")))
