@@ -1009,6 +1009,12 @@ SkipToNextLoop:
         Dim sNewList_Type As String = Request.Form("listtype")
 
         If _Misc.GetLockMsg(sRootPath, sProjectName) <> "" Then Exit Sub
+        If Session(sProjectName & "_Permissions").Edit_Side_Menu = False Then
+            Response.Clear()
+            Response.Write("Error: Access Denied. User must have Edit Side Menu permission.")
+            Response.End()
+            Exit Sub
+        End If
         If Trim(sNewList_Name) = "" Then Exit Sub
 
         ' GET UNIQUE ID

@@ -82,6 +82,8 @@ Public Class RecordTests
         Assert.Equal("ann@example.org|ann", Db("SELECT email || '|' || username FROM _Employees WHERE id = 'e1'"))
         Assert.Equal("Error: Access Denied", Save(oStaff, "employee", "editprofile", "admin", "email", "x@example.org"))
         Assert.Equal("Error: Access Denied", Save(oStaff, "employee", "edit", "e1", "firstname", "X"))
+        Assert.StartsWith("Error: Access Denied", oStaff.Post("_engine/List.aspx", "action", "addlist", "projectname", P, "listname", "Mine", "listtype", "list", "sql", "SELECT 1"))
+        Assert.Equal("0", Db("SELECT COUNT(*) FROM [_Reports] WHERE [name] = 'Mine'"))
     End Sub
 
     <Fact>
