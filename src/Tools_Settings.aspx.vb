@@ -411,6 +411,12 @@ Partial Public Class Tools_Settings
         Dim sProjectname As String = Request.Form("projectname")
         Dim sToken As String = ""
         If _Misc.GetLockMsg(sRoot, sProjectname) <> "" Then Return
+        If Session(sProjectname & "_Permissions").Edit_Side_Menu = False Then
+            Response.Clear()
+            Response.Write("<p>Access Denied. User must have EditSideMenu permission.</p>")
+            Response.End()
+            Return
+        End If
 
         Dim cn As Object = Nothing
         _Misc.opendb(cn, sRoot, sProjectname)
@@ -599,7 +605,7 @@ Partial Public Class Tools_Settings
             sRow &= "<tr>"
             sRow &= "<td" & sTitle & ">" & eventTypes(i) & "</td>"
             sRow &= "<td><input type=""checkbox"" " & sChecked & sDisabled & sTitle & "/></td>"
-            sRow &= "<td><input type=""text"" title=""Send email to"" value=""" & sMailTo & """/></td>"
+            sRow &= "<td><input type=""text"" title=""Send email to"" value=""" & HttpUtility.HtmlAttributeEncode(sMailTo) & """/></td>"
             sRow &= "</tr>"
             sHTML &= sRow
         Next
@@ -686,6 +692,12 @@ Partial Public Class Tools_Settings
         Dim sRoot As String = _Misc.GetRoot_FromEngine(Request)
         Dim sProjectname As String = Request.Form("projectname")
         If _Misc.GetLockMsg(sRoot, sProjectname) <> "" Then Return
+        If Session(sProjectname & "_Permissions").Edit_Side_Menu = False Then
+            Response.Clear()
+            Response.Write("<p>Access Denied. User must have EditSideMenu permission.</p>")
+            Response.End()
+            Return
+        End If
 
         _Misc.opendb(cn, sRoot, sProjectname)
         DeleteLogProperty("activitylogevents", cn)

@@ -74,6 +74,9 @@ Public Class ToolsTests
         Assert.Contains("Access Denied", oStaff.Post("_engine/Tools_Settings.aspx", "projectname", P))
         Assert.Contains("Access Denied", oStaff.Post("_engine/Tools_SecurityGroupDetail.aspx", "projectname", P, "action", "add"))
         Assert.Contains("Access Denied", oStaff.Post("_engine/Tools_RecycleBin.aspx", "projectname", P))
+        Assert.Contains("Access Denied", oStaff.Post("_engine/Tools_Settings.aspx", "projectname", P, "action", "savesettings", "mapkey", "STAFF"))
+        Assert.Contains("Access Denied", oStaff.Post("_engine/Tools_Settings.aspx", "projectname", P, "action", "savelogevents", "events", "Login:staff@example.test"))
+        Assert.Equal("0", Db("SELECT COUNT(*) FROM [_Properties] WHERE [value] IN ('STAFF', 'Login:staff@example.test')"))
     End Sub
 
     <Fact>
@@ -93,9 +96,10 @@ Public Class ToolsTests
     <Fact>
     Public Sub ActivityLogRecordsTheChosenEventsAndIsCleared()
         Tool("Tools_Settings.aspx", "action", "savelogevents", "events", "Add Security Group:ops@example.test|Clear Activity Log:")
-        Tool("Tools_Settings.aspx", "action", "savelogevents", "events", "Add Security Group:|Clear Activity Log:")
+        Tool("Tools_Settings.aspx", "action", "savelogevents", "events", "Add Security Group:|Clear Activity Log:""Ops"" <ops@example.test>")
         Assert.Equal("1", Db("SELECT COUNT(*) FROM [_Properties] WHERE LOWER([property]) = 'activitylogevents'"))
         Dim sLogSettings = Tool("Tools_Settings.aspx", "action", "showlogsettings")
+        Assert.Contains("value=""&quot;Ops&quot; &lt;ops@example.test>""", sLogSettings)
         Assert.Contains("<td>Add Security Group</td><td><input type=""checkbox"" checked/>", sLogSettings)
         Assert.Contains("<td>Delete Security Group</td><td><input type=""checkbox"" />", sLogSettings)
         AddGroup("Logged")
