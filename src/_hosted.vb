@@ -223,7 +223,7 @@ Module _Hosted
         If Not IsNothing(page.Request.Cookies("obbelia_hostedaccountname")) Then
             sEmail = page.Request.Cookies("obbelia_hostedaccountname").Value
         End If
-        Dim sMsg As String = sNow & " - " & sEmail & " - " & sEvent & "</br>"
+        Dim sMsg As String = sNow & " - " & HttpUtility.HtmlEncode(sEmail) & " - " & HttpUtility.HtmlEncode(sEvent) & "</br>"
 
         If Not IO.File.Exists(sFilePath) Then
             Using sw As IO.StreamWriter = IO.File.CreateText(sFilePath)
