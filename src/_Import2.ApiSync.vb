@@ -521,38 +521,48 @@ Partial Module _Import2
                         cmd.ExecuteNonQuery()
                         cmd.Dispose()
 
-                        If isMapped Then
-                            Dim cmdBulkCopy As SqlBulkCopy
-                            Dim dbBulk As SqlConnection
-                            opendb(dbBulk, sRoot, sProjectName)
-                            cmdBulkCopy = New SqlBulkCopy(dbBulk)
-                            cmdBulkCopy.DestinationTableName = sTable
-                            ' The bulk copy may run for up to 300 seconds.
-                            cmdBulkCopy.BulkCopyTimeout = 300
+                        ' A failed bulk write gives the renamed rows their ids back before the error
+                        ' goes on, so the table is left as it was.
+                        Try
+                            If isMapped Then
+                                Dim cmdBulkCopy As SqlBulkCopy
+                                Dim dbBulk As SqlConnection
+                                opendb(dbBulk, sRoot, sProjectName)
+                                cmdBulkCopy = New SqlBulkCopy(dbBulk)
+                                cmdBulkCopy.DestinationTableName = sTable
+                                ' The bulk copy may run for up to 300 seconds.
+                                cmdBulkCopy.BulkCopyTimeout = 300
 
-                            For Each column As DataColumn In table_current_map.Columns
-                                cmdBulkCopy.ColumnMappings.Add(column.ColumnName, column.ColumnName)
-                            Next
+                                For Each column As DataColumn In table_current_map.Columns
+                                    cmdBulkCopy.ColumnMappings.Add(column.ColumnName, column.ColumnName)
+                                Next
 
-                            Try
-                                cmdBulkCopy.WriteToServer(table_current_map)
-                            Finally
-                                cmdBulkCopy.Close()
-                                dbBulk.Close()
-                            End Try
-                        Else
+                                Try
+                                    cmdBulkCopy.WriteToServer(table_current_map)
+                                Finally
+                                    cmdBulkCopy.Close()
+                                    dbBulk.Close()
+                                End Try
+                            Else
 
-                            ' Write it to the db
-                            Dim db2 As Object = Nothing
+                                ' Write it to the db
+                                Dim db2 As Object = Nothing
 
-                            opendb(db2, sRoot, sProjectName)
-                            Try
-                                BulkInsertToSQLite(db2, sTable, table_current_map)
-                            Finally
-                                db2.Close
-                            End Try
+                                opendb(db2, sRoot, sProjectName)
+                                Try
+                                    BulkInsertToSQLite(db2, sTable, table_current_map)
+                                Finally
+                                    db2.Close
+                                End Try
 
-                        End If
+                            End If
+                        Catch
+                            cmd = db.CreateCommand()
+                            cmd.CommandText = "update [" & sTable & "] set [" & sIDFieldQuoted & "] = " & If(isMapped, "SUBSTRING([" & sIDFieldQuoted & "], " & (Len(sSyncPrefix) + 2) & ", 4000)", "SUBSTR([" & sIDFieldQuoted & "], " & (Len(sSyncPrefix) + 2) & ")") & " WHERE ([" & sIDFieldQuoted & "] LIKE '" & sSyncPrefix & "\_%' ESCAPE '\')"
+                            cmd.ExecuteNonQuery()
+                            cmd.Dispose()
+                            Throw
+                        End Try
 
                         ' Retire the rows superseded by this sync into the delete recycle bin.
                         Try
