@@ -141,10 +141,10 @@ Partial Module _Misc
                 HTTPRq = System.Net.HttpWebRequest.Create(sFloorFile)
                 HTTPRq.Method = "GET"
                 HTTPRq.Accept = "image/*"
-                Dim str As System.IO.Stream = CType(HTTPRq.GetResponse, System.Net.HttpWebResponse).GetResponseStream
-                Dim oBM As New System.Drawing.Bitmap(str)
-                w = oBM.Width
-                h = oBM.Height
+                Using oResponse As System.Net.WebResponse = HTTPRq.GetResponse, oBM As New System.Drawing.Bitmap(oResponse.GetResponseStream)
+                    w = oBM.Width
+                    h = oBM.Height
+                End Using
             Catch ex As Exception
                 w = 800
                 h = 600
@@ -297,7 +297,7 @@ Partial Module _Misc
 
 
             ' Mail needs both a target address and a configured sender.
-            If sEmailAddr <> "" And session(sProjectName & "_Settings").smtpfromemail <> "" Then
+            If sEmailAddr <> "" AndAlso session(sProjectName & "_Settings").smtpfromemail <> "" Then
 
                 ' If the template is missing, the subject and body stay empty but sending is still
                 ' attempted.
