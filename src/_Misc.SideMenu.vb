@@ -514,6 +514,7 @@ Partial Module _Misc
 
         Catch ex As Exception
             Dim sError As String = "ERROR: " & ex.Message.ToString
+            Throw New Exception(sError, ex)
         Finally
             If cn IsNot Nothing Then cn.Dispose()
             If cnl IsNot Nothing Then cnl.Dispose()

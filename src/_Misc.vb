@@ -55,8 +55,8 @@ Partial Module _Misc
 			sSqlServerCS = sSqlServerCS & "User Id=" & sUserId & ";Password=" & sPassword & ";"		
 		End If
 		
-		' Any error ends the copy with nothing reported. The SQLite file may then hold only the
-		' tables copied so far.
+		' Any error ends the copy and is thrown on to the caller. The SQLite file may then hold
+		' only the tables copied so far.
 		Dim cnSql As SqlClient.SqlConnection = Nothing
 		Dim cnLite As SQLiteConnection = Nothing
 		Try
@@ -82,6 +82,7 @@ Partial Module _Misc
 			cnSql.Close()
 			cnLite.Close()
 		Catch ex As Exception
+			Throw
 		Finally
 			If cnLite IsNot Nothing Then cnLite.Dispose()
 			If cnSql IsNot Nothing Then cnSql.Dispose()
