@@ -166,6 +166,7 @@ Public Class Tools_SQLServerSettings
         Dim windowsauth As Boolean = Request.Form("windowsauth")
         Dim sqlusername As String = Request.Form("username")
         Dim sqlpassword As String = Request.Form("password")
+        sqlpassword = System.Web.HttpUtility.UrlDecode(sqlpassword)
         sqlpassword = Crypto.EncryptSQL(sqlpassword)
         If File.Exists(sRootPath & sProjectName & "\data\sqlserver.txt") Then File.Delete(sRootPath & sProjectName & "\data\sqlserver.txt")
         Dim objWriter As New StreamWriter(sRootPath & sProjectName & "\data\sqlserver.txt")
@@ -191,6 +192,7 @@ Public Class Tools_SQLServerSettings
         Dim windowsauth As Boolean = Request.Form("windowsauth")
         Dim sqlusername As String = Request.Form("username")
         Dim sqlpassword As String = Request.Form("password")
+        sqlpassword = System.Web.HttpUtility.UrlDecode(sqlpassword)
         Try
             Dim strConn As String = "Data Source=" & sqlserver & ";Database=" & sqldatabase & ";"
             If windowsauth Then
